@@ -1,0 +1,2 @@
+Public Class DesktopExternalDataSource
+End Class

@@ -1,0 +1,9 @@
+Public Class ExportHelper
+
+    Public Class FieldDefEntry
+    End Class
+
+    Public Class ClassSummaryType
+    End Class
+
+End Class

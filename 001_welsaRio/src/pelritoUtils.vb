@@ -1,0 +1,6 @@
+Namespace Global.pelritoUtils
+
+    Public Module pelritoUtils
+    End Module
+
+End Namespace
