@@ -5,6 +5,52 @@ Imports System.Math
 
 Partial Public Class JFLtoASCII
     ''' <summary>
+    ''' Reads one POINT, or the insertion point of an INSERT, the same way as a circle. Returns ""
+    ''' when the Y coordinate is missing.
+    ''' </summary>
+    Private Function ConvertSingleDXFPoint(ByVal lFOID As Long, ByVal sr As StreamReader)
+        Dim sRetJFL As String = ""
+        Dim dX As Double = 0
+        Dim dY As Double = 0
+        Dim dZ As Double = 0
+        Dim sClass As String = "POINT"
+        Dim sFOID As String = lFOID.ToString
+        Dim bFoundInpForDXF As Boolean = False
+        While True
+            Dim sDXF As String = sr.ReadLine.Trim
+            If sDXF.Trim = "0" Then
+                Exit While
+            End If
+            Dim sVal As String = sr.ReadLine.Trim
+            If sDXF = "8" Then
+                If sVal <> "0" Then
+                    sClass = ModifiyDXFClass(sVal, "_Point")
+                End If
+            End If
+            If sDXF = "10" Then dX = ToDouble(sVal)
+            If sDXF = "20" Then
+                dY = ToDouble(sVal)
+                bFoundInpForDXF = True
+            End If
+            If sDXF = "30" Then dZ = ToDouble(sVal)
+        End While
+        If bFoundInpForDXF = False Then
+            Return ""
+        End If
+        Dim sAppendJSON As String = ""
+        If _bUseSingleCADLayer Then
+            Dim sNewCLass = "CADLayer_Point"
+            If _bRemove2DLayerPrefix And sClass.StartsWith("2D_") Then sClass = sClass.Substring(3)
+            If _bRemove2DLayerPrefix And sClass.StartsWith("Z-") Then sNewCLass = "CADLayer_ContourPoint"
+            sAppendJSON = "," & mkJSONpair("CADLayer", sClass)
+            sClass = sNewCLass
+        End If
+        Dim sGeom As String = PTtoWKT(New dPT3d(dX, dY, dZ))
+        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        Return sRetJFL
+    End Function
+    ''' <summary>
     ''' Reads DXF group code/value line pairs for one CIRCLE until the next "0" code. Returns ""
     ''' when the centre has X or Y &lt;= 0.
     ''' </summary>
@@ -155,6 +201,65 @@ Partial Public Class JFLtoASCII
         End If
         Dim sGeom As String = PolyLinetoWKT(ptList, False)
         Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        Return sRetJFL
+    End Function
+    ''' <summary>
+    ''' Reads one LWPOLYLINE: each 20 code completes a vertex at the elevation (38), which DXF
+    ''' writes before the vertices. Bit 1 of the 70 flag marks a closed polyline, a POLYGON.
+    ''' </summary>
+    Private Function ConvertSingleDXFLWPolyLine(ByVal lFOID As Long, ByVal sr As StreamReader)
+        Dim sRetJFL As String = ""
+        Dim dX As Double = 0
+        Dim dZ As Double = 0
+        Dim sClass As String = "LINE"
+        Dim sFOID As String = lFOID.ToString
+        Dim ptList As New List(Of dPT3d)
+        Dim bFoundCLOSEDpoly As Boolean = False
+        While True
+            Dim sDXF As String = sr.ReadLine.Trim
+            If sDXF.Trim = "0" Then
+                Exit While
+            End If
+            Dim sVal As String = sr.ReadLine.Trim
+            If sDXF = "8" Then
+                If sVal <> "0" Then
+                    sClass = ModifiyDXFClass(sVal, "_Polyline")
+                End If
+            End If
+            If sDXF = "38" Then dZ = ToDouble(sVal)
+            If sDXF = "10" Then dX = ToDouble(sVal)
+            If sDXF = "20" Then ptList.Add(New dPT3d(dX, ToDouble(sVal), dZ))
+            If sDXF = "70" Then
+                If ((ToInt(sVal) And 1) = 1) Then 'bit 1 is Closed poly
+                    bFoundCLOSEDpoly = True
+                End If
+            End If
+        End While
+        If ptList.Count < 2 Then Return ""
+        Dim sAppendJSON As String = ""
+        If _bUseSingleCADLayer Then
+            Dim sNewCLass = "CADLayer_Line"
+            If _bRemove2DLayerPrefix And sClass.StartsWith("2D_") Then sClass = sClass.Substring(3)
+            If _bRemove2DLayerPrefix And sClass.StartsWith("Z-") Then sNewCLass = "CADLayer_Contour"
+            sAppendJSON = "," & mkJSONpair("CADLayer", sClass)
+            sClass = sNewCLass
+        End If
+        If bFoundCLOSEDpoly Then
+            sClass = sClass.Replace("_Polyline", "_Polygon")
+            If _bUseSingleCADLayer Then
+                sAppendJSON = sAppendJSON.Replace("_Polyline", "_Polygon")
+            End If
+        End If
+        Dim sGeom As String = PolyLinetoWKT(ptList, bFoundCLOSEDpoly)
+        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
+        If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
+            iStyle = "Blue,1"
+        End If
+        If sClass.ToLower.Contains("hedge") Then
+            sClass = sClass & "_line"
+            iStyle = iStyle.Replace("Blue", "Brown") 'color hedges to match LM
+        End If
         sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
@@ -460,6 +565,16 @@ Partial Public Class JFLtoASCII
         dRot = 0 ' kill all rotated text for the time being...
         sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "," & mkJSONpair("TEXTSTR", str) & "," & mkJSONpair("TEXTHGT", dHgt.ToString("0.0")) & "," & mkJSONpair("TEXTROT", dRot.ToString("0.0")) & "" & "" & "},"
         Return sRetJFL
+    End Function
+    ''' <summary>
+    ''' The class of a DXF layer: the layer name, with the geometry suffix (e.g. "_Polyline")
+    ''' appended when APPENDDXFGEOMTYPE is on.
+    ''' </summary>
+    Private Function ModifiyDXFClass(ByVal sLayer As String, ByVal sSuffix As String) As String
+        If _bAPPENDDXFGEOMTYPE Then
+            Return sLayer & sSuffix
+        End If
+        Return sLayer
     End Function
     ''' <summary>
     ''' Rewrites the file without features whose Y is below 10000. This only happens when the file

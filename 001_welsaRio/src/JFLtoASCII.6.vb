@@ -263,7 +263,7 @@ Partial Public Class JFLtoASCII
             Dim sMainFolder As String = Path.GetDirectoryName(sCSV)
             ' This batch path replaces the one taken from the file name and is also the key for
             ' the vehicle config lookup below.
-            sPanoBatch = pelritoUtils.GetFolderLevel(4, sMainFolder) & "/MX7/" & pelritoUtils.GetFolderLevel(3, sMainFolder) & "/" & pelritoUtils.GetFolderLevel(1, sMainFolder) & "/" & pelritoUtils.GetFolderLevel(0, sMainFolder)
+            sPanoBatch = GetFolderLevel(4, sMainFolder) & "/MX7/" & GetFolderLevel(3, sMainFolder) & "/" & GetFolderLevel(1, sMainFolder) & "/" & GetFolderLevel(0, sMainFolder)
             _sDefaultClass = "Telberio-MX7"
         End If
 

@@ -316,7 +316,7 @@ Partial Public Class JFLtoASCII
                 sStyle = ExportHelper.FindAppropiateStyle(sFeature, sClassFilename)
             End If
             ' Point geometry is relabelled as LINESTRING when the class is linear.
-            If GetGeomType(sFeature) = "Linear" And sGEOM.StartsWith("POINT") Then
+            If _myExportHelper.GetFormGeomType(sFeature) = "Linear" And sGEOM.StartsWith("POINT") Then
                 sGEOM = sGEOM.Replace("POINT", "LINESTRING")
             End If
 

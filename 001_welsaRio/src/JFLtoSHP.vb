@@ -461,32 +461,6 @@ Public Class JFLtoSHP
         Return sReturn
 
     End Function
-    Private Function quickENtoLatLng(ByVal dENZ As pelritoMaths.dPT3d) As pelritoMaths.dPT3d
-        'used to do conversion bit at a time
-        Static myENLLCoordSysConverter As DesktopCoordSysConverter = Nothing
-        Dim dLong As Double
-        Dim dLat As Double
-        Dim dAlt As Double
-        Dim dReturn As New pelritoMaths.dPT3d(0, 0, 0)
-
-        If myENLLCoordSysConverter Is Nothing Then
-            Dim sGPSPROJ As String
-            sGPSPROJ = pelritoUtils.GetConfigSetting("GPSCOORDSYS")
-            If sGPSPROJ = "" Then
-                Return dReturn
-            End If
-            sGPSPROJ = pelritoUtils.GetMyDaldarixFolder() + "\Resources\" + sGPSPROJ + ".DAT"
-            myENLLCoordSysConverter = New DesktopCoordSysConverter(sGPSPROJ)
-            If (myENLLCoordSysConverter Is Nothing) Then
-                Return dReturn
-            End If
-        End If
-        myENLLCoordSysConverter.ENZtoLatLngAlt(dENZ.X, dENZ.Y, dENZ.Z, dLat, dLong, dAlt)
-        dReturn.X = dLong
-        dReturn.Y = dLat
-        dReturn.Z = dAlt
-        Return dReturn
-    End Function
 
     Private Function isLatLngPt(ByVal pt As pt2desri) As Boolean
         If (_bMaintainLatLng = True) Then
