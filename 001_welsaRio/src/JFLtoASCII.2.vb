@@ -507,7 +507,7 @@ Partial Public Class JFLtoASCII
         Directory.CreateDirectory(sUnzipped)
         Try
             Dim myFile As ZipFile = New ZipFile(sKMZ)
-            Dim sBase As String = Path.GetFullPath(sUnzipped).TrimEnd("\"c) & "\"
+            Dim sBase As String = Path.GetFullPath(sUnzipped).TrimEnd("\"c, Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             For Each myEntry As ZipEntry In myFile
                 Dim sTarget As String = Path.GetFullPath(Path.Combine(sUnzipped, myEntry.FileName))
                 If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Continue For

@@ -334,7 +334,7 @@ Partial Public Class JFLtoASCII
         Dim sElement As String = ""
         Dim sFOID As String = ""
         Dim sGEOM As String = ""
-        Dim sDATA As String = Chr(34)
+        Dim sDATA As String = ""
         Dim sCLASS As String = "UNK"
         Dim sKMLStyle As String = ""
         ' One FOID is used per Placemark element, including placemarks that are later skipped, so

@@ -63,7 +63,7 @@ Partial Public Class JFLtoASCII
                     lJobFOID = lJobFOID + 1
                 End If
             End While
-            sLineGEOM = sLineGEOM.Trim(","c) & ")"
+            sLineGEOM = sLineGEOM.Trim.Trim(","c) & ")"
 
             ' The line feature's class is the log file name. Its FOID is the one after the last
             ' node's.

@@ -282,7 +282,8 @@ Partial Public Class JFLtoASCII
                         If sDefCode = "NLFU" Then sDefCode = sDefCode & kmtUtils.ExtractJSONfield("Attrib3", sDefect)
                         Dim sDefType As String = kmtUtils.ExtractJSONfield("DEFECT_TYP", sDefect)
                         Dim sDefXSP As String = kmtUtils.ExtractJSONfield("XSP", sDefect)
-                        If sDefCode <> sDefCodeToSearchFor Or sDefXSP <> sDefXSPToSearchFor Then Continue For
+                        ' Matched on the key, since NLFU records rewrite sDefCodeToSearchFor below.
+                        If sDefCode <> kmtUtils.getCSVField(0, sFullKey, ",") Or sDefXSP <> sDefXSPToSearchFor Then Continue For
 
                         'OK Now I have this defect
                         Dim sFoid As String = kmtUtils.ExtractJSONfield("_FOID", sDefect)

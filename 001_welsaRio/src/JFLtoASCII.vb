@@ -245,6 +245,7 @@ Partial Public Class JFLtoASCII
 
         ' Every call rescans the whole file from the start, once per field.
         sr.BaseStream.Seek(0, SeekOrigin.Begin)
+        sr.DiscardBufferedData()
         Dim rdLine As String
         Dim iLineCount As Integer
         Do

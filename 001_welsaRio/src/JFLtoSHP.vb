@@ -303,7 +303,7 @@ Public Class JFLtoSHP
         SHPheader.shapetype = SHPpoly.shapetype 'should be the most we find
 
         Dim i As Integer
-        For i = 0 To nCnt - 1
+        For i = 0 To nCnt
             UpdateExtents(pts(i).X, pts(i).Y)
         Next
         SHPpoly.Box = SHPheader.Box1
@@ -1234,6 +1234,9 @@ Public Class JFLtoSHP
 
                         Dim iLastPt As Integer = ptlist.Count - 1
                         iRecLen = (48 + 16 * (iLastPt + 1)) / 2    ' in 16-bit words
+                        If _bExport3d Then
+                            iRecLen = iRecLen + (8 + (4 * (iLastPt + 1)))
+                        End If
                         iPos = OutputSHPPoly(iSHPhandle, iSHXhandle, ptlist, iLastPt, iRecLen, True)
                         OutputSHXEntry(iSHXhandle, iPos / 2, iRecLen)
                         iLineCnt = iLineCnt + 1

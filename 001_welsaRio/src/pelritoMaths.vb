@@ -196,10 +196,13 @@ Namespace Global.pelritoMaths
             Return GetBearing(pts(iSeg).X, pts(iSeg).Y, pts(iSeg + 1).X, pts(iSeg + 1).Y)
         End Function
 
-        ' Chainage and offset (positive to the right of travel) of pt on the nearest segment it
-        ' projects onto square. False when it projects onto none.
+        ' Chainage and offset (positive to the right of travel) of pt at the nearest place on the
+        ' line: square onto a segment, or a vertex for a point outside a bend. False when that
+        ' place is before the start or past the end of the line.
         Public Function CalcChainageDownLine(ByVal pts As List(Of dPT3d), ByVal pt As dPT3d, ByRef dChain As Double, ByRef dOffset As Double) As Boolean
             Dim bFound As Boolean = False
+            Dim bOffEnd As Boolean = False
+            Dim dBest As Double = 0
             Dim dCum As Double = 0
             For i As Integer = 0 To pts.Count - 2
                 Dim dX As Double = pts(i + 1).X - pts(i).X
@@ -207,18 +210,20 @@ Namespace Global.pelritoMaths
                 Dim dLen As Double = Math.Sqrt(dX * dX + dY * dY)
                 If dLen > 0 Then
                     Dim dAlong As Double = ((pt.X - pts(i).X) * dX + (pt.Y - pts(i).Y) * dY) / dLen
-                    If dAlong >= 0 And dAlong <= dLen Then
-                        Dim dAcross As Double = ((pt.X - pts(i).X) * dY - (pt.Y - pts(i).Y) * dX) / dLen
-                        If Not bFound Or Math.Abs(dAcross) < Math.Abs(dOffset) Then
-                            dChain = dCum + dAlong
-                            dOffset = dAcross
-                            bFound = True
-                        End If
+                    Dim dAcross As Double = ((pt.X - pts(i).X) * dY - (pt.Y - pts(i).Y) * dX) / dLen
+                    Dim dAt As Double = Math.Max(0, Math.Min(dLen, dAlong))
+                    Dim dDist As Double = GetDist(pt.X, pt.Y, pts(i).X + dX * dAt / dLen, pts(i).Y + dY * dAt / dLen)
+                    If Not bFound Or dDist < dBest Then
+                        dChain = dCum + dAt
+                        dOffset = If(dAcross < 0, -dDist, dDist)
+                        dBest = dDist
+                        bOffEnd = (i = 0 And dAlong < 0) Or (i = pts.Count - 2 And dAlong > dLen)
+                        bFound = True
                     End If
                 End If
                 dCum += dLen
             Next
-            Return bFound
+            Return bFound And Not bOffEnd
         End Function
 
         ' Easting/Northing fields worked out from the geometry: Point and Start take the first

@@ -172,9 +172,10 @@ Namespace Global.pelritoUtils
         End Function
 
         ' Characters that Windows-1252 holds at 128-159 (Mac and Office text carries them as
-        ' Unicode, e.g. the euro) are put back to those codes; a space marks an unused code.
+        ' Unicode, e.g. the euro) are put back to those codes; a space marks an unused code. The
+        ' curly double quotes are written as ChrW: in a literal Visual Basic reads them as a quote.
         Public Function ReplaceExtendedChars(ByVal s As String) As String
-            Const sWindows1252 As String = "€ ‚ƒ„…†‡ˆ‰Š‹Œ Ž  ‘’“”•–—˜™š›œ žŸ"
+            Const sWindows1252 As String = "€ ‚ƒ„…†‡ˆ‰Š‹Œ Ž  ‘’" & ChrW(&H201C) & ChrW(&H201D) & "•–—˜™š›œ žŸ"
             For i As Integer = 0 To sWindows1252.Length - 1
                 If sWindows1252(i) <> " "c Then s = s.Replace(sWindows1252(i), ChrW(128 + i))
             Next
@@ -260,7 +261,9 @@ Namespace Global.pelritoUtils
             Return GetMyDaldarixFormsFolder() & "\" & sClass & ".JSN"
         End Function
 
+        ' Makes its inbox\ too: frmLocalSyncAlpha writes its commit JFLs there without making it.
         Public Function GetMyDaldarixDesktopDataFolder() As String
+            Directory.CreateDirectory(GetMyDaldarixFolder() & "\Desktop\inbox")
             Return GetMyDaldarixFolder() & "\Desktop"
         End Function
 

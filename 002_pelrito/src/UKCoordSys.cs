@@ -373,8 +373,8 @@ namespace pelrito
             Double dM = dEsq * NGSF * (dM1 - dM2 + dM3 - dM4); // Meridional Arc M
 
 
-	        //Repeat while (dN_Zero - (NGN + dM)) >= 0.001
-	        while ((dN_Zero - NGN - dM) >= 0.001)
+	        //Repeat while |dN_Zero - (NGN + dM)| >= 0.001
+	        while (Math.Abs(dN_Zero - NGN - dM) >= 0.001)
 	        {
 		        dLat = (((dN_Zero - NGN - dM) / (NGSM * NGSF))) + dLat;
 
@@ -538,8 +538,8 @@ namespace pelrito
 	        dM = calcM(dEsq2, dLat); // Meridional Arc M
 
 
-	        //Repeat While Tmp >= 0.001 TMP = N - N0 - M to calc M
-	        while ((dYM - NGN - dM) >= 0.001)
+	        //Repeat While |Tmp| >= 0.001 TMP = N - N0 - M to calc M
+	        while (Math.Abs(dYM - NGN - dM) >= 0.001)
 	        {
                 dLat = ((dYM - NGN - dM) / (NGSM * NGSF)) + dLat;
 
@@ -803,7 +803,7 @@ namespace pelrito
                 NGECC = 0.0066943800355; //First Eccentricity squared
 
 
-                string sOSTN15 = sCorrectionFile.Replace("02", "15");
+                string sOSTN15 = Path.Combine(Path.GetDirectoryName(sCorrectionFile), Path.GetFileName(sCorrectionFile).Replace("02", "15"));
                 //determine which ostn file is available
                 if (System.IO.File.Exists(sOSTN15))
                 {
