@@ -116,9 +116,8 @@ Partial Public Class JFLtoASCII
 
 
 
-        Dim myCS As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
-
         Try
+            Dim myCS As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
             srJFL = New StreamReader(sJFL)
             For Each myCLS In myCS
                 Dim myATP As New List(Of ExportHelper.FieldDefEntry)
@@ -542,7 +541,7 @@ Partial Public Class JFLtoASCII
         If Not File.Exists(sInfoFile) Then Return ""
         Dim sReflectivitySurveyKMZ As String = pelritoUtils.GetSetting("REFLECTKML",
                                                           sInfoFile, -1)
-        If sReflectivitySurveyKMZ = "" Then Return ""
+        If sReflectivitySurveyKMZ = "" Or sReflectivitySurveyKMZ = "-1" Then Return ""
         'unpack the kmz file
         Dim sReflectivityKML As String = UnpackKMZ(sReflectivitySurveyKMZ)
         'load the kml file

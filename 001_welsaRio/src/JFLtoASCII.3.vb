@@ -41,12 +41,12 @@ Partial Public Class JFLtoASCII
             Return False
         End If
         _myExportHelper.SetKMLJPGOptions(sOutputFolder)
-        Dim ClassList As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
         Dim sDataLayers As String = ""
         Dim sReflectivityLayer As String
         Dim sGPSTrack As String
 
         Try
+            Dim ClassList As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
             inOBJ = New StreamReader(sJFL)
             iErrorLocation = 3
             For Each ClassSummary As ExportHelper.ClassSummaryType In ClassList

@@ -519,7 +519,7 @@ Partial Public Class JFLtoASCII
         Dim str = ""
         Dim dHgt As Double = 1
         Dim dRot As Double = 0
-        Dim sLayer As String
+        Dim sLayer As String = ""
         While True
             Dim sDXF As String = sr.ReadLine.Trim
             If sDXF.Trim = "0" Then
@@ -553,7 +553,7 @@ Partial Public Class JFLtoASCII
 
         Dim sAppendJSON As String = ""
         If _bUseSingleCADLayer Then
-            If _bRemove2DLayerPrefix And sClass.StartsWith("2D_") Then sClass = sClass.Substring(3)
+            If _bRemove2DLayerPrefix And sLayer.StartsWith("2D_") Then sLayer = sLayer.Substring(3)
             sAppendJSON = "," & mkJSONpair("CADLayer", sLayer)
             sClass = "CADLayer_Text"
         End If
@@ -563,7 +563,7 @@ Partial Public Class JFLtoASCII
             iStyle = "Gray,3"
         End If
         dRot = 0 ' kill all rotated text for the time being...
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "," & mkJSONpair("TEXTSTR", str) & "," & mkJSONpair("TEXTHGT", dHgt.ToString("0.0")) & "," & mkJSONpair("TEXTROT", dRot.ToString("0.0")) & "" & "" & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "," & mkJSONpair("TEXTSTR", str) & "," & mkJSONpair("TEXTHGT", dHgt.ToString("0.0")) & "," & mkJSONpair("TEXTROT", dRot.ToString("0.0")) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
     ''' <summary>

@@ -144,10 +144,9 @@ Partial Public Class JFLtoASCII
                     Dim sWKT As String = PolyLinetoWKT(dPTs, False)
                     Dim sJSON As String = "{_CLASS:""" & sClass & """,_FOID:""" & lFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},"
                     swNEW.WriteLine(sJSON)
+                    sStatus = ExtractJSONfield("_CLASS", sLines)
                     sLines = GetNextTransition(sJFLLines)
                     sDist = ExtractJSONfield("_GEOM", sLines)
-                    ' When no transitions remain, sDist is "" and the last status is kept.
-                    If sDist <> "" Then sStatus = ExtractJSONfield("_CLASS", sLines)
                     lFOID = lFOID + 1
                     dPTs.Clear()
 

@@ -78,6 +78,7 @@ Partial Public Class JFLtoASCII
             Case "NLDS" : Return True
 
             Case "NECR" : Return True
+            Case "NNCR" : Return True
         End Select
 
         If sDefectCode.EndsWith("BTR") Then Return True

@@ -60,8 +60,8 @@ Public Class CadGpsCameraTests
     <Theory>
     <InlineData("", "", "_CLASS:""2D_Plot"",|_CLASS:""2D_Ring"",|_CLASS:""Z-100"",|_CLASS:""2D_Tree"",|TEXTSTR:""Hi""", "CADLayer")>
     <InlineData("APPENDDXFGEOMTYPE", "", "_CLASS:""2D_Plot_Polygon"",|_CLASS:""2D_Ring_Polygon"",|_CLASS:""Z-100_Line"",|_CLASS:""2D_Tree_Point"",|TEXTSTR", "CADLayer")>
-    <InlineData("SINGLECADLAYER", "", "_CLASS:""CADLayer_Line"",|CADLayer:""2D_Plot""}|CADLayer:""Z-100""}|_CLASS:""CADLayer_Point"",|_CLASS:""CADLayer_Text"",", "Contour")>
-    <InlineData("APPENDDXFGEOMTYPE,SINGLECADLAYER,TIDYLAYERNAME", "", "CADLayer:""Plot_Polygon""}|CADLayer:""Ring_Polygon""}|_CLASS:""CADLayer_Contour"",|CADLayer:""Z-100_Line""}|CADLayer:""Tree_Point""}|_CLASS:""CADLayer_Text"",", "2D_")>
+    <InlineData("SINGLECADLAYER", "", "_CLASS:""CADLayer_Line"",|CADLayer:""2D_Plot""}|CADLayer:""Z-100""}|_CLASS:""CADLayer_Point"",|_CLASS:""CADLayer_Text"",|CADLayer:""2D_Notes""}", "Contour")>
+    <InlineData("APPENDDXFGEOMTYPE,SINGLECADLAYER,TIDYLAYERNAME", "", "CADLayer:""Plot_Polygon""}|CADLayer:""Ring_Polygon""}|_CLASS:""CADLayer_Contour"",|CADLayer:""Z-100_Line""}|CADLayer:""Tree_Point""}|_CLASS:""CADLayer_Text"",|CADLayer:""Notes""}", "2D_")>
     <InlineData("IGNOREDXFTEXT", "", "_CLASS:""2D_Plot"",", "TEXTSTR")>
     <InlineData("", "USESINGLECADLAYER", "CADLayer:""2D_Plot""}|TEXTSTR", "_CLASS:""2D_Plot""")>
     <InlineData("", "MASTERCONSOLESTYLE", "_CLASS:""CADLayer_Line"",|CADLayer:""2D_Plot_Polygon""}", "TEXTSTR")>
@@ -161,7 +161,8 @@ Public Class CadGpsCameraTests
     End Sub
 
     ' The track (grid X,Y,Z after the GPGGA fields, as GPXtoLOG writes them) is cut within 1
-    ' unit of each transition point, after a copy of the JFL.
+    ' unit of each transition point, after a copy of the JFL. Each piece carries the status of the
+    ' transition that starts it.
     <Fact>
     Public Sub LogToPolyLineStatusCutsTheTrackAtTransitions()
         Dim sDir As String = NewFolder()
@@ -174,7 +175,7 @@ Public Class CadGpsCameraTests
         Assert.Equal(6, lines.Length)
         Dim lFoid As Long = CLng(pelritoUtils.ExtractJSONfield("_FOID", lines(3)))
         Assert.Equal("{_CLASS:""Condition"",_FOID:""" & lFoid & """,_GEOM:""LINESTRING(1000 2000 50,1000 2005 50)"",VALUE:""NA""},", lines(3))
-        Assert.StartsWith("{_CLASS:""Condition"",_FOID:""" & (lFoid + 1) & """,_GEOM:""LINESTRING(1000 2005 50,1000 2010 50,1000 2015 50)"",VALUE:", lines(4))
+        Assert.Equal("{_CLASS:""Condition"",_FOID:""" & (lFoid + 1) & """,_GEOM:""LINESTRING(1000 2005 50,1000 2010 50,1000 2015 50)"",VALUE:""KxGood""},", lines(4))
         Assert.Equal("{_CLASS:""Condition"",_FOID:""" & (lFoid + 2) & """,_GEOM:""LINESTRING(1000 2015 50,1000 2020 50)""},", lines(5))
     End Sub
 

@@ -162,6 +162,10 @@ Public Class ExchangeFormatTests
         Assert.Contains("<name>GPStrack GPS130559</name>", sKML)
         ' The track comes before the job's layers; its grid points are turned to lat/long too.
         Assert.Equal(-6.26, LonLat(sKML, 1)(0), 4)
+        ' A job whose .info has no REFLECTKML gets no reflectivity layer, not the one unpacked above.
+        WriteInput(sFolder, "job2.info", "OTHER=1")
+        Assert.True(New welsaRio.JFLtoASCII().ConvertJFLtoKML(WriteInput(sFolder, "job2.JFL", "{Name:""job""},", Tree), sFolder & "/job2.KML", ""))
+        Assert.DoesNotContain("<Folder><name>" & Path.GetFileName(sFolder) & "</name></Folder>", File.ReadAllText(sFolder & "/job2.KML"))
     End Sub
 
     Private Const DriveKML As String = "<?xml version=""1.0""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><name>doc</name>" &
@@ -274,6 +278,8 @@ Public Class ExchangeFormatTests
         Assert.Equal("Input " & sMissing & ".JFL is Locked, unable to convert at this time", sError)
         Assert.False(oConverter.ConvertJFLtoHTMLTable(sMissing & ".JFL", sFolder & "/d.html"))
         Assert.False(oConverter.ConvertJFLtoMIDMIF(WriteInput(sFolder, "e.JFL", "{_CLASS:""ExfX"",_GEOM:""POINT(1 2)""},"), sMissing, sError))
+        Assert.False(oConverter.ConvertJFLtoMIDMIF(sMissing & ".JFL", sFolder, sError))
+        Assert.False(oConverter.ConvertJFLtoKML(sMissing & ".JFL", sFolder & "/f.KML", sError))
     End Sub
 
 End Class

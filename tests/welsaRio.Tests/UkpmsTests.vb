@@ -57,6 +57,7 @@ Public Class UkpmsTests
     <InlineData("KBMS", "0", "10", "", "", "", "OBSERV\1,KBMS,,CL1,0,20;|OBVAL\2,,10,V;")>
     <InlineData("KNNA", "0", "20", "", "", "", "OBSERV\1,KNNA,,CL1,0,20;|OBVAL\16,1,,;")>
     <InlineData("NECR", "2", "8", "", "Tran", "3", "OBSERV\1,NECR,,CL1,0,20;|OBVAL\19,2,,;|OBVAL\20,3,,;")>
+    <InlineData("NNCR", "2", "8", "", "Tran", "3", "OBSERV\1,NNCR,,CL1,0,20;|OBVAL\19,2,,;|OBVAL\20,3,,;")>
     <InlineData("NFAU", "5", "0", "", "4", "2", "OBSERV\1,NFAU,,CL1,0,20;|OBVAL\2,,4,V;|OBVAL\21,2,,;")>
     <InlineData("BTC2", "5", "0", "", "6", "", "OBSERV\1,BTC2,,CL1,0,20;|OBVAL\4,,2,V;")>
     <InlineData("BTC2", "5", "0", "", "1", "", "")>
