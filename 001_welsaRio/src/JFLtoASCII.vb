@@ -293,14 +293,16 @@ Partial Public Class JFLtoASCII
         Dim sNextLine As String = ""
         Dim sr As StreamReader = New StreamReader(sJFLFile)
         Dim iRdLength As Long = 0
+        Dim iEOL As Integer = If(File.ReadAllText(sJFLFile).Contains(vbCrLf), 2, 1)
         Do
             rdLine = sr.ReadLine()
             If rdLine Is Nothing Then Exit Do
 
             ' Tracks the byte offset of the next line so the reader can come back here after each
-            ' field scan. The offset is right only for CRLF line ends and one byte per character;
-            ' e.g. lines of 10 and 20 characters leave it at 34.
-            iRdLength += rdLine.Length + 2
+            ' field scan. The line end counts 2 bytes if the file has CRLF ends, else 1; the offset
+            ' is right only for one byte per character. E.g. CRLF lines of 10 and 20 characters
+            ' leave it at 34.
+            iRdLength += rdLine.Length + iEOL
 
             Dim NewClass As String = pelritoUtils.ExtractJSONfield("_CLASS", rdLine)
 

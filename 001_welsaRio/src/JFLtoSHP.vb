@@ -695,6 +695,16 @@ Public Class JFLtoSHP
 
         Return myHandle
     End Function
+    ' The file beside sFile with the extension sExt, in the case its name has on disk, so that
+    ' a lower-case .dbf is found where names are case-sensitive. Else the upper-case name.
+    Private Function CompanionFile(ByVal sFile As String, ByVal sExt As String) As String
+        Dim sWanted As String = IO.Path.ChangeExtension(sFile, sExt)
+        For Each sFound As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(sWanted), IO.Path.GetFileNameWithoutExtension(sWanted) & ".*")
+            If IO.Path.GetFileName(sFound).Equals(IO.Path.GetFileName(sWanted), StringComparison.OrdinalIgnoreCase) Then Return sFound
+        Next
+        Return sWanted
+    End Function
+
     Private Function OpenSHX(ByVal sSHXfile As String) As Integer
         'open a SHX File and Header
         Dim myHandle As Integer
@@ -1483,10 +1493,10 @@ Public Class JFLtoSHP
         sStyle = ExportHelper.FindAppropiateStyle(sFeature, sRestyleAttributeField)
 
         Try
-            iDBFhandle = OpenDBF(IO.Path.ChangeExtension(sSHPfile, "DBF"), myDBFATP, iRecCnt, iReclen)
+            iDBFhandle = OpenDBF(CompanionFile(sSHPfile, "DBF"), myDBFATP, iRecCnt, iReclen)
 
-            iSHPhandle = OpenSHP(IO.Path.ChangeExtension(sSHPfile, "SHP"))
-            iSHXhandle = OpenSHX(IO.Path.ChangeExtension(sSHPfile, "SHX"))
+            iSHPhandle = OpenSHP(CompanionFile(sSHPfile, "SHP"))
+            iSHXhandle = OpenSHX(CompanionFile(sSHPfile, "SHX"))
 
             Dim iFileCnt As Integer = 0
             For i = 0 To iRecCnt - 1
@@ -1585,7 +1595,7 @@ Public Class JFLtoSHP
         Dim myWriter As New System.IO.StreamWriter(sForm)
 
         ' Gte a list of fields we can expect in the DBF
-        iDBFhandle = OpenDBF(IO.Path.ChangeExtension(sSHPfile, "DBF"), myDBFATP, iEntity, iRecLen)
+        iDBFhandle = OpenDBF(CompanionFile(sSHPfile, "DBF"), myDBFATP, iEntity, iRecLen)
         If iDBFhandle <> -1 Then
             FileClose(iDBFhandle)
             iDBFhandle = -1

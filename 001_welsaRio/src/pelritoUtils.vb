@@ -253,7 +253,9 @@ Namespace Global.pelritoUtils
             End Using
         End Function
 
+        ' Makes the folder: the form definition jobs write their .JSN files there without making it.
         Public Function GetMyDaldarixFormsFolder() As String
+            Directory.CreateDirectory(GetMyDaldarixFolder() & "\Forms")
             Return GetMyDaldarixFolder() & "\Forms"
         End Function
 

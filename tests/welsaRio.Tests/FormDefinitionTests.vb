@@ -8,10 +8,6 @@ Public Class FormDefinitionTests
 
     Private Shared ReadOnly TextOf32 As String = "FieldType:""Text"",FieldLength:""32""},"
 
-    Public Sub New()
-        Directory.CreateDirectory(pelritoUtils.GetMyDaldarixFormsFolder())
-    End Sub
-
     Private Shared Sub DeleteForms(ByVal ParamArray sClasses As String())
         For Each sClass As String In sClasses
             File.Delete(pelritoUtils.GetFormFilePath(sClass))
@@ -88,6 +84,8 @@ Public Class FormDefinitionTests
             """FdPipe"",line",
             "    ""Size"",numeric,0",
             "")
+        Dim sSaved As String = SaveRedirect()
+        File.WriteAllText(RedirectFile, NewFolder()) ' a fresh data folder, with no Forms folder yet
         Try
             Dim prompts As List(Of String) = AnswerPrompts(Sub() Assert.True(New JFLtoASCII().ConvertTXTtoFormDefinition(sTXT, "")), "FdManhole_Sewer")
 
@@ -106,7 +104,7 @@ Public Class FormDefinitionTests
             Assert.Equal({"Depth N 10 2", "Material C 20 0", "Cover C 254 0", "Inspected D 10 0", "Photo C 254 0", "Grade C 254 0", "Point", "Blue,4"},
                          ReadBack("FdManhole_Sewer"))
         Finally
-            DeleteForms("FdManhole_Sewer", "FdPipe")
+            RestoreRedirect(sSaved)
         End Try
     End Sub
 
@@ -125,6 +123,8 @@ Public Class FormDefinitionTests
             "FdHedge" & vbTab & "Length" & vbTab & "ds_int" & vbTab & "6" & vbTab & "Y" & vbTab & vbTab & vbTab & "line",
             "FdEmpty" & vbTab & "X" & vbTab & "ds_int" & vbTab & "6" & vbTab & "N" & vbTab & vbTab & vbTab & "area",
             "")
+        Dim sSaved As String = SaveRedirect()
+        File.WriteAllText(RedirectFile, NewFolder()) ' a fresh data folder, with no Forms folder yet
         Try
             Dim prompts As List(Of String) = AnswerPrompts(Sub() Assert.True(New JFLtoASCII().ConvertSPREADSHEETtoFormDefinition(sTXT, "")), "FdTree", "FdEmpty")
 
@@ -143,26 +143,29 @@ Public Class FormDefinitionTests
             Assert.Equal({"Height N 8 3", "Count N 5 0", "Species C 30 0", "Planted D 10 0", "Healthy C 254 0", "Size C 254 0", "Linear", "Green,1"},
                          ReadBack("FdTree"))
         Finally
-            DeleteForms("FdTree", "FdHedge", "FdEmpty")
+            RestoreRedirect(sSaved)
         End Try
     End Sub
 
-    ' JFL records need CRLF line ends: ConvertJFLtoFormDefinition counts 2 bytes per line end.
-    Private Shared Function WriteJFL(ByVal sFolder As String, ByVal records As IEnumerable(Of String)) As String
+    Private Shared Function WriteJFL(ByVal sFolder As String, ByVal records As IEnumerable(Of String), Optional ByVal sLineEnd As String = vbCrLf) As String
         Dim sJFL As String = Path.Combine(sFolder, "job.JFL")
-        File.WriteAllText(sJFL, String.Join(vbCrLf, records) & vbCrLf)
+        File.WriteAllText(sJFL, String.Join(sLineEnd, records) & sLineEnd)
         Return sJFL
     End Function
 
-    <Fact>
-    Public Sub JflInMultiModeWritesAFormPerClass()
+    ' The same forms whether the lines end in CRLF or LF.
+    <Theory>
+    <InlineData(vbCrLf)>
+    <InlineData(vbLf)>
+    Public Sub JflInMultiModeWritesAFormPerClass(ByVal sLineEnd As String)
         Dim records As New List(Of String)
         For i As Integer = 0 To 9
             records.Add("{_CLASS:""FdPole"",_FOID:""P" & i & """,_GEOM:""POINT (1 2)"",Kind:""" & "AB"(i Mod 2) & """,Height:""4.5"",projectcode:""J1""}")
         Next
         records.Insert(3, "{_CLASS:""FdRoad"",_GEOM:""LINESTRING (1 2,3 4)"",Name:""R1""}")
-        Dim sJFL As String = WriteJFL(NewFolder(), records)
-        DeleteForms("FdPole", "FdRoad")
+        records.Insert(4, "{_CLASS:""FdLamp"",_GEOM:""POINT (1 2)"",Watts:""60""}")
+        Dim sJFL As String = WriteJFL(NewFolder(), records, sLineEnd)
+        DeleteForms("FdPole", "FdRoad", "FdLamp")
         Try
             Assert.True(New JFLtoASCII().ConvertJFLtoFormDefinition(sJFL, pelritoUtils.GetMyDaldarixFormsFolder() & "\MULTIPLE.JSN", True))
 
@@ -175,9 +178,10 @@ Public Class FormDefinitionTests
                           "[",
                           "{FieldName:""Name""," & TextOf32,
                           "]"}, File.ReadAllLines(pelritoUtils.GetFormFilePath("FdRoad")))
+            Assert.Equal({"Watts C 32 0", "Point", "Blue,1"}, ReadBack("FdLamp"))
             Assert.Equal({"Kind C 254 0", "Height C 32 0", "Point", "Blue,1"}, ReadBack("FdPole"))
         Finally
-            DeleteForms("FdPole", "FdRoad")
+            DeleteForms("FdPole", "FdRoad", "FdLamp")
         End Try
     End Sub
 
@@ -280,6 +284,10 @@ Public Class FormDefinitionTests
                           "{FieldName:""DEPTH"",FieldType:""Text"",FieldLength:""8""},",
                           "]"}, File.ReadAllLines(pelritoUtils.GetFormFilePath("FdShape")))
             Assert.Equal({"NAME C 20 0", "DEPTH C 8 0", "Point", "Yellow,1"}, ReadBack("FdShape"))
+            ' A lower-case .dbf beside a lower-case .shp gives the same form.
+            File.WriteAllBytes(Path.Combine(sFolder, "survey.dbf"), dbf.ToArray)
+            Assert.True(New JFLtoSHP().ConvertDBFtoFormDefinition(Path.Combine(sFolder, "survey.shp"), Path.Combine(sFolder, "survey.JSN")))
+            Assert.Equal(File.ReadAllLines(pelritoUtils.GetFormFilePath("FdShape")), File.ReadAllLines(Path.Combine(sFolder, "survey.JSN")))
         Finally
             DeleteForms("FdShape")
         End Try

@@ -6,8 +6,6 @@ Imports System.Windows.Forms
 ' LocalSync (dalteTia.frmLocalSyncAlpha) through its own Load, click and timer handlers, under Xvfb.
 Public Class LocalSyncTests
 
-    Private ReadOnly sRedirect As String = pelritoUtils.getAppPath() & "\Redirect.txt"
-
     ' Runs the form part on an STA thread (the clipboard wants one) and hands back its failure.
     Private Shared Sub RunSTA(ByVal work As Action)
         Dim oError As Exception = Nothing
@@ -32,16 +30,11 @@ Public Class LocalSyncTests
         Return CType(GetType(dalteTia.frmLocalSyncAlpha).GetProperty("Timer1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(oForm), System.Windows.Forms.Timer).Enabled
     End Function
 
-    ' Puts the test bin's Redirect.txt back as it was (absent or naming <bin>\data).
-    Private Sub RestoreRedirect(ByVal sSaved As String)
-        If sSaved Is Nothing Then File.Delete(sRedirect) Else File.WriteAllText(sRedirect, sSaved)
-    End Sub
-
     <Fact>
     Public Sub MonitoringCommitsACopiedServerRecordToTheInboxOfAFreshDataFolder()
-        Dim sSaved As String = If(File.Exists(sRedirect), File.ReadAllText(sRedirect), Nothing)
+        Dim sSaved As String = SaveRedirect()
         Dim sData As String = NewFolder()
-        File.WriteAllText(sRedirect, sData)
+        File.WriteAllText(RedirectFile, sData)
         Dim sRecord As String = "[{""point"":[{""eastNorth"":{""x"":700100.5,""y"":730200.25}},{""eastNorth"":{""x"":700110.5,""y"":730210.25}}]," &
             """form"":""LsHydrant"",""data"":{""AssetName"":""H1"",""Test_Date"":""01/02/2020"",""OR_ref"":""X9"",""CP_DP_JP"":""CP"",""AssetType"":""Pillar"",""Core_Drill"":""No""}}]"
         Try
@@ -89,20 +82,20 @@ Public Class LocalSyncTests
 
     <Fact>
     Public Sub TheFirstStartWritesADefaultRedirectAndALaterOneKeepsIt()
-        Dim sSaved As String = If(File.Exists(sRedirect), File.ReadAllText(sRedirect), Nothing)
+        Dim sSaved As String = SaveRedirect()
         Dim sOther As String = NewFolder()
         Try
-            File.Delete(sRedirect)
+            File.Delete(RedirectFile)
             RunSTA(Sub()
                        Using oForm As New dalteTia.frmLocalSyncAlpha
                            oForm.Show()
                        End Using
-                       Assert.Equal(pelritoUtils.getAppPath() & "\data", File.ReadAllText(sRedirect))
-                       File.WriteAllText(sRedirect, sOther)
+                       Assert.Equal(pelritoUtils.getAppPath() & "\data", File.ReadAllText(RedirectFile))
+                       File.WriteAllText(RedirectFile, sOther)
                        Using oForm As New dalteTia.frmLocalSyncAlpha
                            oForm.Show()
                        End Using
-                       Assert.Equal(sOther, File.ReadAllText(sRedirect))
+                       Assert.Equal(sOther, File.ReadAllText(RedirectFile))
                    End Sub)
         Finally
             RestoreRedirect(sSaved)

@@ -183,6 +183,13 @@ Public Class ShapefileTests
             Assert.Contains("Condition:""Bad"",SurveyDate:""04/02/2021"",Height:""6""", poles(1))
             Assert.NotEqual(pelritoUtils.ExtractJSONfield("_FOID", poles(0)), pelritoUtils.ExtractJSONfield("_FOID", poles(1)))
             Assert.Equal({0, 50}, progress.ToArray)
+            ' The same files with lower-case extensions give the same records (the FOIDs aside).
+            Dim sLower As String = Directory.CreateDirectory(Path.Combine(sFolder, "lower")).FullName
+            For Each sExt In {"SHP", "SHX", "DBF"}
+                File.Copy(Path.Combine(sFolder, "KshpPole." & sExt), Path.Combine(sLower, "KshpPole." & sExt.ToLower))
+            Next
+            Assert.Equal(poles.Select(Function(s) s.Substring(s.IndexOf(",_GEOM"))),
+                         Import(oConverter, Path.Combine(sLower, "KshpPole.shp")).Select(Function(s) s.Substring(s.IndexOf(",_GEOM"))))
 
             Dim kerbs As String() = Import(oConverter, Path.Combine(sFolder, "KshpKerb.SHP"))
             Assert.Single(kerbs)

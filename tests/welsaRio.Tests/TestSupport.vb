@@ -18,4 +18,16 @@ Friend Module TestSupport
         Return sFile
     End Function
 
+    ' The test bin's Redirect.txt, which names the data folder.
+    Friend ReadOnly RedirectFile As String = pelritoUtils.getAppPath() & "\Redirect.txt"
+
+    ' What Redirect.txt holds, Nothing when it is absent, for RestoreRedirect to put back.
+    Friend Function SaveRedirect() As String
+        Return If(File.Exists(RedirectFile), File.ReadAllText(RedirectFile), Nothing)
+    End Function
+
+    Friend Sub RestoreRedirect(ByVal sSaved As String)
+        If sSaved Is Nothing Then File.Delete(RedirectFile) Else File.WriteAllText(RedirectFile, sSaved)
+    End Sub
+
 End Module
