@@ -540,8 +540,8 @@ Partial Public Class JFLtoASCII
         Dim sInfoFile As String = Path.ChangeExtension(sJFL, "info")
         If Not File.Exists(sInfoFile) Then Return ""
         Dim sReflectivitySurveyKMZ As String = pelritoUtils.GetSetting("REFLECTKML",
-                                                          sInfoFile, -1)
-        If sReflectivitySurveyKMZ = "" Or sReflectivitySurveyKMZ = "-1" Then Return ""
+                                                          sInfoFile, "")
+        If sReflectivitySurveyKMZ = "" Then Return ""
         'unpack the kmz file
         Dim sReflectivityKML As String = UnpackKMZ(sReflectivitySurveyKMZ)
         'load the kml file

@@ -255,8 +255,9 @@ Namespace Global.pelritoUtils
 
         ' Makes the folder: the form definition jobs write their .JSN files there without making it.
         Public Function GetMyDaldarixFormsFolder() As String
-            Directory.CreateDirectory(GetMyDaldarixFolder() & "\Forms")
-            Return GetMyDaldarixFolder() & "\Forms"
+            Dim sForms As String = GetMyDaldarixFolder() & "\Forms"
+            Directory.CreateDirectory(sForms)
+            Return sForms
         End Function
 
         Public Function GetFormFilePath(ByVal sClass As String) As String
@@ -265,8 +266,9 @@ Namespace Global.pelritoUtils
 
         ' Makes its inbox\ too: frmLocalSyncAlpha writes its commit JFLs there without making it.
         Public Function GetMyDaldarixDesktopDataFolder() As String
-            Directory.CreateDirectory(GetMyDaldarixFolder() & "\Desktop\inbox")
-            Return GetMyDaldarixFolder() & "\Desktop"
+            Dim sDesktop As String = GetMyDaldarixFolder() & "\Desktop"
+            Directory.CreateDirectory(sDesktop & "\inbox")
+            Return sDesktop
         End Function
 
         ' The value of a key=value line of sFile, sDefault when the file or the key is missing.
