@@ -605,6 +605,7 @@ namespace pelrito
             {
                 dE = dLng * 100000;
                 dN = dLat * 100000;
+                bSuccess = true;
 
             }
             else if (_iSystem == 5)
@@ -666,6 +667,7 @@ namespace pelrito
             {
                 dLng = dE / 100000;
                 dLat = dN / 100000;
+                bSuccess = true;
             }
             else if (_iSystem == 5)
             {

@@ -17,12 +17,13 @@ Public Class CoordSysTests
         Return dSum * dH / 3
     End Function
 
-    ' Converts the point (altitude 70) to grid, asserts that the grid point comes back to it within
-    ' 3 cm (3E-7 degrees) and 1 cm of altitude, and returns the grid E, N, Z.
+    ' Converts the point (altitude 70) to grid, asserts that both conversions report success and
+    ' that the grid point comes back to it within 3 cm (3E-7 degrees) and 1 cm of altitude, and
+    ' returns the grid E, N, Z.
     Private Shared Function ToGridAndBack(ByVal oConv As DesktopCoordSysConverter, ByVal dLat As Double, ByVal dLng As Double) As Double()
         Dim dE, dN, dZ, dLat2, dLng2, dAlt As Double
-        oConv.LatLngAlttoENZ(dLat, dLng, 70, dE, dN, dZ)
-        oConv.ENZtoLatLngAlt(dE, dN, dZ, dLat2, dLng2, dAlt)
+        Assert.True(oConv.LatLngAlttoENZ(dLat, dLng, 70, dE, dN, dZ))
+        Assert.True(oConv.ENZtoLatLngAlt(dE, dN, dZ, dLat2, dLng2, dAlt))
         Assert.Equal(dLat, dLat2, 0.0000003)
         Assert.Equal(dLng, dLng2, 0.0000003)
         Assert.Equal(70.0, dAlt, 0.01)
