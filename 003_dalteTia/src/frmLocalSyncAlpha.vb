@@ -84,8 +84,8 @@ Public Class frmLocalSyncAlpha
             Dim sVal As String = pelritoUtils.ExtractJSONfield(sName, sDataJSON)
             sSimpleJSON &= pelritoUtils.mkJSONpair(sName.Replace("""", ""), sVal) & ","
         Next
-        'remove last comma
-        sSimpleJSON = sSimpleJSON.Trim(","c, "}"c)
+        'remove last comma and close the record as a JFL line
+        sSimpleJSON = sSimpleJSON.Trim(","c, "}"c) & "},"
 
         Return sSimpleJSON
     End Function

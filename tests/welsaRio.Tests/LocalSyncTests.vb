@@ -69,7 +69,7 @@ Public Class LocalSyncTests
             Assert.Equal(2, lines.Length)
             Assert.Matches("^\{Name:""LsHydrant-\d\d\w{3}"",JobDesc:""FenmeNex Job"",User:""LocalSyncApp"",DateCreated:""\d\d/\d\d/\d{4}"",TimeCreated:""\d\d:\d\d:\d\d""\},$", lines(0))
             Assert.Matches("^\{_FOID:""LsHydrant-\d+"",_CLASS:""LsHydrant"",_GEOM:""LINESTRING\(700100\.5 730200\.25,700110\.5 730210\.25\)""," &
-                           Regex.Escape("Name:""H1"",Test Date:""01/02/2020"",OR ref:""X9"",CP/DP/JP:""CP"",Type:""Pillar"",Core Drill:""No""") & "$", lines(1))
+                           Regex.Escape("Name:""H1"",Test Date:""01/02/2020"",OR ref:""X9"",CP/DP/JP:""CP"",Type:""Pillar"",Core Drill:""No""") & "\},$", lines(1))
 
             ' The message for the desktop names the class's data source and the commit JFL.
             Dim sSentJFL As String = sData & "\Desktop\inbox\" & Path.GetFileName(sJFL)
