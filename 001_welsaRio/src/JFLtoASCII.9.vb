@@ -1008,7 +1008,8 @@ Partial Public Class JFLtoASCII
                             ' inside the object is trimmed.
                             JsonEnt = JsonEnt.Trim(",") & "},"
 
-                            sw.WriteLine(JsonEnt)
+                            ' Rows before any scheme row have no output open and are skipped.
+                            If sw IsNot Nothing Then sw.WriteLine(JsonEnt)
 
                         End If
 

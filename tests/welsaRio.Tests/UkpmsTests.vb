@@ -226,6 +226,23 @@ Public Class UkpmsTests
         Assert.Equal({50.0, 54.0, 54.0, 50.0}, pts.Take(4).Select(Function(p) Math.Round(p.Y, 6)))
     End Sub
 
+    ' Repair rows before the scheme row, or with no scheme row at all, have no output to go to.
+    <Fact>
+    Public Sub RepairRowsBeforeTheSchemeAreSkipped()
+        Dim sFolder As String = NewFolder()
+        Dim sNet As String = WriteInput(sFolder, "net.JFL", "{sect_label:""B/1"",_GEOM:""LINESTRING(0 0,0 100)""},")
+        Directory.CreateDirectory(Path.Combine(sFolder, "CSVs"))
+        Dim sRow As String = String.Join(vbTab, {"B/1", "50", "CL1", "", "Pothole", "1", "", "Patch", "4", "2"})
+        WriteInput(Path.Combine(sFolder, "CSVs"), "Rep.TXT", sRow, "Scheme:Test", sRow.Replace("50", "60"))
+        Dim sTarget As String = Path.Combine(sFolder, "out.JFL")
+        Assert.True(New welsaRio.JFLtoASCII().Convert1DRepairDesignToJFL("Co", Path.Combine(sFolder, "d.xlsx"), sTarget, sNet))
+        Dim sOut As String() = File.ReadAllLines(sTarget)
+        Assert.Equal(2, sOut.Length)
+        Assert.Equal("60", pelritoUtils.ExtractJSONfield("start_chain", sOut(1)))
+        File.WriteAllLines(Path.Combine(sFolder, "CSVs", "Rep.TXT"), {sRow})
+        Assert.True(New welsaRio.JFLtoASCII().Convert1DRepairDesignToJFL("Co", Path.Combine(sFolder, "d.xlsx"), sTarget, sNet))
+    End Sub
+
     <Fact>
     Public Sub JobsStopWithoutTheirInputs()
         Dim sFolder As String = NewFolder()
