@@ -278,7 +278,7 @@ Partial Public Class JFLtoASCII
         'SYDP,SY021A,QJAIMS0524#210,1569,S||
         Dim lineData As New List(Of String)
         For Each sLine As String In sLines
-            Dim sClass As String = mkJSONpair("_CLASS", sLine)
+            Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
             If sClass.Contains("DVIInventry") Then
                 Dim d1 As String = ""
                 d1 &= ExtractJSONfield("XSP", sLine) & "|"
@@ -383,7 +383,7 @@ Partial Public Class JFLtoASCII
         'SYDP,SY021A,QJAIMS0524#210,1569,S||
         Dim lineData As New List(Of String)
         For Each sLine As String In sLines
-            Dim sClass As String = mkJSONpair("_CLASS", sLine)
+            Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
             ' Inventory rows are relabelled Carriageway_Polygon so that ConvertJFLtoHMV's
             ' CARRIAGEWAY test accepts them.
             If sClass.Contains("DVIInventry") Then
@@ -505,8 +505,9 @@ Partial Public Class JFLtoASCII
     End Function
     Private Function CalcDOB(ByVal sAgeY As String, ByVal sAgeM As String) As String
         Dim dt As Date = Date.Now
-        ' The code steps back Day-1 days from today. For example, on the 15th an age of 2 years
-        ' and 3 months goes back 2 years, then 3 months, then 14 days.
+        ' The code steps back the years, then the months, then to the 1st of the month reached.
+        ' For example, on the 15th an age of 2 years and 3 months goes back 2 years, then 3
+        ' months, then 14 days; on 31 May an age of 1 month gives 1 April.
         Dim sDays As String = (dt.Day - 1).ToString
         If ToInt(sAgeY) > 0 Then
             dt = dt.AddYears(-ToInt(sAgeY))
@@ -515,7 +516,7 @@ Partial Public Class JFLtoASCII
             dt = dt.AddMonths(-ToInt(sAgeM))
         End If
         If ToInt(sDays) > 0 Then
-            dt = dt.AddDays(-ToInt(sDays))
+            dt = dt.AddDays(1 - dt.Day)
         End If
         Return StandardDate(dt, False)
 
