@@ -676,9 +676,11 @@ Partial Public Class JFLtoASCII
             _bUseSingleCADLayer = True
         End If
 
+        Dim srDXF As StreamReader = Nothing
+        Dim swPT As StreamWriter = Nothing
         Try
-            Dim srDXF As New StreamReader(sDXF)
-            Dim swPT As New StreamWriter(sJFL)
+            srDXF = New StreamReader(sDXF)
+            swPT = New StreamWriter(sJFL)
             swPT.WriteLine(mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), sUser, ""))
             Dim sLine = ""
             Dim sLastEntityInFileFound As String = ""
@@ -733,6 +735,8 @@ Partial Public Class JFLtoASCII
             RemovePaperSpace(sJFL)
             bReturn = True
         Catch
+            If Not srDXF Is Nothing Then srDXF.Close()
+            If Not swPT Is Nothing Then swPT.Close()
             ' Every exception is reported as a locked file.
             AddProgress(sDXF & " Is Locked, unable To convert at this time")
         End Try

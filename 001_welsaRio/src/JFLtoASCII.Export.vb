@@ -235,9 +235,9 @@ Partial Public Class JFLtoASCII
             ElseIf sFldNameUPPER = "NORTHING" Or sFldNameUPPER = "Y" Or sFldNameUPPER = "YPOS" Or sFldNameUPPER = "ITM N" Then
                 iNorthing = sFldValue
             ElseIf sFldNameUPPER = "LAT" Then
-                iEasting = sFldValue
+                iLatitude = sFldValue
             ElseIf sFldNameUPPER = "LONG" Then
-                iNorthing = sFldValue
+                iLongitude = sFldValue
             ElseIf sFldNameUPPER = "LATITUDE" Then
                 iLatitude = sFldValue
             ElseIf sFldNameUPPER = "LONGITUDE" Then
@@ -434,6 +434,8 @@ Partial Public Class JFLtoASCII
 
         _sConversionWarning = ""
         _iNullCoordPointsEncountered = 0
+        _bIsConnectPlus = False
+        _sCSVImportSectionName = ""
         _sDefaultClass = GetConfigSetting("IMPORTCSVFEATURE")
         _FoidField = GetConfigSetting("IMPORTCSVFOIDFIELD")
         Dim iNextFOID As Long = GenerateStartingFOID()
@@ -452,16 +454,18 @@ Partial Public Class JFLtoASCII
             _sDefaultClass = System.IO.Path.GetFileNameWithoutExtension(sCSV)
         End If
         Dim iStep As Integer = 0
+        Dim objReader As StreamReader = Nothing
+        Dim objWriter As StreamWriter = Nothing
         Try
             iStep = 1
 
 
             ' ASCII decoding turns any byte above 127 into '?'.
-            Dim objReader As New StreamReader(sCSV, System.Text.Encoding.ASCII)
+            objReader = New StreamReader(sCSV, System.Text.Encoding.ASCII)
 
 
             iStep = 2
-            Dim objWriter As New StreamWriter(sJFL)
+            objWriter = New StreamWriter(sJFL)
 
             objWriter.WriteLine(ExportHelper.mkJobHeader(System.IO.Path.GetFileNameWithoutExtension(sJFL), sUser, ""))
 
@@ -550,6 +554,8 @@ Partial Public Class JFLtoASCII
 
             Return True
         Catch
+            If Not objReader Is Nothing Then objReader.Close()
+            If Not objWriter Is Nothing Then objWriter.Close()
             ' Step 1 means the input could not be opened. Any other failure returns False with
             ' no message.
             If iStep = 1 Then

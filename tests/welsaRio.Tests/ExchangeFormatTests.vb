@@ -49,11 +49,25 @@ Public Class ExchangeFormatTests
         pelritoUtils.SetConfigSetting("GPSCOORDSYS", "Integrated ITM")
         Dim sFolder As String = NewFolder()
         Dim sCSV As String = WriteInput(sFolder, "trees.csv", "_CLASS,_FOID,Latitude,Longitude", "ExfTree,T1,53.35,-6.26",
-                                        "_CLASS,_FOID,Easting,Northing,Level", "ExfBush,B1,100,200,5")
+                                        "_CLASS,_FOID,Easting,Northing,Level", "ExfBush,B1,100,200,5", "_CLASS,_FOID,LAT,LONG", "ExfTree,T2,53.35,-6.26")
         Assert.True(New welsaRio.JFLtoASCII().ConvertCSVtoJFL(sCSV, sFolder & "/trees.JFL", "tester"))
         Dim lines As String() = File.ReadAllLines(sFolder & "/trees.JFL")
         Assert.Equal("{_CLASS:""ExfTree"",_FOID:""T1"",_GEOM:""POINT(715845.936 734720.331 50.000)"",_STYLE:""Blue,3"",},", lines(1))
         Assert.Equal("{_CLASS:""ExfBush"",_FOID:""B1"",_GEOM:""POINT(100 200 5)"",_STYLE:""Blue,3"",},", lines(2))
+        Assert.Equal("POINT(715845.936 734720.331 50.000)", Field("_GEOM", lines(3)))
+    End Sub
+
+    <Fact>
+    Public Sub CSVtoJFL_APlainFileAfterAConnectPlusFileKeepsItsRowsAndKeys()
+        Dim sFolder As String = NewFolder()
+        Dim oConverter As New welsaRio.JFLtoASCII
+        Assert.True(oConverter.ConvertCSVtoJFL(WriteInput(sFolder, "cp.csv", "MULTIPOINT EMPTY,ASSET_CONDITION_ID", "POINT(500000 300000),3 - Fair", "MULTIPOINT EMPTY,3"), sFolder & "/cp.JFL", "tester"))
+        Dim lines As String() = File.ReadAllLines(sFolder & "/cp.JFL")
+        Assert.Equal({"POINT(500000 300000)", "3"}, {Field("_GEOM", lines(1)), Field("CONDITION_SCORE", lines(1))})
+        Assert.Equal(2, lines.Length)
+        Assert.True(oConverter.ConvertCSVtoJFL(WriteInput(sFolder, "plain.csv", "_CLASS,_GEOM,ASSET_CONDITION_ID", "ExfTree,,12"), sFolder & "/plain.JFL", "tester"))
+        lines = File.ReadAllLines(sFolder & "/plain.JFL")
+        Assert.Equal("{_CLASS:""ExfTree"",_FOID:""" & Field("_FOID", lines(1)) & """,_GEOM:"""",_STYLE:""Blue,3"",ASSET_CONDITION_ID:""12""},", lines(1))
     End Sub
 
     <Fact>
