@@ -106,6 +106,8 @@ Partial Public Class JFLtoASCII
 
     Public Function ConvertJFLtoMIDMIF(sJFL As String, sFolder As String, ByRef sErrorMsg As String) As Boolean
         Dim srJFL As StreamReader = Nothing
+        Dim swMIF As StreamWriter = Nothing
+        Dim swMID As StreamWriter = Nothing
         Dim bIsBrilatec As Boolean = False
         If (GetConfigSetting("COMPANY").ToUpper.Contains("BRILATEC")) Then bIsBrilatec = True
 
@@ -125,8 +127,8 @@ Partial Public Class JFLtoASCII
                 Dim bFirstPass As Boolean = False
 
                 srJFL.BaseStream.Seek(0, SeekOrigin.Begin)
-                Dim swMIF As StreamWriter = New StreamWriter(sFolder & "\" & myCLS.sClass & ".MIF")
-                Dim swMID As StreamWriter = New StreamWriter(sFolder & "\" & myCLS.sClass & ".MID")
+                swMIF = New StreamWriter(sFolder & "\" & myCLS.sClass & ".MIF")
+                swMID = New StreamWriter(sFolder & "\" & myCLS.sClass & ".MID")
                 Do
                     sLine = srJFL.ReadLine
                     If sLine Is Nothing Then Exit Do
@@ -155,6 +157,9 @@ Partial Public Class JFLtoASCII
             srJFL.Close()
             Return True
         Catch ex As Exception
+            If Not srJFL Is Nothing Then srJFL.Close()
+            If Not swMIF Is Nothing Then swMIF.Close()
+            If Not swMID Is Nothing Then swMID.Close()
             Console.WriteLine(ex.Message)
             Return False
         End Try
@@ -209,7 +214,7 @@ Partial Public Class JFLtoASCII
 
         If sLine.StartsWith("region") Then
             Dim mypts As New List(Of dPT3d)
-            Dim iBnd As Integer = getCSVFieldI(1, sLine, " ")
+            Dim iBnd As Integer = ToInt(sLine.Substring(6))
             If iBnd < 1 Then iBnd = 1
             For i As Integer = 0 To iBnd - 1
                 sLine = srMIF.ReadLine
@@ -221,8 +226,10 @@ Partial Public Class JFLtoASCII
                                         getCSVFieldN(1, sLine, " "),
                                         0.0))
                 Next
+                sWKT &= PolyLinetoWKT(mypts, True) & "|"
+                mypts.Clear()
             Next
-            sWKT = PolyLinetoWKT(mypts, True)
+            sWKT = sWKT.Trim(CType("|", Char))
         ElseIf sLine.StartsWith("pline") Then
             Dim sLineSplit As Integer = 1
             If Not sLine.Contains("multiple") Then
@@ -289,7 +296,7 @@ Partial Public Class JFLtoASCII
         Do
             sLine &= srMID.ReadLine
             icount = getCharCount(sLine, Chr(34))
-        Loop While isOdd(icount)
+        Loop While isOdd(icount) And Not srMID.EndOfStream
         Return sLine
     End Function
 
@@ -307,12 +314,15 @@ Partial Public Class JFLtoASCII
         Dim sMIF As String = Path.ChangeExtension(sMID, ".MIF")
         If Not File.Exists(sMID) Or Not File.Exists(sMIF) Then Return False
 
+        Dim srMID As StreamReader = Nothing
+        Dim srMIF As StreamReader = Nothing
+        Dim swJFL As StreamWriter = Nothing
         Try
 
-            Dim srMID As StreamReader = New StreamReader(sMID)
-            Dim srMIF As StreamReader = New StreamReader(sMIF)
+            srMID = New StreamReader(sMID)
+            srMIF = New StreamReader(sMIF)
 
-            Dim swJFL As StreamWriter = New StreamWriter(sJFL)
+            swJFL = New StreamWriter(sJFL)
             Dim sClass As String = _sDefaultClass
             Dim sheader As String = ExportHelper.mkJobHeader(Path.GetFileNameWithoutExtension(sJFL), sUser, "")
             swJFL.WriteLine(sheader)
@@ -374,6 +384,9 @@ Partial Public Class JFLtoASCII
             swJFL.Close()
             Return True
         Catch ex As Exception
+            If Not srMIF Is Nothing Then srMIF.Close()
+            If Not srMID Is Nothing Then srMID.Close()
+            If Not swJFL Is Nothing Then swJFL.Close()
             AddProgress(sMID & " is Locked, unable to convert at this time")
             Return False
         End Try
@@ -505,13 +518,14 @@ Partial Public Class JFLtoASCII
         Dim sUnzipped As String = GetTempFolder() & "\" & "KMZ"
         Directory.CreateDirectory(sUnzipped)
         Try
-            Dim myFile As ZipFile = New ZipFile(sKMZ)
-            Dim sBase As String = Path.GetFullPath(sUnzipped).TrimEnd("\"c, Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-            For Each myEntry As ZipEntry In myFile
-                Dim sTarget As String = Path.GetFullPath(Path.Combine(sUnzipped, myEntry.FileName))
-                If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Continue For
-                myEntry.Extract(sUnzipped, ExtractExistingFileAction.OverwriteSilently)
-            Next
+            Using myFile As ZipFile = New ZipFile(sKMZ)
+                Dim sBase As String = Path.GetFullPath(sUnzipped).TrimEnd("\"c, Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+                For Each myEntry As ZipEntry In myFile
+                    Dim sTarget As String = Path.GetFullPath(Path.Combine(sUnzipped, myEntry.FileName))
+                    If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Continue For
+                    myEntry.Extract(sUnzipped, ExtractExistingFileAction.OverwriteSilently)
+                Next
+            End Using
         Catch
             Return ""
         End Try
@@ -554,7 +568,7 @@ Partial Public Class JFLtoASCII
     End Function
 
     Private Function LoadLOGasJSON(sLOG As String) As String
-        If Not File.Exists(sLOG) Then Return False
+        If Not File.Exists(sLOG) Then Return ""
 
         Dim srLOG As StreamReader = New StreamReader(sLOG)
         Dim sLine As String = ""
@@ -578,7 +592,7 @@ Partial Public Class JFLtoASCII
         Loop
         srLOG.Close()
         'bail out if there is no track data
-        If sWKT.Length < 20 Then Return False
+        If sWKT.Length < 20 Then Return ""
         sWKT = sWKT.Substring(0, sWKT.Length - 1) & ")"
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", "GPStrack") & "," &
                         ExportHelper.mkJSONpair("_FOID", sFOID) & "," &
@@ -597,6 +611,7 @@ Partial Public Class JFLtoASCII
 
         'parse trk file to extract geom
         Dim sJSON As String = LoadLOGasJSON(sLogFile)
+        If sJSON = "" Then Return ""
         Dim sKMLPlacemark As String = ConvertSingleLineJSONtoKMLplacemark(myCoordSys, sJSON)
         sGPSTrackSection &= sKMLPlacemark
 

@@ -71,6 +71,7 @@ Partial Public Class JFLtoASCII
             Next
             inOBJ.Close()
         Catch
+            If Not inOBJ Is Nothing Then inOBJ.Close()
             If iErrorLocation = 1 Then
                 sErrorMsg = "Input " & sJFL & " is Locked, unable to convert at this time"
             End If
@@ -200,21 +201,22 @@ Partial Public Class JFLtoASCII
     Private Function ExtractKMLFromKMZ(ByVal sKMZ As String) As String
         Dim sKML As String = System.IO.Path.ChangeExtension(sKMZ, ".KML")
         Try
-            Dim KMZ As ZipFile = New ZipFile(sKMZ)
-            For Each E As ZipEntry In KMZ.Entries
-                ' The first entry whose name contains ".KML" is used. It is copied to <kmz
-                ' name>.KML beside the archive. Any failure, or no such entry, returns "".
-                If E.FileName.ToUpper.Contains(".KML") Then
-                    Dim KMZbasePath As String = IO.Path.GetDirectoryName(sKML)
-                    ' Entries whose path would resolve outside the archive's folder, for example
-                    ' "..\x.kml", are skipped.
-                    If Not IsPathInsideFolder(KMZbasePath, E.FileName) Then Continue For
-                    E.Extract(KMZbasePath, ExtractExistingFileAction.OverwriteSilently)
-                    Dim sExtractedKml As String = KMZbasePath & "\" & E.FileName.Replace("/", "\")
-                    CopyFile(sExtractedKml, sKML)
-                    Return sKML
-                End If
-            Next
+            Using KMZ As ZipFile = New ZipFile(sKMZ)
+                For Each E As ZipEntry In KMZ.Entries
+                    ' The first entry whose name contains ".KML" is used. It is copied to <kmz
+                    ' name>.KML beside the archive. Any failure, or no such entry, returns "".
+                    If E.FileName.ToUpper.Contains(".KML") Then
+                        Dim KMZbasePath As String = IO.Path.GetDirectoryName(sKML)
+                        ' Entries whose path would resolve outside the archive's folder, for example
+                        ' "..\x.kml", are skipped.
+                        If Not IsPathInsideFolder(KMZbasePath, E.FileName) Then Continue For
+                        E.Extract(KMZbasePath, ExtractExistingFileAction.OverwriteSilently)
+                        Dim sExtractedKml As String = KMZbasePath & "\" & E.FileName.Replace("/", "\")
+                        CopyFile(sExtractedKml, sKML)
+                        Return sKML
+                    End If
+                Next
+            End Using
         Catch
             Return ""
         End Try
@@ -311,6 +313,8 @@ Partial Public Class JFLtoASCII
             sKML = ExtractKMLFromKMZ(sKML)
             If sKML = "" Then
                 sErrorMsg = "Unable to Unzip"
+                outOBJ.Close()
+                reportOBJ.Close()
                 Return False
             End If
             bFromKMZ = True
@@ -318,6 +322,8 @@ Partial Public Class JFLtoASCII
         Dim sCoordSysPath As String = pelritoUtils.GetConfigSetting("GPSCOORDSYS")
         If sCoordSysPath = "" Then
             sErrorMsg = "No CoordSys Defined"
+            outOBJ.Close()
+            reportOBJ.Close()
             Return False
         End If
         sCoordSysPath = pelritoUtils.GetMyDaldarixFolder & "\Resources\" & sCoordSysPath & ".DAT"
@@ -422,15 +428,14 @@ Partial Public Class JFLtoASCII
                 Case XmlNodeType.EndElement
                     reportOBJ.Write("END </" & reader.Name)
                     reportOBJ.WriteLine(">")
-                    ' The _CLASS written comes from this copy, or DriveLine in Prirotec mode.
-                    ' Changing sCLASS further down affects only the placemarks that follow, until
-                    ' the next Folder resets it.
+                    ' The _CLASS written comes from this copy, ReflectReading in reflectivity mode,
+                    ' or DriveLine in Prirotec mode.
                     Dim sOutputClass As String = sCLASS
                     If reader.Name = "Placemark" Then
                         bInPlacemark = False
                         If sFOID <> "" And sGEOM <> "" Then
                             If bReflectivity Then
-                                sCLASS = "ReflectReading"
+                                sOutputClass = "ReflectReading"
                                 If Not sDATA.Contains("Satellites") Then sGEOM = ""
                                 sDATA = sDATA & ",Project:""" & sProject & """"
                                 sDATA = sDATA & ",Road:""" & sRoad & """"
@@ -593,8 +598,11 @@ Partial Public Class JFLtoASCII
 
 
         Try
+            iErrorLocation = 1
             inOBJ = New StreamReader(sJFL)
+            iErrorLocation = 2
             outOBJ = New StreamWriter(sCSV)
+            iErrorLocation = 3
             outOBJ.WriteLine(sCSHeader)
             Do
                 Dim sLine As String = inOBJ.ReadLine
@@ -610,6 +618,8 @@ Partial Public Class JFLtoASCII
             inOBJ.Close()
             outOBJ.Close()
         Catch
+            If Not inOBJ Is Nothing Then inOBJ.Close()
+            If Not outOBJ Is Nothing Then outOBJ.Close()
             If iErrorLocation = 1 Then
                 sErrorMsg = "Input " & sJFL & " is Locked, unable to convert at this time"
             End If

@@ -85,14 +85,27 @@ Public Class ExchangeFormatTests
         Dim sFolder As String = NewFolder()
         WriteInput(sFolder, "ExfMap.MIF", "Version 300", "Delimiter "","" ", "Columns 2", "  Ref Char(10)", "  Note Char(20)", "Data", "",
                    "Region  1", "  4", "1 1", "2 1", "2 2", "1 1", "    Pen (1,2,0)", "Pline 2", "10 10", "20 20", "Line 5 6 7 8",
-                   "Point 3 4", "    Symbol (35,0,12)", "Pline Multiple 2", "  2", "0 0", "1 1", "  2", "5 5", "6 6")
+                   "Point 3 4", "    Symbol (35,0,12)", "Pline Multiple 2", "  2", "0 0", "1 1", "  2", "5 5", "6 6",
+                   "Region  2", "  4", "0 0", "4 0", "4 4", "0 0", "  4", "5 5", "6 5", "6 6", "5 5")
         ' A quoted value broken over two lines is one record.
-        Dim sMID As String = WriteInput(sFolder, "ExfMap.MID", "R1,""area, big""", "P1,pl", "L1,line", "T1,""two", "lines""", "M1,multi")
+        Dim sMID As String = WriteInput(sFolder, "ExfMap.MID", "R1,""area, big""", "P1,pl", "L1,line", "T1,""two", "lines""", "M1,multi", "R2,rings")
         Assert.True(New welsaRio.JFLtoASCII().ConvertMIDMIFtoJFL(sMID, sFolder & "/map.JFL", "tester"))
         Dim records = File.ReadAllLines(sFolder & "/map.JFL").Skip(1).Select(Function(l) Field("Ref", l) & "|" & Field("_GEOM", l) & "|" & Field("Note", l))
         Assert.Equal({"R1|POLYGON(1 1,2 1,2 2,1 1)|area, big", "P1|LINESTRING(10 10,20 20)|pl", "L1|LINESTRING(5 6,7 8)|line",
-                      "T1|POINT(3 4)|twolines", "M1|LINESTRING(0 0,1 1)|multi", "M1|LINESTRING(5 5,6 6)|multi"}, records)
+                      "T1|POINT(3 4)|twolines", "M1|LINESTRING(0 0,1 1)|multi", "M1|LINESTRING(5 5,6 6)|multi",
+                      "R2|POLYGON(0 0,4 0,4 4,0 0)|rings", "R2|POLYGON(5 5,6 5,6 6,5 5)|rings"}, records)
         Assert.Equal("ExfMap", Field("_CLASS", File.ReadAllLines(sFolder & "/map.JFL")(1)))
+    End Sub
+
+    <Fact>
+    Public Sub MIDMIFtoJFL_UnbalancedQuoteInTheLastRecordEndsTheFile()
+        Dim sFolder As String = NewFolder()
+        WriteInput(sFolder, "ExfOpen.MIF", "Columns 2", "  Ref Char(10)", "  Note Char(20)", "Data", "Point 1 2", "Point 3 4")
+        Dim sMID As String = WriteInput(sFolder, "ExfOpen.MID", "A1,shut", "A2,""open")
+        Dim oTask = Threading.Tasks.Task.Run(Function() New welsaRio.JFLtoASCII().ConvertMIDMIFtoJFL(sMID, sFolder & "/open.JFL", "tester"))
+        Assert.True(oTask.Wait(10000), "the conversion did not finish")
+        Assert.True(oTask.Result)
+        Assert.Equal({"A1|shut", "A2|open"}, File.ReadAllLines(sFolder & "/open.JFL").Skip(1).Select(Function(l) Field("Ref", l) & "|" & Field("Note", l)))
     End Sub
 
     <Fact>
@@ -166,6 +179,10 @@ Public Class ExchangeFormatTests
         WriteInput(sFolder, "job2.info", "OTHER=1")
         Assert.True(New welsaRio.JFLtoASCII().ConvertJFLtoKML(WriteInput(sFolder, "job2.JFL", "{Name:""job""},", Tree), sFolder & "/job2.KML", ""))
         Assert.DoesNotContain("<Folder><name>" & Path.GetFileName(sFolder) & "</name></Folder>", File.ReadAllText(sFolder & "/job2.KML"))
+        ' A log with no track sentences gives no track folder and no empty placemark.
+        WriteInput(sFolder, "job2.log", "no fix yet")
+        Assert.True(New welsaRio.JFLtoASCII().ConvertJFLtoKML(sFolder & "/job2.JFL", sFolder & "/job2.KML", ""))
+        Assert.DoesNotContain("GPSTracks", File.ReadAllText(sFolder & "/job2.KML"))
     End Sub
 
     Private Const DriveKML As String = "<?xml version=""1.0""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><name>doc</name>" &
@@ -196,6 +213,11 @@ Public Class ExchangeFormatTests
             Dim pt As New pelritoMaths.dPT3d(Field("_GEOM", lines(1)))
             Assert.Equal({715845.94, 734720.33, 100}, {Math.Round(pt.X, 2), Math.Round(pt.Y, 2), pt.Z})
         Next
+        ' In reflectivity mode every reading is a ReflectReading, the first in its folder too.
+        Dim sReading As String = "<Placemark><name>r</name><description><![CDATA[No. Satellites: <b>6</b><br/>]]></description><Point><coordinates>-6.26,53.35,0</coordinates></Point></Placemark>"
+        Dim sReflect As String = WriteInput(sFolder, "reflect.kml", "<kml><Document><Folder><name>Run1</name>" & sReading & sReading & "</Folder></Document></kml>")
+        Assert.True(New welsaRio.JFLtoASCII().ConvertKMLtoJFL(sReflect, sFolder & "/out/reflect.JFL", "{DEFAULTCLASS:""Reflectivity""}"))
+        Assert.Equal({"ReflectReading", "ReflectReading"}, File.ReadAllLines(sFolder & "/out/reflect.JFL").Select(Function(l) Field("_CLASS", l)))
     End Sub
 
     <Fact>
