@@ -29,10 +29,12 @@ Partial Public Class JFLtoASCII
         Dim dLat As Double, dLng As Double
         Dim dX As Double, dY As Double, dAlt As Double
         Dim sTimeStamp As String
+        Dim sr As StreamReader = Nothing
+        Dim sw As StreamWriter = Nothing
 
         Try
-            Dim sr As New StreamReader(sLOG)
-            Dim sw As New StreamWriter(sJFL)
+            sr = New StreamReader(sLOG)
+            sw = New StreamWriter(sJFL)
 
             sw.WriteLine(ExportHelper.mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), _sDefaultClass, ""))
 
@@ -76,8 +78,10 @@ Partial Public Class JFLtoASCII
 
             ' Any exception falls through to the end, and the function returns False.
             Return True
-        Catch
-
+        Catch ex As Exception
+            sErrorMsg = ex.Message
+            If Not sr Is Nothing Then sr.Close()
+            If Not sw Is Nothing Then sw.Close()
         End Try
     End Function
 
@@ -188,10 +192,12 @@ Partial Public Class JFLtoASCII
         Dim sGEOM As String
         Dim dX As Double, dY As Double, dAlt As Double
         Dim sTimeStamp As String
+        Dim sr As StreamReader = Nothing
+        Dim sw As StreamWriter = Nothing
 
         Try
-            Dim sr As New StreamReader(sXML)
-            Dim sw As New StreamWriter(sJFL)
+            sr = New StreamReader(sXML)
+            sw = New StreamWriter(sJFL)
 
             sw.WriteLine(ExportHelper.mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), "FastMap Office", ""))
 
@@ -262,8 +268,10 @@ Partial Public Class JFLtoASCII
             sw.Close()
 
             Return True
-        Catch
-
+        Catch ex As Exception
+            sErrorMsg = ex.Message
+            If Not sr Is Nothing Then sr.Close()
+            If Not sw Is Nothing Then sw.Close()
         End Try
     End Function
 
@@ -540,7 +548,7 @@ Partial Public Class JFLtoASCII
             ' Once a RouteID is seen, sHEADER, sClass and sAppendField stay set for the rest of
             ' the file. From then on, only lines whose Representa field is "CM" are written.
             If sField = "RouteID" And sValue <> "" Then
-                sValue = sValue.Substring(0, 3)
+                sValue = Left(sValue, 3)
                 sAppendField = "-" & ExtractJSONfield("OBJECTID", sLine)
                 sHEADER = "Representa"
                 sClass = "CM"
@@ -709,7 +717,8 @@ Partial Public Class JFLtoASCII
                     sThisPanoBatch = sPanoBatch & "/" & getCSVField(0, sPanoFileName, "_") & "_" & getCSVField(1, sPanoFileName, "_")
                     iPanoNum = getCSVFieldI(2, sPanoFileName, "_")
                     If sPanoFileName.Contains("_Lane") Then 'f1_y2015_Lane_m1_front_125210_081649_000087.mx7.zip
-                        iPanoNum = getCSVFieldI(3, sPanoFileName, "_")
+                        ' The number is the last part, before its extension: 87 here.
+                        iPanoNum = ToInt(getCSVField(0, getCSVField(7, sPanoFileName, "_"), "."))
                         ' With the name in the comment above, the batch becomes
                         ' "<sPanoBatch>/f1_y2015_Lane_XXXXXX_front".
                         sThisPanoBatch = sPanoBatch & "/" & getCSVField(0, sPanoFileName, "_") & "_" & getCSVField(1, sPanoFileName, "_") & "_" & getCSVField(2, sPanoFileName, "_") & "_XXXXXX_" & getCSVField(4, sPanoFileName, "_")

@@ -142,7 +142,7 @@ Partial Public Class JFLtoASCII
         ' adjustment below.
         Dim dtStart As Date = New Date(1980, 1, 6, 0, 0, 0)
         Dim sMX8Batch As String = "" 'only relevant for mx8 defects
-        Dim sPanoImage As String
+        Dim sPanoImage As String = ""
         Dim A() As String = sCSV.Split(sDelimiter)
         For i = 0 To sHeader.Count - 1
             Dim sHead As String = sHeader(i)
@@ -275,14 +275,16 @@ Partial Public Class JFLtoASCII
         Directory.CreateDirectory(Path.GetDirectoryName(sJFL))
         Dim result As Integer = 0
         Dim sProgress As String = ""
+        Dim rFSO As StreamReader = Nothing
+        Dim wFSO As StreamWriter = Nothing
         Try
             result = 1
 
             ' ASCII decoding turns bytes above 127 into "?".
-            Dim rFSO As StreamReader = New StreamReader(sCSV, System.Text.Encoding.ASCII)
+            rFSO = New StreamReader(sCSV, System.Text.Encoding.ASCII)
             result = 2
 
-            Dim wFSO As StreamWriter = New StreamWriter(sJFL)
+            wFSO = New StreamWriter(sJFL)
 
             ' sUser may carry "user,progress", and both parts go into the job header.
             If sUser.Contains(",") Then
@@ -345,6 +347,8 @@ Partial Public Class JFLtoASCII
             Return True
 
         Catch ex As Exception
+            If Not rFSO Is Nothing Then rFSO.Close()
+            If Not wFSO Is Nothing Then wFSO.Close()
             'An appropriate conversion message for the task manager
             If result = 1 Then
                 ' Only a failure to open the CSV gets a message. Any later failure, including one
@@ -377,13 +381,15 @@ Partial Public Class JFLtoASCII
         Directory.CreateDirectory(Path.GetDirectoryName(sJFL))
         Dim result As Integer = 0
         Dim sProgress As String = ""
+        Dim rFSO As StreamReader = Nothing
+        Dim wFSO As StreamWriter = Nothing
         Try
             result = 1
 
-            Dim rFSO As StreamReader = New StreamReader(sCSV, System.Text.Encoding.ASCII)
+            rFSO = New StreamReader(sCSV, System.Text.Encoding.ASCII)
             result = 2
 
-            Dim wFSO As StreamWriter = New StreamWriter(sJFL)
+            wFSO = New StreamWriter(sJFL)
 
             If sUser.Contains(",") Then
                 sProgress = pelritoUtils.getCSVField(1, sUser, ",")
@@ -431,6 +437,8 @@ Partial Public Class JFLtoASCII
             Return True
 
         Catch ex As Exception
+            If Not rFSO Is Nothing Then rFSO.Close()
+            If Not wFSO Is Nothing Then wFSO.Close()
             'An appropriate conversion message for the task manager
             If result = 1 Then
                 AddProgress(sCSV & " is Locked, unable to convert at this time")
@@ -441,8 +449,8 @@ Partial Public Class JFLtoASCII
     End Function
 
     Private Function ConvertLLGeomToGeom(ByVal sLLGeom As String) As String
-        ' Only POLYGON text is converted, vertex by vertex.
-        If sLLGeom.StartsWith("POLYGON") Then
+        ' POLYGON and LINESTRING text is converted vertex by vertex, and a POINT as its one vertex.
+        If sLLGeom.StartsWith("POLYGON") Or sLLGeom.StartsWith("LINESTRING") Then
             Dim ptLLPolyon As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
             Dim ptENPolyon As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
             pelritoMaths.WKTtoPTS(sLLGeom, ptLLPolyon)
@@ -451,9 +459,10 @@ Partial Public Class JFLtoASCII
                 ptEN = quickLatLngtoEN(pt)
                 ptENPolyon.Add(ptEN)
             Next
-            Dim sEPSG29902Polygon As String = pelritoMaths.PolyLinetoWKT(ptENPolyon, True)
+            Dim sEPSG29902Polygon As String = pelritoMaths.PolyLinetoWKT(ptENPolyon, sLLGeom.StartsWith("POLYGON"))
             Return sEPSG29902Polygon
         End If
+        If sLLGeom.StartsWith("POINT") Then Return pelritoMaths.PTtoWKT(quickLatLngtoEN(New pelritoMaths.dPT3d(sLLGeom)))
 
     End Function
 
@@ -547,7 +556,7 @@ Partial Public Class JFLtoASCII
 
             If sCode <> "" And sGeom <> "" Then
                 Dim ptPoints As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
-                If sGeom.StartsWith("P") Then
+                If sGeom.StartsWith("POINT") Then
                     ptPoints.Add(New pelritoMaths.dPT3d(sGeom))
                 Else
                     pelritoMaths.WKTtoPTS(sGeom, ptPoints)

@@ -252,6 +252,15 @@ Public Class CadGpsCameraTests
         Assert.Equal("{_CLASS:""KxCam"",_FOID:""1117000000"",_GEOM:""POINT(500000.5 700000.5)"",_STYLE:""Blue,3"",T3DFrameNo:""1"",DateStamp:""30/05/2015 05:46:23"",GpsSeconds:""1117000000"",X-Sensor:""500000.5"",Y-Sensor:""700000.5"",Z-Sensor:""55.5"",ImageName:""A_B_C_12_panorama.jpg"",heading:""270.000"",pitch:""1.5"",roll:""2.5"",Z:""55.500"",VehConf:""VC-8"",PanoNum:""12"",PanoBatch:""Run6/A_B_C"",pointcloud:""MX8"",BD:""BD_Run6\BD_A_B_C_12.JPG""},", lines(1))
         Assert.Matches("_GEOM:""POINT\(0 0\)"",.*,heading:""20.000"",.*,PanoNum:""7"",PanoBatch:""Run6/A_B"",pointcloud:""MX8""}", lines(2))
         Assert.Equal("1 null coorindate records imported", oConv.GetAnyConversionWarning())
+        ' A Lane name takes its number from the last part; an MX8 file without ImageName (the old
+        ' "ImageNmae") converts beside a BD_ folder.
+        Dim sLane As String = WriteInput(sDir, "Run5~c.csv", "panorama_file_name", "f1_y2015_Lane_m1_front_125210_081649_000087.mx7.zip")
+        Assert.True(oConv.ConvertMX7toJFL(sLane, Path.Combine(sDir, "lane.jfl"), "bob", False))
+        Assert.Contains("RawImage:""f1_y2015_Lane_m1_front_125210_081649_000087.mx7.zip"",Alt:""0.000"",VehConf:""VC-Blue"",PanoNum:""87"",PanoBatch:""Run5/f1_y2015_Lane_XXXXXX_front""", File.ReadAllLines(Path.Combine(sDir, "lane.jfl"))(1))
+        Directory.CreateDirectory(Path.Combine(sDir, "BD_Run7"))
+        Dim sOld8 As String = WriteInput(sDir, "Run7.csv", "T3DFrameNo,GpsSeconds,X-Sensor,Y-Sensor,Z-Sensor,ImageNmae", "1,1117000000,500000.5,700000.5,55.5,A_B_C_12_panorama.jpg")
+        Assert.True(oConv.ConvertMX7toJFL(sOld8, Path.Combine(sDir, "old8.jfl"), "bob", False))
+        Assert.Contains("_GEOM:""POINT(500000.5 700000.5)"",", File.ReadAllLines(Path.Combine(sDir, "old8.jfl"))(1))
     End Sub
 
     <Fact>
@@ -270,12 +279,14 @@ Public Class CadGpsCameraTests
     Public Sub LatLongPolygonsGoToGrid()
         pelritoUtils.SetConfigSetting("GPSCOORDSYS", "Integrated ITM")
         Dim sDir As String = NewFolder()
-        Dim sJfl As String = WriteInput(sDir, "ll.jfl", "{Name:""ll""},", "{_CLASS:""Field"",_FOID:""1"",_GEOM:""POLYGON(-6.26 53.35,-6.25 53.35,-6.25 53.36)"",A:""1""},")
+        Dim sJfl As String = WriteInput(sDir, "ll.jfl", "{Name:""ll""},", "{_CLASS:""Field"",_FOID:""1"",_GEOM:""POLYGON(-6.26 53.35,-6.25 53.35,-6.25 53.36)"",A:""1""},",
+            "{_CLASS:""Tree"",_FOID:""2"",_GEOM:""POINT(-6.26 53.35)""},", "{_CLASS:""Hedge"",_FOID:""3"",_GEOM:""LINESTRING(-6.26 53.35,-6.25 53.35)""},")
         Dim sOut As String = Path.Combine(sDir, "ll2.jfl")
         Assert.True(New JFLtoASCII().ConvertLLJFLtoJFL(sJfl, sOut, "u"))
         Dim p1 As dPT3d = Itm(53.35, -6.26, 0), p2 As dPT3d = Itm(53.35, -6.25, 0), p3 As dPT3d = Itm(53.36, -6.25, 0)
         Dim sRing As String = String.Join(",", {p1, p2, p3, p1}.Select(Function(p) p.asWKT.Substring(6).TrimEnd(")"c)))
-        Assert.Equal({"{Name:""ll""},", "{_CLASS:""Field"",_FOID:""1"",_GEOM:""POLYGON(" & sRing & ")"",A:""1""},"}, File.ReadAllLines(sOut))
+        Assert.Equal({"{Name:""ll""},", "{_CLASS:""Field"",_FOID:""1"",_GEOM:""POLYGON(" & sRing & ")"",A:""1""},", "{_CLASS:""Tree"",_FOID:""2"",_GEOM:""" & p1.asWKT & """},",
+                      "{_CLASS:""Hedge"",_FOID:""3"",_GEOM:""LINESTRING(" & String.Join(",", sRing.Split(","c).Take(2)) & ")""},"}, File.ReadAllLines(sOut))
     End Sub
 
     ' "P..." codes take number 0, other short codes a string number per record; Z 0 takes Z.
@@ -284,11 +295,12 @@ Public Class CadGpsCameraTests
         Dim sDir As String = NewFolder()
         Dim sJfl As String = WriteInput(sDir, "i.jfl", "{Name:""i""},", "{_CLASS:""KB"",_FOID:""1"",_GEOM:""LINESTRING(1 2,3 4 5)"",Z:""9""},",
             "{_CLASS:""X"",_FOID:""2"",_GEOM:""POINT(10 20)"",Code:""P*T"",Z:""4""},", "{_CLASS:""KB"",_FOID:""3"",_GEOM:""LINESTRING(5 6,7 8)""},",
-            "{_CLASS:""Kerb"",_FOID:""4"",_GEOM:""POINT(11 21)""},", "{_CLASS:""X"",_FOID:""5"",_GEOM:""POINT(12 22)"",Code:""A""},")
+            "{_CLASS:""Kerb"",_FOID:""4"",_GEOM:""POINT(11 21)""},", "{_CLASS:""X"",_FOID:""5"",_GEOM:""POINT(12 22)"",Code:""A""},", "{_CLASS:""KB"",_FOID:""6"",_GEOM:""POLYGON(1 1,2 1,1 1)""},")
         Dim sInp As String = Path.Combine(sDir, "SURV1.INP")
         Assert.True(New JFLtoASCII().ConvertJFLtoMXINP(sJfl, sInp, ""))
         Assert.Equal({"delete,SURV1", "create,SURV1", "survey,SURV1", "200,3=REAL", "201,3=KB01,,1,2,9", "201,3=KB01,,3,4,5", "201,3=PT00,,10,20,4",
-                      "201,3=KB02,,5,6,0", "201,3=KB02,,7,8,0", "201,3=Kerb,,11,21,0", "201,3=A001,,12,22,0", "999"}, File.ReadAllLines(sInp))
+                      "201,3=KB02,,5,6,0", "201,3=KB02,,7,8,0", "201,3=Kerb,,11,21,0", "201,3=A001,,12,22,0",
+                      "201,3=KB03,,1,1,0", "201,3=KB03,,2,1,0", "201,3=KB03,,1,1,0", "999"}, File.ReadAllLines(sInp))
     End Sub
 
     ' The 12th "ABC" string is "ABCC" (10 is A); the 100th "AB" wraps to "AB01".
