@@ -17,7 +17,7 @@ Partial Public Class JFLtoASCII
         Dim bHeaderProcessed As Boolean
 
         Do
-            Dim rdLine As String = TXTLines(0)
+            Dim rdLine As String = TXTLines.FirstOrDefault
             If rdLine Is Nothing Then Exit Do
             rdLine = rdLine.TrimEnd
 
@@ -85,7 +85,10 @@ Partial Public Class JFLtoASCII
             TXTLines.RemoveAt(0)
         Loop While TXTLines.Count > 0
 
-        If Not swForm Is Nothing Then swForm.Close()
+        If Not swForm Is Nothing Then
+            swForm.WriteLine("]")
+            swForm.Close()
+        End If
 
         ' Always True; failures surface as exceptions.
         Return True
@@ -97,7 +100,7 @@ Partial Public Class JFLtoASCII
         Dim sClass As String = ""
         Dim iFieldCount As Integer = 0
 
-        Do
+        Do While TXTLines.Count > 0
             Dim rdLine As String = TXTLines(0).TrimEnd
             TXTLines.RemoveAt(0)
             ' The header row is skipped.
@@ -227,9 +230,13 @@ Partial Public Class JFLtoASCII
                     End If
                 End If
             End If
-        Loop While TXTLines.Count > 0
+        Loop
         If Not swForm Is Nothing Then
+            swForm.WriteLine("]")
             swForm.Close()
+            If iFieldCount = 0 Then
+                pelritoUtils.DeleteFile(pelritoUtils.GetFormFilePath(sClass))
+            End If
         End If
 
         Return True
@@ -586,7 +593,7 @@ Partial Public Class JFLtoASCII
             sr.Close()
             ' Blanks the numbered placeholders for slots after the last Pole, up to 9, using the
             ' field names of the last record read.
-            If iPoleNo > 1 And Not AllFields Is Nothing Then
+            If iPoleNo > 0 And Not AllFields Is Nothing Then
                 While iPoleNo < 9
                     iPoleNo += 1
                     For Each stdField As String In AllFields
@@ -692,7 +699,7 @@ Partial Public Class JFLtoASCII
     Public Function ConvertJFLtoHTMLTable(ByVal sJFL As String,
                                           ByRef sHTML As String) As Boolean
         Dim JfLines As String()
-        Dim sw As StreamWriter
+        Dim sw As StreamWriter = Nothing
         Try
             sw = New StreamWriter(sHTML)
 
@@ -725,6 +732,7 @@ Partial Public Class JFLtoASCII
             sw.Close()
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            If Not sw Is Nothing Then sw.Close()
             Return False
         End Try
         Return True

@@ -227,6 +227,10 @@ Public Class ExchangeFormatTests
         Assert.Contains("<tr><td>Location</td><td>POINT(1 2)</td></tr>", sHTML)
         Assert.Contains("<tr><td>P1</td><td>7</td></tr>" & vbLf & "<tr><td>P2</td><td>8</td></tr>" & vbLf & "<tr><td></td><td></td></tr>", sHTML.Replace(vbCr, ""))
         Assert.DoesNotContain("{", sHTML)
+        ' With a single Pole, the slots from the second on are blanked too.
+        sJFL = WriteInput(sFolder, "one.JFL", "{_CLASS:""Station"",_FOID:""S1"",_GEOM:""POINT(1 2)"",Name:""N""},", "{_CLASS:""Pole"",_FOID:""P1"",Height:""7""},")
+        Assert.True(New welsaRio.JFLtoASCII().ConvertJFLtoHTML(sJFL, ""))
+        Assert.DoesNotContain("{", File.ReadAllText(sFolder & "/one.HTML"))
     End Sub
 
     <Fact>

@@ -83,13 +83,15 @@ Public Class FormDefinitionTests
             "",
             """FdPipe"",line",
             "    ""Size"",numeric,0",
-            "")
+            "",
+            """FdValve"",area",
+            "    ""Turns"",numeric,0") ' the file ends with a field line
         Dim sSaved As String = SaveRedirect()
         File.WriteAllText(RedirectFile, NewFolder()) ' a fresh data folder, with no Forms folder yet
         Try
-            Dim prompts As List(Of String) = AnswerPrompts(Sub() Assert.True(New JFLtoASCII().ConvertTXTtoFormDefinition(sTXT, "")), "FdManhole_Sewer")
+            Dim prompts As List(Of String) = AnswerPrompts(Sub() Assert.True(New JFLtoASCII().ConvertTXTtoFormDefinition(sTXT, "")), "FdManhole_Sewer", "FdValve")
 
-            Assert.Equal({"Create 'FdManhole_Sewer' Form", "Create 'FdPipe' Form"}, prompts)
+            Assert.Equal({"Create 'FdManhole_Sewer' Form", "Create 'FdPipe' Form", "Create 'FdValve' Form"}, prompts)
             Assert.Equal({"{FeatureType:""Point"",FeatureStyling:""Blue,4"",Preview:""_FOID"",FeatureShortName:""F""},",
                           "[",
                           "{FieldName:""Depth"",FieldType:""Numeric"",FieldLength:""10"",FieldDecimals:""2""},",
@@ -101,6 +103,10 @@ Public Class FormDefinitionTests
                           "{FieldName:""Grade"",FieldType:""List"",ListEntries:""A,B""},",
                           "]"}, File.ReadAllLines(pelritoUtils.GetFormFilePath("FdManhole_Sewer")))
             Assert.False(File.Exists(pelritoUtils.GetFormFilePath("FdPipe")))
+            Assert.Equal({"{FeatureType:""Area"",FeatureStyling:""Purple,1"",Preview:""_FOID"",FeatureShortName:""F""},",
+                          "[",
+                          "{FieldName:""Turns"",FieldType:""Numeric"",FieldLength:""10"",FieldDecimals:""0""},",
+                          "]"}, File.ReadAllLines(pelritoUtils.GetFormFilePath("FdValve")))
             Assert.Equal({"Depth N 10 2", "Material C 20 0", "Cover C 254 0", "Inspected D 10 0", "Photo C 254 0", "Grade C 254 0", "Point", "Blue,4"},
                          ReadBack("FdManhole_Sewer"))
         Finally
@@ -121,8 +127,7 @@ Public Class FormDefinitionTests
             "FdTree" & vbTab & "Size" & vbTab & "ds_string" & vbTab & "10" & vbTab & "Y" & vbTab & vbTab & vbTab & vbTab & """Small,Large""",
             "FdTree" & vbTab & "Skip" & vbTab & "ds_string" & vbTab & "10" & vbTab & "N",
             "FdHedge" & vbTab & "Length" & vbTab & "ds_int" & vbTab & "6" & vbTab & "Y" & vbTab & vbTab & vbTab & "line",
-            "FdEmpty" & vbTab & "X" & vbTab & "ds_int" & vbTab & "6" & vbTab & "N" & vbTab & vbTab & vbTab & "area",
-            "")
+            "FdEmpty" & vbTab & "X" & vbTab & "ds_int" & vbTab & "6" & vbTab & "N" & vbTab & vbTab & vbTab & "area") ' the sheet ends with its rows
         Dim sSaved As String = SaveRedirect()
         File.WriteAllText(RedirectFile, NewFolder()) ' a fresh data folder, with no Forms folder yet
         Try
@@ -142,6 +147,11 @@ Public Class FormDefinitionTests
             Assert.False(File.Exists(pelritoUtils.GetFormFilePath("FdEmpty")))
             Assert.Equal({"Height N 8 3", "Count N 5 0", "Species C 30 0", "Planted D 10 0", "Healthy C 254 0", "Size C 254 0", "Linear", "Green,1"},
                          ReadBack("FdTree"))
+            ' A form whose rows end the sheet is closed too.
+            sTXT = WriteInput(sFolder, "hedge.txt", "FdHedge" & vbTab & "Length" & vbTab & "ds_int" & vbTab & "6" & vbTab & "Y")
+            AnswerPrompts(Sub() Assert.True(New JFLtoASCII().ConvertSPREADSHEETtoFormDefinition(sTXT, "")), "FdHedge")
+            Assert.Equal("]", File.ReadAllLines(pelritoUtils.GetFormFilePath("FdHedge")).Last)
+            Assert.Equal({"Length N 6 0", "Point", "Blue,4"}, ReadBack("FdHedge"))
         Finally
             RestoreRedirect(sSaved)
         End Try
