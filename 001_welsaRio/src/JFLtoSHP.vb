@@ -1579,6 +1579,10 @@ Public Class JFLtoSHP
             Return True
         Catch ex As Exception
             pelritoUtils.ShowError(ex.Message + " at line " & iLineNo)
+            If iDBFhandle <> -1 Then FileClose(iDBFhandle)
+            If iSHPhandle <> -1 Then FileClose(iSHPhandle)
+            If iSHXhandle <> -1 Then FileClose(iSHXhandle)
+            myWriter.Close()
             Return False
         End Try
     End Function

@@ -207,6 +207,31 @@ Public Class ShapefileTests
         End Try
     End Sub
 
+    ' An import that fails (a DBF whose records are shorter than its fields) closes its files and
+    ' its JFL, so the next import opens them again.
+    <Fact>
+    Public Sub ConvertSHPtoJFL_ReleasesItsFilesWhenAnImportFails()
+        Try
+            UseSetting("EXPORT3DSHP", "")
+            WriteForm("KshpPole", "Yellow,1", PoleForm)
+            Dim sFolder As String = NewFolder()
+            Export(sFolder, False, Pole1, Pole2)
+            Dim sBad As String = Directory.CreateDirectory(Path.Combine(sFolder, "bad")).FullName
+            For Each sExt In {"SHP", "SHX", "DBF"}
+                File.Copy(Path.Combine(sFolder, "KshpPole." & sExt), Path.Combine(sBad, "KshpPole." & sExt))
+            Next
+            Dim dbf As Byte() = File.ReadAllBytes(Path.Combine(sBad, "KshpPole.DBF"))
+            dbf(10) = 10    ' the record length
+            File.WriteAllBytes(Path.Combine(sBad, "KshpPole.DBF"), dbf)
+            Dim oConverter As New welsaRio.JFLtoSHP
+            Assert.False(oConverter.ConvertSHPtoJFL(Path.Combine(sBad, "KshpPole.SHP"), Path.Combine(sBad, "bad.JFL"), "tester"))
+            Assert.Single(File.ReadAllLines(Path.Combine(sBad, "bad.JFL")))     ' the job header
+            Assert.Equal(2, Import(oConverter, Path.Combine(sFolder, "KshpPole.SHP")).Length)
+        Finally
+            RestoreSettings()
+        End Try
+    End Sub
+
     ' Lat/long shapes go to grid through GPSCOORDSYS unless MAINTAINSHPLATLNG is 1.
     <Theory>
     <InlineData("", 715825.83, 734698.02, 0.05)>
