@@ -728,8 +728,8 @@ Public Class JFLtoSHP
 
 
     Private Function ConvertFromDBFDate(ByVal sFieldValue As String)
-        If pelritoUtils.ToLong(sFieldValue).ToString <> sFieldValue Then
-            ' text stored in date field?
+        If pelritoUtils.ToLong(sFieldValue).ToString <> sFieldValue Or sFieldValue.Length <> 8 Then
+            ' text or a short number stored in date field?
             Return sFieldValue
         End If
         sFieldValue = sFieldValue.Substring(6, 2) + "/" + sFieldValue.Substring(4, 2) + "/" + sFieldValue.Substring(0, 4)

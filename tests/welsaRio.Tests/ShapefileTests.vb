@@ -332,10 +332,11 @@ Public Class ShapefileTests
         End Try
     End Sub
 
-    ' Dates go to the DBF as YYYYMMDD (a time dropped) and come back as dd/MM/yyyy; text is kept.
+    ' Dates go to the DBF as YYYYMMDD (a time dropped) and come back as dd/MM/yyyy; text and short numbers are kept.
     <Theory>
     <InlineData("4/2/2021 10:00:00", "20210204", "04/02/2021")>
     <InlineData("n/a", "n/a     ", "n/a")>
+    <InlineData("0", "0       ", "0")>
     Public Sub DatesGoToYYYYMMDDAndBack(ByVal sDate As String, ByVal sInDBF As String, ByVal sBack As String)
         Try
             UseSetting("EXPORT3DSHP", "")
