@@ -1491,6 +1491,8 @@ Public Class JFLtoSHP
 
         ' Get the style set up to load up the JSON
         sStyle = ExportHelper.FindAppropiateStyle(sFeature, sRestyleAttributeField)
+        Dim sFileFeature As String = sFeature
+        Dim sFileStyle As String = sStyle
 
         Try
             iDBFhandle = OpenDBF(CompanionFile(sSHPfile, "DBF"), myDBFATP, iRecCnt, iReclen)
@@ -1517,7 +1519,9 @@ Public Class JFLtoSHP
 
                 slSameFoids = ReadSHPGeom(iSHPhandle, iSHXhandle)
 
-                ' find the feature type
+                ' find the feature type, the file's own unless this record names one
+                sFeature = sFileFeature
+                sStyle = sFileStyle
                 If sFeatureTypeAsAttributeField <> "NA" Then
                     UpdateFeatureType(t, sFeatureTypeAsAttributeField, sFeature, sStyle)
                 End If

@@ -261,7 +261,8 @@ Public Class ShapefileTests
         WriteForm("KshpSignPost", "Yellow,1", SignPostForm)
         Dim sFolder As String = NewFolder()
         Export(sFolder, False, "{_CLASS:""KshpSignPost"",_FOID:""S1"",_GEOM:""POINT(500000 600000)"",Condition:""Good"",Ref:""R7""},",
-               "{_CLASS:""KshpSignPost"",_FOID:""S2"",_GEOM:""POINT(500001 600001)"",Condition:""Bad"",Ref:""R8"",ITEM_TY_CO:""" & sSecondType & """},")
+               "{_CLASS:""KshpSignPost"",_FOID:""S2"",_GEOM:""POINT(500001 600001)"",Condition:""Bad"",Ref:""R8"",ITEM_TY_CO:""" & sSecondType & """},",
+               "{_CLASS:""KshpSignPost"",_FOID:""S3"",_GEOM:""POINT(500002 600002)"",Condition:""Fair"",Ref:""R9""},")
         Return Path.Combine(sFolder, "KshpSignPost.SHP")
     End Function
 
@@ -291,7 +292,7 @@ Public Class ShapefileTests
     End Sub
 
     ' K-AttributeMapping.TXT: "Class>NewClass" then "field:newfield" lines; a short ITEM_TY_CO
-    ' value is looked up there too.
+    ' value is looked up there too; a record without one keeps the file's class.
     <Fact>
     Public Sub ConvertSHPtoJFL_MapsClassesAndFieldsThroughTheAttributeMapping()
         Dim sMapping As String = pelritoUtils.GetMyDaldarixDesktopDataFolder() & "\K-AttributeMapping.TXT"
@@ -305,6 +306,8 @@ Public Class ShapefileTests
             Assert.Contains("_STYLE:""Red,2"",State:""Good"",Ref:""R7""", lines(0))
             Assert.StartsWith("{_CLASS:""KshpLamp"",", lines(1))
             Assert.Contains("State:""Bad""", lines(1))
+            Assert.StartsWith("{_CLASS:""KshpPost"",", lines(2))
+            Assert.Contains("_STYLE:""Red,2"",State:""Fair""", lines(2))
         Finally
             File.Delete(sMapping)
             RestoreSettings()
