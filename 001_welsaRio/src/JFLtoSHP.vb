@@ -491,7 +491,8 @@ Public Class JFLtoSHP
             End If
 
             If sGPSPROJ = "" Then
-                Return dReturn
+                'no coord sys to change lat/lng to
+                Return dLL
             End If
             sGPSPROJ = pelritoUtils.GetMyDaldarixFolder() + "\Resources\" + sGPSPROJ + ".DAT"
             myENLLCoordSysConverter = New DesktopCoordSysConverter(sGPSPROJ)
@@ -1050,7 +1051,10 @@ Public Class JFLtoSHP
 
                         For j = iStart To iEnd
                             FileGet(hSHP, pts(j))
-                            sOutput += pts(j).x.ToString("0.000") + " " + pts(j).y.ToString("0.000") + ","
+                            If isLatLngPt(pts(j)) = True Then
+                                pts(j) = quickLatLngtoENESRI(pts(j))
+                            End If
+                            sOutput += pts(j).x.ToString("0.0000000") + " " + pts(j).y.ToString("0.0000000") + ","
                         Next
 
                         sOutput = sOutput.TrimEnd(",")

@@ -232,21 +232,34 @@ Public Class ShapefileTests
         End Try
     End Sub
 
-    ' Lat/long shapes go to grid through GPSCOORDSYS unless MAINTAINSHPLATLNG is 1.
+    ' Lat/long shapes, single or in parts, go to grid through GPSCOORDSYS unless MAINTAINSHPLATLNG
+    ' is 1 or GPSCOORDSYS is empty.
     <Theory>
-    <InlineData("", 715825.83, 734698.02, 0.05)>
-    <InlineData("1", -6.26031, 53.349804, 0.0000001)>
-    Public Sub ConvertSHPtoJFL_ConvertsLatLngToGridUnlessMaintained(ByVal sMaintain As String, ByVal dX As Double, ByVal dY As Double, ByVal dTolerance As Double)
+    <InlineData("Integrated ITM", "", 715825.83, 734698.02, 0.05)>
+    <InlineData("Integrated ITM", "1", -6.26031, 53.349804, 0.0000001)>
+    <InlineData("", "", -6.26031, 53.349804, 0.0000001)>
+    Public Sub ConvertSHPtoJFL_ConvertsLatLngToGridUnlessMaintained(ByVal sCoordSys As String, ByVal sMaintain As String, ByVal dX As Double, ByVal dY As Double, ByVal dTolerance As Double)
         Try
-            UseSetting("GPSCOORDSYS", "Integrated ITM")
+            UseSetting("GPSCOORDSYS", sCoordSys)
             UseSetting("EXPORT3DSHP", "")
             UseSetting("MAINTAINSHPLATLNG", sMaintain)
             Dim sFolder As String = NewFolder()
-            Export(sFolder, False, "{_CLASS:""KshpLL"",_FOID:""x"",_GEOM:""POINT(-6.260310 53.349804)""},")
-            Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", Import(New welsaRio.JFLtoSHP, Path.Combine(sFolder, "KshpLL.SHP"))(0))
-            Dim parts As String() = sGeom.Replace("POINT(", "").Replace(")", "").Split(" "c)
-            Assert.InRange(Double.Parse(parts(0), CultureInfo.InvariantCulture), dX - dTolerance, dX + dTolerance)
-            Assert.InRange(Double.Parse(parts(1), CultureInfo.InvariantCulture), dY - dTolerance, dY + dTolerance)
+            Export(sFolder, False, "{_CLASS:""KshpLL"",_FOID:""x"",_GEOM:""POINT(-6.260310 53.349804)""},",
+                   "{_CLASS:""KshpLLLine"",_FOID:""y"",_GEOM:""LINESTRING(-6.260310 53.349804,-6.25 53.35,-6.260310 53.349804,-6.24 53.36)""},")
+            ' the line made two parts, each starting at the point
+            Dim sLine As String = Path.Combine(sFolder, "KshpLLLine.SHP")
+            Dim shp As List(Of Byte) = File.ReadAllBytes(sLine).ToList
+            shp(144) = 2
+            shp.InsertRange(156, BitConverter.GetBytes(2))
+            File.WriteAllBytes(sLine, shp.ToArray)
+            Dim geoms As String() = Import(New welsaRio.JFLtoSHP, Path.Combine(sFolder, "KshpLL.SHP")).Concat(Import(New welsaRio.JFLtoSHP, sLine)).
+                Select(Function(s) pelritoUtils.ExtractJSONfield("_GEOM", s)).ToArray
+            Assert.Equal(3, geoms.Length)
+            For Each sGeom In geoms
+                Dim parts As String() = sGeom.Substring(sGeom.IndexOf("(") + 1).Split(" "c, ","c)
+                Assert.InRange(Double.Parse(parts(0), CultureInfo.InvariantCulture), dX - dTolerance, dX + dTolerance)
+                Assert.InRange(Double.Parse(parts(1), CultureInfo.InvariantCulture), dY - dTolerance, dY + dTolerance)
+            Next
         Finally
             RestoreSettings()
         End Try
