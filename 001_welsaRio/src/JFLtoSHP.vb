@@ -306,7 +306,10 @@ Public Class JFLtoSHP
         For i = 0 To nCnt
             UpdateExtents(pts(i).X, pts(i).Y)
         Next
-        SHPpoly.Box = SHPheader.Box1
+        SHPpoly.Box.min.x = pts.Min(Function(p) p.X)
+        SHPpoly.Box.min.y = pts.Min(Function(p) p.Y)
+        SHPpoly.Box.max.x = pts.Max(Function(p) p.X)
+        SHPpoly.Box.max.y = pts.Max(Function(p) p.Y)
         SHPpoly.NumParts = 1
         SHPpoly.NumPoints = nCnt + 1  ' enclosed polygon
         Parts(0) = 0
@@ -327,8 +330,9 @@ Public Class JFLtoSHP
             'First simply write the upper and  lower elv range
             ' includes first point twice at end
             Dim dValue As Double
-            dValue = pts(0).Z
+            dValue = pts.Min(Function(p) p.Z)
             FilePut(SHPhandle, dValue)
+            dValue = pts.Max(Function(p) p.Z)
             FilePut(SHPhandle, dValue)
             ' To understand, need to know min and max for each part
             For i = 0 To nCnt
@@ -1466,7 +1470,10 @@ Public Class JFLtoSHP
         Dim myWriter As New System.IO.StreamWriter(sJFL, False)
         myWriter.WriteLine(ExportHelper.mkJobHeader(System.IO.Path.GetFileNameWithoutExtension(sJFL), sUser, ""))
 
-        If (System.IO.File.Exists(sSHPfile) = False) Then Return False
+        If (System.IO.File.Exists(sSHPfile) = False) Then
+            myWriter.Close()
+            Return False
+        End If
 
 
         sFeature = pelritoUtils.GetConfigSetting("IMPORTCSVFEATURE")
@@ -1522,6 +1529,7 @@ Public Class JFLtoSHP
 
 
                 slSameFoids = ReadSHPGeom(iSHPhandle, iSHXhandle)
+                If s.StartsWith("*") Then Continue For   ' a record marked deleted
 
                 ' find the feature type, the file's own unless this record names one
                 sFeature = sFileFeature
