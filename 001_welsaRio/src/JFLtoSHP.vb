@@ -306,7 +306,10 @@ Public Class JFLtoSHP
         For i = 0 To nCnt
             UpdateExtents(pts(i).X, pts(i).Y)
         Next
-        SHPpoly.Box = SHPheader.Box1
+        SHPpoly.Box.min.x = pts.Min(Function(p) p.X)
+        SHPpoly.Box.min.y = pts.Min(Function(p) p.Y)
+        SHPpoly.Box.max.x = pts.Max(Function(p) p.X)
+        SHPpoly.Box.max.y = pts.Max(Function(p) p.Y)
         SHPpoly.NumParts = 1
         SHPpoly.NumPoints = nCnt + 1  ' enclosed polygon
         Parts(0) = 0
@@ -327,8 +330,9 @@ Public Class JFLtoSHP
             'First simply write the upper and  lower elv range
             ' includes first point twice at end
             Dim dValue As Double
-            dValue = pts(0).Z
+            dValue = pts.Min(Function(p) p.Z)
             FilePut(SHPhandle, dValue)
+            dValue = pts.Max(Function(p) p.Z)
             FilePut(SHPhandle, dValue)
             ' To understand, need to know min and max for each part
             For i = 0 To nCnt
@@ -491,7 +495,8 @@ Public Class JFLtoSHP
             End If
 
             If sGPSPROJ = "" Then
-                Return dReturn
+                'no coord sys to change lat/lng to
+                Return dLL
             End If
             sGPSPROJ = pelritoUtils.GetMyDaldarixFolder() + "\Resources\" + sGPSPROJ + ".DAT"
             myENLLCoordSysConverter = New DesktopCoordSysConverter(sGPSPROJ)
@@ -728,8 +733,8 @@ Public Class JFLtoSHP
 
 
     Private Function ConvertFromDBFDate(ByVal sFieldValue As String)
-        If pelritoUtils.ToLong(sFieldValue).ToString <> sFieldValue Then
-            ' text stored in date field?
+        If pelritoUtils.ToLong(sFieldValue).ToString <> sFieldValue Or sFieldValue.Length <> 8 Then
+            ' text or a short number stored in date field?
             Return sFieldValue
         End If
         sFieldValue = sFieldValue.Substring(6, 2) + "/" + sFieldValue.Substring(4, 2) + "/" + sFieldValue.Substring(0, 4)
@@ -1050,7 +1055,10 @@ Public Class JFLtoSHP
 
                         For j = iStart To iEnd
                             FileGet(hSHP, pts(j))
-                            sOutput += pts(j).x.ToString("0.000") + " " + pts(j).y.ToString("0.000") + ","
+                            If isLatLngPt(pts(j)) = True Then
+                                pts(j) = quickLatLngtoENESRI(pts(j))
+                            End If
+                            sOutput += pts(j).x.ToString("0.0000000") + " " + pts(j).y.ToString("0.0000000") + ","
                         Next
 
                         sOutput = sOutput.TrimEnd(",")
@@ -1462,7 +1470,10 @@ Public Class JFLtoSHP
         Dim myWriter As New System.IO.StreamWriter(sJFL, False)
         myWriter.WriteLine(ExportHelper.mkJobHeader(System.IO.Path.GetFileNameWithoutExtension(sJFL), sUser, ""))
 
-        If (System.IO.File.Exists(sSHPfile) = False) Then Return False
+        If (System.IO.File.Exists(sSHPfile) = False) Then
+            myWriter.Close()
+            Return False
+        End If
 
 
         sFeature = pelritoUtils.GetConfigSetting("IMPORTCSVFEATURE")
@@ -1491,6 +1502,8 @@ Public Class JFLtoSHP
 
         ' Get the style set up to load up the JSON
         sStyle = ExportHelper.FindAppropiateStyle(sFeature, sRestyleAttributeField)
+        Dim sFileFeature As String = sFeature
+        Dim sFileStyle As String = sStyle
 
         Try
             iDBFhandle = OpenDBF(CompanionFile(sSHPfile, "DBF"), myDBFATP, iRecCnt, iReclen)
@@ -1516,8 +1529,11 @@ Public Class JFLtoSHP
 
 
                 slSameFoids = ReadSHPGeom(iSHPhandle, iSHXhandle)
+                If s.StartsWith("*") Then Continue For   ' a record marked deleted
 
-                ' find the feature type
+                ' find the feature type, the file's own unless this record names one
+                sFeature = sFileFeature
+                sStyle = sFileStyle
                 If sFeatureTypeAsAttributeField <> "NA" Then
                     UpdateFeatureType(t, sFeatureTypeAsAttributeField, sFeature, sStyle)
                 End If
@@ -1579,6 +1595,10 @@ Public Class JFLtoSHP
             Return True
         Catch ex As Exception
             pelritoUtils.ShowError(ex.Message + " at line " & iLineNo)
+            If iDBFhandle <> -1 Then FileClose(iDBFhandle)
+            If iSHPhandle <> -1 Then FileClose(iSHPhandle)
+            If iSHXhandle <> -1 Then FileClose(iSHXhandle)
+            myWriter.Close()
             Return False
         End Try
     End Function

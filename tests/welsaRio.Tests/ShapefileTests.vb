@@ -207,21 +207,59 @@ Public Class ShapefileTests
         End Try
     End Sub
 
-    ' Lat/long shapes go to grid through GPSCOORDSYS unless MAINTAINSHPLATLNG is 1.
-    <Theory>
-    <InlineData("", 715825.83, 734698.02, 0.05)>
-    <InlineData("1", -6.26031, 53.349804, 0.0000001)>
-    Public Sub ConvertSHPtoJFL_ConvertsLatLngToGridUnlessMaintained(ByVal sMaintain As String, ByVal dX As Double, ByVal dY As Double, ByVal dTolerance As Double)
+    ' An import that fails (a DBF whose records are shorter than its fields) closes its files and
+    ' its JFL, so the next import opens them again.
+    <Fact>
+    Public Sub ConvertSHPtoJFL_ReleasesItsFilesWhenAnImportFails()
         Try
-            UseSetting("GPSCOORDSYS", "Integrated ITM")
+            UseSetting("EXPORT3DSHP", "")
+            WriteForm("KshpPole", "Yellow,1", PoleForm)
+            Dim sFolder As String = NewFolder()
+            Export(sFolder, False, Pole1, Pole2)
+            Dim sBad As String = Directory.CreateDirectory(Path.Combine(sFolder, "bad")).FullName
+            For Each sExt In {"SHP", "SHX", "DBF"}
+                File.Copy(Path.Combine(sFolder, "KshpPole." & sExt), Path.Combine(sBad, "KshpPole." & sExt))
+            Next
+            Dim dbf As Byte() = File.ReadAllBytes(Path.Combine(sBad, "KshpPole.DBF"))
+            dbf(10) = 10    ' the record length
+            File.WriteAllBytes(Path.Combine(sBad, "KshpPole.DBF"), dbf)
+            Dim oConverter As New welsaRio.JFLtoSHP
+            Assert.False(oConverter.ConvertSHPtoJFL(Path.Combine(sBad, "KshpPole.SHP"), Path.Combine(sBad, "bad.JFL"), "tester"))
+            Assert.Single(File.ReadAllLines(Path.Combine(sBad, "bad.JFL")))     ' the job header
+            Assert.Equal(2, Import(oConverter, Path.Combine(sFolder, "KshpPole.SHP")).Length)
+        Finally
+            RestoreSettings()
+        End Try
+    End Sub
+
+    ' Lat/long shapes, single or in parts, go to grid through GPSCOORDSYS unless MAINTAINSHPLATLNG
+    ' is 1 or GPSCOORDSYS is empty.
+    <Theory>
+    <InlineData("Integrated ITM", "", 715825.83, 734698.02, 0.05)>
+    <InlineData("Integrated ITM", "1", -6.26031, 53.349804, 0.0000001)>
+    <InlineData("", "", -6.26031, 53.349804, 0.0000001)>
+    Public Sub ConvertSHPtoJFL_ConvertsLatLngToGridUnlessMaintained(ByVal sCoordSys As String, ByVal sMaintain As String, ByVal dX As Double, ByVal dY As Double, ByVal dTolerance As Double)
+        Try
+            UseSetting("GPSCOORDSYS", sCoordSys)
             UseSetting("EXPORT3DSHP", "")
             UseSetting("MAINTAINSHPLATLNG", sMaintain)
             Dim sFolder As String = NewFolder()
-            Export(sFolder, False, "{_CLASS:""KshpLL"",_FOID:""x"",_GEOM:""POINT(-6.260310 53.349804)""},")
-            Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", Import(New welsaRio.JFLtoSHP, Path.Combine(sFolder, "KshpLL.SHP"))(0))
-            Dim parts As String() = sGeom.Replace("POINT(", "").Replace(")", "").Split(" "c)
-            Assert.InRange(Double.Parse(parts(0), CultureInfo.InvariantCulture), dX - dTolerance, dX + dTolerance)
-            Assert.InRange(Double.Parse(parts(1), CultureInfo.InvariantCulture), dY - dTolerance, dY + dTolerance)
+            Export(sFolder, False, "{_CLASS:""KshpLL"",_FOID:""x"",_GEOM:""POINT(-6.260310 53.349804)""},",
+                   "{_CLASS:""KshpLLLine"",_FOID:""y"",_GEOM:""LINESTRING(-6.260310 53.349804,-6.25 53.35,-6.260310 53.349804,-6.24 53.36)""},")
+            ' the line made two parts, each starting at the point
+            Dim sLine As String = Path.Combine(sFolder, "KshpLLLine.SHP")
+            Dim shp As List(Of Byte) = File.ReadAllBytes(sLine).ToList
+            shp(144) = 2
+            shp.InsertRange(156, BitConverter.GetBytes(2))
+            File.WriteAllBytes(sLine, shp.ToArray)
+            Dim geoms As String() = Import(New welsaRio.JFLtoSHP, Path.Combine(sFolder, "KshpLL.SHP")).Concat(Import(New welsaRio.JFLtoSHP, sLine)).
+                Select(Function(s) pelritoUtils.ExtractJSONfield("_GEOM", s)).ToArray
+            Assert.Equal(3, geoms.Length)
+            For Each sGeom In geoms
+                Dim parts As String() = sGeom.Substring(sGeom.IndexOf("(") + 1).Split(" "c, ","c)
+                Assert.InRange(Double.Parse(parts(0), CultureInfo.InvariantCulture), dX - dTolerance, dX + dTolerance)
+                Assert.InRange(Double.Parse(parts(1), CultureInfo.InvariantCulture), dY - dTolerance, dY + dTolerance)
+            Next
         Finally
             RestoreSettings()
         End Try
@@ -236,7 +274,8 @@ Public Class ShapefileTests
         WriteForm("KshpSignPost", "Yellow,1", SignPostForm)
         Dim sFolder As String = NewFolder()
         Export(sFolder, False, "{_CLASS:""KshpSignPost"",_FOID:""S1"",_GEOM:""POINT(500000 600000)"",Condition:""Good"",Ref:""R7""},",
-               "{_CLASS:""KshpSignPost"",_FOID:""S2"",_GEOM:""POINT(500001 600001)"",Condition:""Bad"",Ref:""R8"",ITEM_TY_CO:""" & sSecondType & """},")
+               "{_CLASS:""KshpSignPost"",_FOID:""S2"",_GEOM:""POINT(500001 600001)"",Condition:""Bad"",Ref:""R8"",ITEM_TY_CO:""" & sSecondType & """},",
+               "{_CLASS:""KshpSignPost"",_FOID:""S3"",_GEOM:""POINT(500002 600002)"",Condition:""Fair"",Ref:""R9""},")
         Return Path.Combine(sFolder, "KshpSignPost.SHP")
     End Function
 
@@ -266,7 +305,7 @@ Public Class ShapefileTests
     End Sub
 
     ' K-AttributeMapping.TXT: "Class>NewClass" then "field:newfield" lines; a short ITEM_TY_CO
-    ' value is looked up there too.
+    ' value is looked up there too; a record without one keeps the file's class.
     <Fact>
     Public Sub ConvertSHPtoJFL_MapsClassesAndFieldsThroughTheAttributeMapping()
         Dim sMapping As String = pelritoUtils.GetMyDaldarixDesktopDataFolder() & "\K-AttributeMapping.TXT"
@@ -280,6 +319,8 @@ Public Class ShapefileTests
             Assert.Contains("_STYLE:""Red,2"",State:""Good"",Ref:""R7""", lines(0))
             Assert.StartsWith("{_CLASS:""KshpLamp"",", lines(1))
             Assert.Contains("State:""Bad""", lines(1))
+            Assert.StartsWith("{_CLASS:""KshpPost"",", lines(2))
+            Assert.Contains("_STYLE:""Red,2"",State:""Fair""", lines(2))
         Finally
             File.Delete(sMapping)
             RestoreSettings()
@@ -307,10 +348,11 @@ Public Class ShapefileTests
         End Try
     End Sub
 
-    ' Dates go to the DBF as YYYYMMDD (a time dropped) and come back as dd/MM/yyyy; text is kept.
+    ' Dates go to the DBF as YYYYMMDD (a time dropped) and come back as dd/MM/yyyy; text and short numbers are kept.
     <Theory>
     <InlineData("4/2/2021 10:00:00", "20210204", "04/02/2021")>
     <InlineData("n/a", "n/a     ", "n/a")>
+    <InlineData("0", "0       ", "0")>
     Public Sub DatesGoToYYYYMMDDAndBack(ByVal sDate As String, ByVal sInDBF As String, ByVal sBack As String)
         Try
             UseSetting("EXPORT3DSHP", "")
