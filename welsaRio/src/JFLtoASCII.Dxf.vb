@@ -320,7 +320,7 @@ Partial Public Class JFLtoASCII
         If (_bIgnoreDXFFill) Then
             If ptList.Count = 2 Then
                 ' Two-point polylines shorter than 3 units are dropped.
-                Dim d As Double = Kmtmaths.CalcTotalLength(ptList, False)
+                Dim d As Double = pelritoMaths.CalcTotalLength(ptList, False)
                 If d < 3 Then 'found a weird LINE
                     Return ""
                 End If
@@ -557,7 +557,7 @@ Partial Public Class JFLtoASCII
             sAppendJSON = "," & mkJSONpair("CADLayer", sLayer)
             sClass = "CADLayer_Text"
         End If
-        Dim sGeom As String = Kmtmaths.PTtoWKT(New dPT3d(dX, dY, dz))
+        Dim sGeom As String = pelritoMaths.PTtoWKT(New dPT3d(dX, dY, dz))
         Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
         If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
             iStyle = "Gray,3"

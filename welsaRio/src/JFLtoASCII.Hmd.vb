@@ -1,4 +1,4 @@
-Imports kmtDesktopCoordSys
+Imports pelritoDesktopCoordSys
 Imports System.IO
 
 Partial Public Class JFLtoASCII
@@ -150,19 +150,19 @@ Partial Public Class JFLtoASCII
         Dim thisClass, thisXSP, thisStartCHain, newWidth As String
         For Each sLine In sLines
 
-            thisClass = kmtUtils.ExtractJSONfield("_CLASS", sLine)
-            thisXSP = kmtUtils.ExtractJSONfield("XSP", sLine)
+            thisClass = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
+            thisXSP = pelritoUtils.ExtractJSONfield("XSP", sLine)
             If thisClass <> "Carriageway_Polygon" Then Continue For
             If thisXSP <> sDefectXSPToProcess Then Continue For
 
-            thisStartCHain = kmtUtils.ExtractJSONfield("STAR_CHAIN", sLine)
-            newWidth = kmtUtils.ExtractJSONfield("Width", sLine)
+            thisStartCHain = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sLine)
+            newWidth = pelritoUtils.ExtractJSONfield("Width", sLine)
             If thisStartCHain = "" Or newWidth = "" Then Continue For
             ' The last matching polygon in file order whose start is at or before dRunChn wins,
             ' not the one with the greatest start. Example: widths 7.3 at 0 and 6.5 at 100 give
             ' 6.5 at chainage 120 only if they are listed in that order. With no match, 3.0 is
             ' returned.
-            If kmtUtils.ToDouble(thisStartCHain) <= dRunChn Then defaults = kmtUtils.ToDouble(newWidth)
+            If pelritoUtils.ToDouble(thisStartCHain) <= dRunChn Then defaults = pelritoUtils.ToDouble(newWidth)
         Next
         Return defaults
 
@@ -171,9 +171,9 @@ Partial Public Class JFLtoASCII
         Dim iCount As Integer = 0
         Dim sCode, sXSPFromDefect As String
         For Each sDefect In sDefects
-            sCode = kmtUtils.ExtractJSONfield("CODE", sDefect)
+            sCode = pelritoUtils.ExtractJSONfield("CODE", sDefect)
             If sCode = "" Then Continue For
-            sXSPFromDefect = kmtUtils.ExtractJSONfield("XSP", sDefect)
+            sXSPFromDefect = pelritoUtils.ExtractJSONfield("XSP", sDefect)
             ' Only records with a non-empty CODE are counted.
             If sXSPFromDefect = sXSP Then iCount = iCount + 1
         Next
@@ -195,24 +195,24 @@ Partial Public Class JFLtoASCII
         Dim sTempLogFile As String = Path.ChangeExtension(sHVD, ".txt")
         ' The log shares the output's base name and is deleted first, so each run starts a fresh
         ' log.
-        kmtUtils.DeleteFile(sTempLogFile)
-        kmtUtils.AppendToFile(sTempLogFile, "*****Starting Defects****")
+        pelritoUtils.DeleteFile(sTempLogFile)
+        pelritoUtils.AppendToFile(sTempLogFile, "*****Starting Defects****")
         Dim sJobCardLine As String = ""
 
         For Each sLine In lAllLines
-            If kmtUtils.ExtractJSONfield("_CLASS", sLine) = "JOBCARD" Then
+            If pelritoUtils.ExtractJSONfield("_CLASS", sLine) = "JOBCARD" Then
                 ' If several JOBCARD lines exist, the last one is used.
                 sJobCardLine = sLine
             End If
 
             ' Sections are kept in first-seen order without duplicates, and only from lines that
             ' carry a CODE.
-            sXSPFromDefect = kmtUtils.ExtractJSONfield("SECTIONREF", sLine)
-            sCode = kmtUtils.ExtractJSONfield("CODE", sLine)
+            sXSPFromDefect = pelritoUtils.ExtractJSONfield("SECTIONREF", sLine)
+            sCode = pelritoUtils.ExtractJSONfield("CODE", sLine)
             If sXSPFromDefect = "" Or sCode = "" Then
             ElseIf (Not lSections.Contains(sXSPFromDefect)) Then
                 lSections.Add(sXSPFromDefect)
-                kmtUtils.AppendToFile(sTempLogFile, "Adding Section:" & sXSPFromDefect)
+                pelritoUtils.AppendToFile(sTempLogFile, "Adding Section:" & sXSPFromDefect)
             End If
         Next
         ' When no line has both SECTIONREF and CODE, this returns True without creating the HMD
@@ -225,7 +225,7 @@ Partial Public Class JFLtoASCII
 
         sw1.WriteLine(HMDHeader())
         For Each sXSP In lSections
-            kmtUtils.AppendToFile(sTempLogFile, "Processing Section:" & sXSP)
+            pelritoUtils.AppendToFile(sTempLogFile, "Processing Section:" & sXSP)
             Dim dSectionLength As Double = 0.0
             Dim lDefectsInSection As List(Of String) = ExtractAndSort(lAllLines, sXSP, dSectionLength)
             sw1.WriteLine(HMDSectionHeader(sXSP, dSectionLength, sJobCardLine))
@@ -239,21 +239,21 @@ Partial Public Class JFLtoASCII
                 ' and 40-45.
                 Dim dEndChn As Double = (dStartChn + dSegmentLength)
                 If dEndChn > dSectionLength Then dEndChn = dSectionLength
-                kmtUtils.AppendToFile(sTempLogFile, "Processing Segment:" & dStartChn & " to " & dEndChn)
+                pelritoUtils.AppendToFile(sTempLogFile, "Processing Segment:" & dStartChn & " to " & dEndChn)
                 ' Step 1 . isolate the 10m
                 Dim lDefectsInThisSegment As List(Of String) = ExtractElementsInSegment(lDefectsInSection, dStartChn, dStartChn + dSegmentLength)
                 ' Get Unique Defct codes
                 Dim lDefectCodes As New List(Of String)
                 For Each sDefect In lDefectsInThisSegment
-                    Dim sDefCode As String = kmtUtils.ExtractJSONfield("CODE", sDefect)
+                    Dim sDefCode As String = pelritoUtils.ExtractJSONfield("CODE", sDefect)
                     ' Attrib3 is appended so NLFU records with different Attrib3 values form
                     ' separate groups.
-                    If sDefCode = "NLFU" Then sDefCode = sDefCode & kmtUtils.ExtractJSONfield("Attrib3", sDefect)
-                    Dim sDefXSP As String = kmtUtils.ExtractJSONfield("XSP", sDefect)
+                    If sDefCode = "NLFU" Then sDefCode = sDefCode & pelritoUtils.ExtractJSONfield("Attrib3", sDefect)
+                    Dim sDefXSP As String = pelritoUtils.ExtractJSONfield("XSP", sDefect)
                     ' The group key is code and lane joined by a comma, and it is split back with
                     ' getCSVField below.
                     Dim sFullKey As String = sDefCode & "," & sDefXSP
-                    kmtUtils.AppendToFile(sTempLogFile, "  DefectFound:" & sFullKey)
+                    pelritoUtils.AppendToFile(sTempLogFile, "  DefectFound:" & sFullKey)
 
 
                     ' Records with a blank code are still logged above but never grouped.
@@ -263,7 +263,7 @@ Partial Public Class JFLtoASCII
 
                 'For each unique code, and unique xsp
                 For Each sFullKey In lDefectCodes
-                    kmtUtils.AppendToFile(sTempLogFile, "    Procressing Defect:" & sFullKey)
+                    pelritoUtils.AppendToFile(sTempLogFile, "    Procressing Defect:" & sFullKey)
                     Dim dTotalAreaOfDefect As Double = 0.0
                     Dim dTotalLengthOfDefect As Double = 0
                     Dim DepthTotal As Double = 0
@@ -274,30 +274,30 @@ Partial Public Class JFLtoASCII
                     Dim iCriticalLevel As Integer = 0
                     Dim iLongFixing As Integer = 1
                     Dim dCalcWidth As Double = 0.0
-                    Dim sDefCodeToSearchFor As String = kmtUtils.getCSVField(0, sFullKey, ",")
-                    Dim sDefXSPToSearchFor As String = kmtUtils.getCSVField(1, sFullKey, ",")
+                    Dim sDefCodeToSearchFor As String = pelritoUtils.getCSVField(0, sFullKey, ",")
+                    Dim sDefXSPToSearchFor As String = pelritoUtils.getCSVField(1, sFullKey, ",")
 
                     Dim bGoingToDrop As Boolean = False
                     For Each sDefect In lDefectsInThisSegment
-                        Dim sDefCode As String = kmtUtils.ExtractJSONfield("CODE", sDefect)
-                        If sDefCode = "NLFU" Then sDefCode = sDefCode & kmtUtils.ExtractJSONfield("Attrib3", sDefect)
-                        Dim sDefType As String = kmtUtils.ExtractJSONfield("DEFECT_TYP", sDefect)
-                        Dim sDefXSP As String = kmtUtils.ExtractJSONfield("XSP", sDefect)
+                        Dim sDefCode As String = pelritoUtils.ExtractJSONfield("CODE", sDefect)
+                        If sDefCode = "NLFU" Then sDefCode = sDefCode & pelritoUtils.ExtractJSONfield("Attrib3", sDefect)
+                        Dim sDefType As String = pelritoUtils.ExtractJSONfield("DEFECT_TYP", sDefect)
+                        Dim sDefXSP As String = pelritoUtils.ExtractJSONfield("XSP", sDefect)
                         ' Matched on the key, since NLFU records rewrite sDefCodeToSearchFor below.
-                        If sDefCode <> kmtUtils.getCSVField(0, sFullKey, ",") Or sDefXSP <> sDefXSPToSearchFor Then Continue For
+                        If sDefCode <> pelritoUtils.getCSVField(0, sFullKey, ",") Or sDefXSP <> sDefXSPToSearchFor Then Continue For
 
                         'OK Now I have this defect
-                        Dim sFoid As String = kmtUtils.ExtractJSONfield("_FOID", sDefect)
-                        Dim sClass As String = kmtUtils.ExtractJSONfield("_CLASS", sDefect)
-                        Dim sStartCHain As String = kmtUtils.ExtractJSONfield("STAR_CHAIN", sDefect)
-                        Dim sEndCHain As String = kmtUtils.ExtractJSONfield("END_CHAIN", sDefect)
+                        Dim sFoid As String = pelritoUtils.ExtractJSONfield("_FOID", sDefect)
+                        Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sDefect)
+                        Dim sStartCHain As String = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sDefect)
+                        Dim sEndCHain As String = pelritoUtils.ExtractJSONfield("END_CHAIN", sDefect)
 
-                        Dim sWIDTH As String = kmtUtils.ExtractJSONfield("WIDTH", sDefect)
+                        Dim sWIDTH As String = pelritoUtils.ExtractJSONfield("WIDTH", sDefect)
 
                         Dim sDepth As String = ""
 
-                        Dim sAtt2 As String = kmtUtils.ExtractJSONfield("ATTRIB2", sDefect)
-                        Dim sAtt3 As String = kmtUtils.ExtractJSONfield("ATTRIB3", sDefect)
+                        Dim sAtt2 As String = pelritoUtils.ExtractJSONfield("ATTRIB2", sDefect)
+                        Dim sAtt3 As String = pelritoUtils.ExtractJSONfield("ATTRIB3", sDefect)
 
                         If sDefCode.StartsWith("NLFU") Then
                             sDefCode = "NLFU"
@@ -309,7 +309,7 @@ Partial Public Class JFLtoASCII
                             ' single "Tran" record sets transverse fixing to 2 for the whole
                             ' group.
                             If sAtt2 = "Tran" Then iTransectFixing = 2
-                            iCriticalLevel = kmtUtils.ToInt(sAtt3)
+                            iCriticalLevel = pelritoUtils.ToInt(sAtt3)
                         End If
                         If sDefCode = "NFAU" Or sDefCode = "NLFU" Then
                             ' Once any record in the group has a 2 in ATTRIB3, the fixing stays 2.
@@ -320,11 +320,11 @@ Partial Public Class JFLtoASCII
                         If isTraversePointDefectCode(sDefCode) Then
                             ' The traverse output value is the sum of ATTRIB2 over the group, not
                             ' the number of records.
-                            iNumberOfTraversePoints = iNumberOfTraversePoints + kmtUtils.ToInt(sAtt2)
+                            iNumberOfTraversePoints = iNumberOfTraversePoints + pelritoUtils.ToInt(sAtt2)
                         End If
                         If sDefCode = "BCRW" Then
                             ' cope with width diff
-                            iCalcWidth = kmtUtils.ToInt(sAtt2)
+                            iCalcWidth = pelritoUtils.ToInt(sAtt2)
                         End If
 
 
@@ -339,7 +339,7 @@ Partial Public Class JFLtoASCII
                             ' lane in the segment, not just this group. So more than one means
                             ' something else shares the lane, and the whole group is dropped.
                             If iExistingCount > 1 Then
-                                kmtUtils.ShowError("Drop " & sDefCode & " on " & sDefXSP & " at " & dStartChn)
+                                pelritoUtils.ShowError("Drop " & sDefCode & " on " & sDefXSP & " at " & dStartChn)
                                 bGoingToDrop = True
                             End If
                         End If
@@ -349,18 +349,18 @@ Partial Public Class JFLtoASCII
                         ' Only BTC1 and BTC2 can reach this with an ATTRIB2 quantity; a zero or
                         ' unparsed value becomes 1 on the next line, so each record adds at least
                         ' one to DepthTotal.
-                        If sDefCode = "BTC1" Or sDefCode = "BTC2" Or sDefCode = "?BSP" Or sDefCode = "?KSP" Or sDefCode = "?CSP" Or sDefCode = "?FSP" Then dEquivQuantity = kmtUtils.ToDouble(sAtt2)
+                        If sDefCode = "BTC1" Or sDefCode = "BTC2" Or sDefCode = "?BSP" Or sDefCode = "?KSP" Or sDefCode = "?CSP" Or sDefCode = "?FSP" Then dEquivQuantity = pelritoUtils.ToDouble(sAtt2)
                         If dEquivQuantity = 0 Then dEquivQuantity = 1
 
 
                         ' Chainages are rounded to whole metres with Convert.ToInt32, which rounds
                         ' halves to even. A zero or missing END_CHAIN makes the defect a point.
-                        Dim iStartChn As Integer = Convert.ToInt32(kmtUtils.ToDouble(sStartCHain))
-                        Dim iEndChn As Integer = Convert.ToInt32(kmtUtils.ToDouble(sEndCHain))
+                        Dim iStartChn As Integer = Convert.ToInt32(pelritoUtils.ToDouble(sStartCHain))
+                        Dim iEndChn As Integer = Convert.ToInt32(pelritoUtils.ToDouble(sEndCHain))
                         If iEndChn = 0 Then
                             iEndChn = iStartChn
                         End If
-                        kmtUtils.AppendToFile(sTempLogFile, "      Specific Defect:" & sDefCode & "(" & sDefType & "),CHN:" & iStartChn & " to " & iEndChn)
+                        pelritoUtils.AppendToFile(sTempLogFile, "      Specific Defect:" & sDefCode & "(" & sDefType & "),CHN:" & iStartChn & " to " & iEndChn)
                         If iStartChn < dStartChn Then iStartChn = Convert.ToInt32(dStartChn)
                         ' Clipping uses the full 20 m window even when the segment is capped at
                         ' the section end. Example: 15.4 to 47 in the 20 to 40 segment becomes 20
@@ -371,20 +371,20 @@ Partial Public Class JFLtoASCII
                         'calculate area etc....
                         DepthTotal = DepthTotal + dEquivQuantity
                         iNumberOfDefect = iNumberOfDefect + iDefectLengthInThisSegment
-                        kmtUtils.AppendToFile(sTempLogFile, "        Length of Defect in Segment:" & iDefectLengthInThisSegment)
-                        kmtUtils.AppendToFile(sTempLogFile, "        Total Count of Defects in Segment:" & DepthTotal)
-                        kmtUtils.AppendToFile(sTempLogFile, "        Total Length of Defect in Segment:" & iNumberOfDefect)
+                        pelritoUtils.AppendToFile(sTempLogFile, "        Length of Defect in Segment:" & iDefectLengthInThisSegment)
+                        pelritoUtils.AppendToFile(sTempLogFile, "        Total Count of Defects in Segment:" & DepthTotal)
+                        pelritoUtils.AppendToFile(sTempLogFile, "        Total Length of Defect in Segment:" & iNumberOfDefect)
                         If isAraeaDefectCode(sDefCode) Then
                             ' Area is clipped length times WIDTH. Example: 12 m at 0.5 wide gives
                             ' 6.0.
-                            Dim dArea As Double = kmtUtils.ToDouble(CStr(iDefectLengthInThisSegment)) * kmtUtils.ToDouble(sWIDTH)
+                            Dim dArea As Double = pelritoUtils.ToDouble(CStr(iDefectLengthInThisSegment)) * pelritoUtils.ToDouble(sWIDTH)
                             dTotalAreaOfDefect = dTotalAreaOfDefect + dArea
-                            kmtUtils.AppendToFile(sTempLogFile, "        Width of Defect in Segment:" & sWIDTH)
-                            kmtUtils.AppendToFile(sTempLogFile, "        Area of Defect in Segment:" & dArea)
-                            kmtUtils.AppendToFile(sTempLogFile, "        Total Area of Defect in Segment:" & dTotalAreaOfDefect)
+                            pelritoUtils.AppendToFile(sTempLogFile, "        Width of Defect in Segment:" & sWIDTH)
+                            pelritoUtils.AppendToFile(sTempLogFile, "        Area of Defect in Segment:" & dArea)
+                            pelritoUtils.AppendToFile(sTempLogFile, "        Total Area of Defect in Segment:" & dTotalAreaOfDefect)
                         ElseIf isLinearDefectCode(sDefCode) Then
-                            dTotalLengthOfDefect += kmtUtils.ToDouble(sDepth)
-                            kmtUtils.AppendToFile(sTempLogFile, "        Total Depth Defect in Segment(For Averaging):" & dTotalLengthOfDefect)
+                            dTotalLengthOfDefect += pelritoUtils.ToDouble(sDepth)
+                            pelritoUtils.AppendToFile(sTempLogFile, "        Total Depth Defect in Segment(For Averaging):" & dTotalLengthOfDefect)
                         End If
                     Next
                     ' A dropped group writes nothing and does not advance iResnum, so numbering
@@ -446,9 +446,9 @@ Partial Public Class JFLtoASCII
                             sOBValLine = "4,," & DepthTotal.ToString("0") & ",V"
                         End If
                     Else
-                        kmtUtils.ShowError("UNKNOWN Defect Type:" & sDefCodeToSearchFor)
+                        pelritoUtils.ShowError("UNKNOWN Defect Type:" & sDefCodeToSearchFor)
                     End If
-                    kmtUtils.AppendToFile(sTempLogFile, "      OUTPUTING OBS :" & sOBValLine & " AND " & sExtraOBVAL & Environment.NewLine)
+                    pelritoUtils.AppendToFile(sTempLogFile, "      OUTPUTING OBS :" & sOBValLine & " AND " & sExtraOBVAL & Environment.NewLine)
                     If sOutputLine <> "" Then
                         ' Drops ".0" before a comma, so "1,,6.0,V" becomes "1,,6,V". "6.5" is left
                         ' unchanged.
@@ -502,7 +502,7 @@ Partial Public Class JFLtoASCII
     Private Function HMVSectionHeader(ByVal sSectionID As String, ByVal dSectionLength As Double, ByVal sJobCard As String) As String
         Dim iSectionLength As Integer = Convert.ToInt32(dSectionLength)
         Dim sReturn As String = ""
-        Dim sDate As String = kmtUtils.GetConfigSetting("HMVDATE")
+        Dim sDate As String = pelritoUtils.GetConfigSetting("HMVDATE")
         ' An empty HMVDATE setting falls back to this fixed value.
         If sDate = "" Then sDate = "220318"
         ' This follows the SSEC template in HMVHeader: SURVDTE, NETCODE, empty SECTNO, SECTLAB,
