@@ -336,7 +336,7 @@ Partial Public Class JFLtoASCII
     ''' right angles to its bearing. The start line is yellow with ID CP-ST-, and the end line
     ''' is red with ID CP-ED-.
     ''' </summary>
-    Private Sub AppendSingleHaddamsSectionsToJFL(ByVal sSectionName As String, ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal sJFL As String)
+    Private Sub AppendSingleHAPMSSectionToJFL(ByVal sSectionName As String, ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal sJFL As String)
 
         Dim pt1 As New dPT(x1, y1)
         Dim pt2 As New dPT(x2, y2)
@@ -378,20 +378,20 @@ Partial Public Class JFLtoASCII
     ''' Re-reads the finished job file. A HAPMS row gets markers only if some written feature
     ''' has a matching HAPMS_ROUTE_ID. The section ends at the first line starting ",,,".
     ''' </summary>
-    Private Function AppendHaddamsSections(ByVal sCSV As String, ByVal sJFL As String)
+    Private Function AppendHAPMSSections(ByVal sCSV As String, ByVal sJFL As String)
 
 
         Dim sJFLlines As String() = System.IO.File.ReadAllLines(sJFL)
 
         Dim sLines As String() = System.IO.File.ReadAllLines(sCSV)
-        Dim gInHaddams As Boolean = False
+        Dim bInHAPMS As Boolean = False
 
         For Each sLine As String In sLines
             If sLine.StartsWith("HAPMS E_N DATA") Then
-                gInHaddams = True
-            ElseIf gInHaddams And sLine.StartsWith(",,,") Then
-                gInHaddams = False
-            ElseIf gInHaddams Then
+                bInHAPMS = True
+            ElseIf bInHAPMS And sLine.StartsWith(",,,") Then
+                bInHAPMS = False
+            ElseIf bInHAPMS Then
 
                 Dim sRouteID As String = getCSVField(0, sLine, ",")
                 Dim x1 As Double = getCSVFieldN(1, sLine, ",")
@@ -407,7 +407,7 @@ Partial Public Class JFLtoASCII
                     End If
                 Next
                 If bIsMatch Then
-                    AppendSingleHaddamsSectionsToJFL(sRouteID, x1, y1, x2, y2, sJFL)
+                    AppendSingleHAPMSSectionToJFL(sRouteID, x1, y1, x2, y2, sJFL)
                 End If
             End If
 
@@ -439,7 +439,7 @@ Partial Public Class JFLtoASCII
         _sDefaultClass = GetConfigSetting("IMPORTCSVFEATURE")
         _FoidField = GetConfigSetting("IMPORTCSVFOIDFIELD")
         Dim iNextFOID As Long = GenerateStartingFOID()
-        Dim bIsHaddams As Boolean = False
+        Dim bIsHAPMS As Boolean = False
         ' This setting can only switch space removal on. It stays on for later conversions.
         If GetConfigSetting("REMOVECSVSPACES") = "1" Then _bRemoveCSVFeildNameSpaces = True
         ' "?" asks the user. An empty class falls back to the CSV file name.
@@ -497,7 +497,7 @@ Partial Public Class JFLtoASCII
                             _sCSVImportSectionName = "Defect"
                         End If
                         If sLine.StartsWith("HAPMS E_N DATA") Then
-                            _sCSVImportSectionName = "Hadams"
+                            _sCSVImportSectionName = "HAPMS"
                         End If
                         If sLine.StartsWith("MARKERPOST E_N DATA") Then
                             _sCSVImportSectionName = "MarkerPost"
@@ -522,9 +522,9 @@ Partial Public Class JFLtoASCII
                     Else
                         ' HAPMS rows are not converted here. They are added after the writer
                         ' closes, because that step reads the written file.
-                        If _sCSVImportSectionName = "Hadams" Then
+                        If _sCSVImportSectionName = "HAPMS" Then
                             '  Skipping HAPMS section
-                            bIsHaddams = True
+                            bIsHAPMS = True
                         Else
                             Dim sJSON As String = CStr(ConvertSingleLineCSVtoJSON(sCSVheader, iNextFOID, sLine, sDelimiter))
                             If sJSON <> "" Then objWriter.WriteLine(sJSON)
@@ -542,9 +542,9 @@ Partial Public Class JFLtoASCII
 
             ' This must run after both streams are closed so the job file can be read and
             ' appended.
-            If bIsHaddams Then
+            If bIsHAPMS Then
                 '  Add lines to JFL
-                AppendHaddamsSections(sCSV, sJFL)
+                AppendHAPMSSections(sCSV, sJFL)
             End If
 
 
