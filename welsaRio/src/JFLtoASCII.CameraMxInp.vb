@@ -451,15 +451,15 @@ Partial Public Class JFLtoASCII
     Private Function ConvertLLGeomToGeom(ByVal sLLGeom As String) As String
         ' POLYGON and LINESTRING text is converted vertex by vertex, and a POINT as its one vertex.
         If sLLGeom.StartsWith("POLYGON") Or sLLGeom.StartsWith("LINESTRING") Then
-            Dim ptLLPolyon As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
-            Dim ptENPolyon As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
-            pelritoMaths.WKTtoPTS(sLLGeom, ptLLPolyon)
-            For Each pt As pelritoMaths.dPT3d In ptLLPolyon
+            Dim ptLLPoints As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
+            Dim ptENPoints As List(Of pelritoMaths.dPT3d) = New List(Of pelritoMaths.dPT3d)
+            pelritoMaths.WKTtoPTS(sLLGeom, ptLLPoints)
+            For Each pt As pelritoMaths.dPT3d In ptLLPoints
                 Dim ptEN As pelritoMaths.dPT3d = New pelritoMaths.dPT3d
                 ptEN = quickLatLngtoEN(pt)
-                ptENPolyon.Add(ptEN)
+                ptENPoints.Add(ptEN)
             Next
-            Dim sEPSG29902Polygon As String = pelritoMaths.PolyLinetoWKT(ptENPolyon, sLLGeom.StartsWith("POLYGON"))
+            Dim sEPSG29902Polygon As String = pelritoMaths.PolyLinetoWKT(ptENPoints, sLLGeom.StartsWith("POLYGON"))
             Return sEPSG29902Polygon
         End If
         If sLLGeom.StartsWith("POINT") Then Return pelritoMaths.PTtoWKT(quickLatLngtoEN(New pelritoMaths.dPT3d(sLLGeom)))
@@ -490,7 +490,7 @@ Partial Public Class JFLtoASCII
     ''' Returns 1 for the first use of a code, 2 for the second, and so on, and records the code on
     ''' every call. Each call scans the whole list.
     ''' </summary>
-    Private Function FindStingNum(ByVal sMatchCode As String, ByVal sCodeList As List(Of String))
+    Private Function FindStringNum(ByVal sMatchCode As String, ByVal sCodeList As List(Of String))
         Dim iCount As Integer = 0
         For Each s As String In sCodeList
             If s = sMatchCode Then iCount += 1
@@ -575,7 +575,7 @@ Partial Public Class JFLtoASCII
                 Else
                     ' One number is drawn per record, so all vertices of a record share one
                     ' string. The same code in a later record starts a new string.
-                    Dim iCounter As Integer = FindStingNum(sCode, sCodeList)
+                    Dim iCounter As Integer = FindStringNum(sCode, sCodeList)
                     sCode = AppendStringNum(sCode, iCounter)
 
                     For Each pt As pelritoMaths.dPT3d In ptPoints

@@ -81,10 +81,10 @@ Partial Public Class JFLtoASCII
         sXML = sXML.Replace("{12}", CStr(icnt))
         sXML = sXML.Replace("{13}", "")
         Dim sReacA As String = ExtractJSONfield("ReactorDescriptionA", sCompleteJSON)
-        Dim srra_Code As String = GetRecationCode(sReacA)
+        Dim srra_Code As String = GetReactionCode(sReacA)
         sXML = sXML.Replace("{14}", srra_Code)
         Dim sReacB As String = ExtractJSONfield("ReactorDescriptionB", sCompleteJSON)
-        Dim srrb_Code As String = GetRecationCode(sReacB)
+        Dim srrb_Code As String = GetReactionCode(sReacB)
         sXML = sXML.Replace("{15}", srrb_Code)
         sXML = sXML.Replace("{16}", ExtractJSONfield("InitialSkinA", sCompleteJSON))
         sXML = sXML.Replace("{17}", ExtractJSONfield("InitialSkinB", sCompleteJSON))
@@ -223,12 +223,12 @@ Partial Public Class JFLtoASCII
         Dim sTestID As String = GetDay1Value(sCompleteJSON, "TestID")
         Dim sRecType As String = "TH"
         Dim sTestIDMethod As String = "A"
-        Dim sIntepLevel As String = GetDay1Value(sCompleteJSON, "IntLevel")
+        Dim sInterpLevel As String = GetDay1Value(sCompleteJSON, "IntLevel")
 
         ' Only the part before the first "|" is kept, so "B|x" gives "B".
-        If sIntepLevel.Contains("|") Then
+        If sInterpLevel.Contains("|") Then
 
-            sIntepLevel = getCSVField(0, sIntepLevel, "|")
+            sInterpLevel = getCSVField(0, sInterpLevel, "|")
 
         End If
         Dim sSpecVer As String = "K1.6.8"
@@ -256,7 +256,7 @@ Partial Public Class JFLtoASCII
         sXML = sXML.Replace("{12}", sTestID)
         sXML = sXML.Replace("{13}", sRecType)
         sXML = sXML.Replace("{14}", sTestIDMethod)
-        sXML = sXML.Replace("{15}", sIntepLevel)
+        sXML = sXML.Replace("{15}", sInterpLevel)
         sXML = sXML.Replace("{16}", sSpecVer)
         Return sXML
 
@@ -328,10 +328,10 @@ Partial Public Class JFLtoASCII
                 ' The entry is built even for a rejected record, with -1 as its sequence
                 ' number, but only accepted entries are written, so the written entries are
                 ' numbered 1, 2, 3 with no gaps.
-                Dim sXMLEtry As String = CompileXMLEntry(sCompleteLine, sCompanyRoot, IIf(bGood, iBodyLines + 1, -1))
+                Dim sXMLEntry As String = CompileXMLEntry(sCompleteLine, sCompanyRoot, IIf(bGood, iBodyLines + 1, -1))
                 If bGood Then
 
-                    swXML.WriteLine(sXMLEtry)
+                    swXML.WriteLine(sXMLEntry)
                     If bGood = True Then
                         iBodyLines = iBodyLines + 1
                     End If

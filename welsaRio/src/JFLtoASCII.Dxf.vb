@@ -24,7 +24,7 @@ Partial Public Class JFLtoASCII
             Dim sVal As String = sr.ReadLine.Trim
             If sDXF = "8" Then
                 If sVal <> "0" Then
-                    sClass = ModifiyDXFClass(sVal, "_Point")
+                    sClass = ModifyDXFClass(sVal, "_Point")
                 End If
             End If
             If sDXF = "10" Then dX = ToDouble(sVal)
@@ -224,7 +224,7 @@ Partial Public Class JFLtoASCII
             Dim sVal As String = sr.ReadLine.Trim
             If sDXF = "8" Then
                 If sVal <> "0" Then
-                    sClass = ModifiyDXFClass(sVal, "_Polyline")
+                    sClass = ModifyDXFClass(sVal, "_Polyline")
                 End If
             End If
             If sDXF = "38" Then dZ = ToDouble(sVal)
@@ -296,7 +296,7 @@ Partial Public Class JFLtoASCII
             End If
             If sDXF = "8" Then
                 If sVal <> "0" Then
-                    sClass = ModifiyDXFClass(sVal, "_Polyline")
+                    sClass = ModifyDXFClass(sVal, "_Polyline")
                 End If
             End If
             If sDXF = "10" Then
@@ -385,7 +385,7 @@ Partial Public Class JFLtoASCII
             Dim sVal As String = sr.ReadLine.Trim
             If sDXF = "8" Then
                 If sVal <> "0" Then
-                    sClass = ModifiyDXFClass(sVal, "_Spline")
+                    sClass = ModifyDXFClass(sVal, "_Spline")
                 End If
             End If
             If sDXF = "11" Then
@@ -458,7 +458,7 @@ Partial Public Class JFLtoASCII
             Dim sVal As String = sr.ReadLine.Trim
             If sDXF = "8" Then
                 If sVal <> "0" Then
-                    sClass = ModifiyDXFClass(sVal, "_Line")
+                    sClass = ModifyDXFClass(sVal, "_Line")
                 End If
             End If
             If sDXF = "10" Then dX = ToDouble(sVal)
@@ -570,7 +570,7 @@ Partial Public Class JFLtoASCII
     ''' The class of a DXF layer: the layer name, with the geometry suffix (e.g. "_Polyline")
     ''' appended when APPENDDXFGEOMTYPE is on.
     ''' </summary>
-    Private Function ModifiyDXFClass(ByVal sLayer As String, ByVal sSuffix As String) As String
+    Private Function ModifyDXFClass(ByVal sLayer As String, ByVal sSuffix As String) As String
         If _bAPPENDDXFGEOMTYPE Then
             Return sLayer & sSuffix
         End If

@@ -14,7 +14,7 @@ Partial Public Class JFLtoASCII
 
     Private _myExportHelper As New ExportHelper
 
-    Private _bEportHyperLinks As Boolean = False
+    Private _bExportHyperLinks As Boolean = False
     Private _sDelimiter As String = ","
 
     Private _dDXFTextHeight As Double
@@ -38,7 +38,7 @@ Partial Public Class JFLtoASCII
     Private _bIsConnectPlus As Boolean = False
     Private _bExportToFormSpec As Boolean = False
     Private _bUseSingleCADLayer As Boolean = False
-    Private _bRemoveCSVFeildNameSpaces As Boolean = False
+    Private _bRemoveCSVFieldNameSpaces As Boolean = False
     Private _bRemove2DLayerPrefix As Boolean = False
 
 
@@ -441,7 +441,7 @@ Partial Public Class JFLtoASCII
         Dim iNextFOID As Long = GenerateStartingFOID()
         Dim bIsHAPMS As Boolean = False
         ' This setting can only switch space removal on. It stays on for later conversions.
-        If GetConfigSetting("REMOVECSVSPACES") = "1" Then _bRemoveCSVFeildNameSpaces = True
+        If GetConfigSetting("REMOVECSVSPACES") = "1" Then _bRemoveCSVFieldNameSpaces = True
         ' "?" asks the user. An empty class falls back to the CSV file name.
         If _sDefaultClass = "?" Then
             _sDefaultClass = InputBox("Enter Feature type to import as", "Console", System.IO.Path.GetFileNameWithoutExtension(sCSV))
@@ -511,7 +511,7 @@ Partial Public Class JFLtoASCII
                         End If
 
                         sLine = RemoveQuotes(sLine)
-                        If _bRemoveCSVFeildNameSpaces Then
+                        If _bRemoveCSVFieldNameSpaces Then
                             sLine = sLine.Replace(" ", "_")
                         End If
 

@@ -308,7 +308,7 @@ Partial Public Class JFLtoASCII
         Dim sw As New StreamWriter(sLOG)
 
         Dim bTrackptNode As Boolean = False
-        Dim bTimetNode As Boolean = False
+        Dim bTimeNode As Boolean = False
         Dim sLat As String = ""
         Dim sLon As String = ""
         Dim sTime As String = ""
@@ -333,7 +333,7 @@ Partial Public Class JFLtoASCII
                         End If
 
                         If gpxReader.Name = "time" Then
-                            bTimetNode = True
+                            bTimeNode = True
                         End If
 
                         ' Loop over the attributes.
@@ -348,12 +348,12 @@ Partial Public Class JFLtoASCII
                             End While
                         End If
                     Case XmlNodeType.Text
-                        If bTimetNode Then
+                        If bTimeNode Then
                             sTime = gpxReader.Value
                         End If
                     Case XmlNodeType.EndElement
                         If gpxReader.Name = "time" Then
-                            bTimetNode = False
+                            bTimeNode = False
                         End If
                         ' One log line is written per closing trkpt, whatever lat, lon and time
                         ' were found.
@@ -390,27 +390,27 @@ Partial Public Class JFLtoASCII
         'Third pass - split into segments
 
         Dim j As Integer
-        Dim dTotalLegnth As Double = 0
+        Dim dTotalLength As Double = 0
         Dim dSegmentLength As Double 'The final length of each segment
         Dim iNumSegments As Integer
-        Dim dThisLegnth As Double
+        Dim dThisLength As Double
         Dim dTotalThisSegmentLength As Double = 0
         Dim dPT1 As dPT3d
         Dim sSegment As List(Of dPT3d)
 
         'First pass - calculate total length of the polyline.
         For j = 0 To dPTs.Count - 2
-            dThisLegnth = GetDist(dPTs(j).X, dPTs(j).Y, dPTs(j + 1).X, dPTs(j + 1).Y)
-            dTotalLegnth = dTotalLegnth + dThisLegnth
+            dThisLength = GetDist(dPTs(j).X, dPTs(j).Y, dPTs(j + 1).X, dPTs(j + 1).Y)
+            dTotalLength = dTotalLength + dThisLength
         Next
 
         'Second pass - determine number of segments
-        iNumSegments = Int(dTotalLegnth / dNewSegmentLength)
+        iNumSegments = Int(dTotalLength / dNewSegmentLength)
         If iNumSegments = 0 Then iNumSegments = 1
 
 
         'Third pass - split into segments
-        dThisLegnth = 0
+        dThisLength = 0
         dTotalThisSegmentLength = 0
         sSegment = New List(Of dPT3d)
         sSegment.Add(dPTs(0))
@@ -418,13 +418,13 @@ Partial Public Class JFLtoASCII
         j = 0
         dPT1 = New dPT3d(dPTs.First)
         While j < dPTs.Count - 1
-            dThisLegnth = GetDist(dPT1.X, dPT1.Y, dPTs(j + 1).X, dPTs(j + 1).Y)
+            dThisLength = GetDist(dPT1.X, dPT1.Y, dPTs(j + 1).X, dPTs(j + 1).Y)
             ' Once the last segment is reached, every remaining point goes into it uncut. The
             ' geometry count therefore always equals iNumSegments, and the last segment takes the
             ' remainder.
-            If dTotalThisSegmentLength + dThisLegnth < dNewSegmentLength Or iSegmentsDone = iNumSegments - 1 Then
+            If dTotalThisSegmentLength + dThisLength < dNewSegmentLength Or iSegmentsDone = iNumSegments - 1 Then
                 sSegment.Add(dPTs(j + 1))
-                dTotalThisSegmentLength = dTotalThisSegmentLength + dThisLegnth
+                dTotalThisSegmentLength = dTotalThisSegmentLength + dThisLength
                 j = j + 1
                 ' After a cut, dPT1 is the cut point and j is not advanced, so one long leg can be
                 ' cut several times.

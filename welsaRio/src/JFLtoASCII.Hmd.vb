@@ -2,7 +2,7 @@ Imports pelritoDesktopCoordSys
 Imports System.IO
 
 Partial Public Class JFLtoASCII
-    Private Function isAraeaDefectCode(ByVal sDefectCode As String) As Boolean
+    Private Function isAreaDefectCode(ByVal sDefectCode As String) As Boolean
         Select Case sDefectCode
             Case "BFRN" : Return True
             Case "BCRN" : Return True
@@ -374,7 +374,7 @@ Partial Public Class JFLtoASCII
                         pelritoUtils.AppendToFile(sTempLogFile, "        Length of Defect in Segment:" & iDefectLengthInThisSegment)
                         pelritoUtils.AppendToFile(sTempLogFile, "        Total Count of Defects in Segment:" & DepthTotal)
                         pelritoUtils.AppendToFile(sTempLogFile, "        Total Length of Defect in Segment:" & iNumberOfDefect)
-                        If isAraeaDefectCode(sDefCode) Then
+                        If isAreaDefectCode(sDefCode) Then
                             ' Area is clipped length times WIDTH. Example: 12 m at 0.5 wide gives
                             ' 6.0.
                             Dim dArea As Double = pelritoUtils.ToDouble(CStr(iDefectLengthInThisSegment)) * pelritoUtils.ToDouble(sWIDTH)
@@ -401,7 +401,7 @@ Partial Public Class JFLtoASCII
                         sOBValLine = "15,1,,"
                     ElseIf isNonAssessed(sDefCodeToSearchFor) Then
                         sOBValLine = "16,1,,"
-                    ElseIf isAraeaDefectCode(sDefCodeToSearchFor) Then
+                    ElseIf isAreaDefectCode(sDefCodeToSearchFor) Then
                         sOBValLine = "1,," & dTotalAreaOfDefect.ToString("0.0") & ",V"
                     ElseIf isTraversePointDefectCode(sDefCodeToSearchFor) Then
                         iNumberOfDefect = iNumberOfTraversePoints

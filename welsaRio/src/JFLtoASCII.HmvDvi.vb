@@ -6,12 +6,12 @@ Partial Public Class JFLtoASCII
         Dim Inventory As New List(Of String)
         Dim sDbg As String = System.IO.Path.ChangeExtension(sHVD, ".txt")
         AppendToFile(sDbg, "*****Starting Inventory****")
-        Dim sSectionNmeLine As String = ""
+        Dim sSectionNameLine As String = ""
         For Each sLine As String In DVIDefect
             ' Only the last "{Name:" line in the file is kept, and it goes into every section
             ' header.
             If sLine.StartsWith("{Name:") Then
-                sSectionNmeLine = sLine
+                sSectionNameLine = sLine
             End If
             Dim sSectionRef As String = ExtractJSONfield("SECTIONREF", sLine)
             Dim sCode As String = ExtractJSONfield("CODE", sLine)
@@ -40,7 +40,7 @@ Partial Public Class JFLtoASCII
             ' ExtractAndSort fills dSectLen by reference, so the section header can only be
             ' written after this call.
             Dim sCompleteSections As List(Of String) = ExtractAndSort(DVIDefect, sSl, dSectLen)
-            sw.WriteLine(HMVSectionHeader(sSl, dSectLen, sSectionNmeLine))
+            sw.WriteLine(HMVSectionHeader(sSl, dSectLen, sSectionNameLine))
             nLineCnt += 1
             ' XSPs are kept in first-seen order, and items are written grouped by XSP in that
             ' order. An empty XSP forms its own group.
@@ -166,7 +166,7 @@ Partial Public Class JFLtoASCII
         Dim NETWORKLines As String() = System.IO.File.ReadAllLines(sDVINetworkjfl)
         Dim LINES() As String = System.IO.File.ReadAllLines(sJFL)
         'First need to find unique sections:
-        Dim uniuqesections As New List(Of String)
+        Dim uniqueSections As New List(Of String)
         Dim nGood As Integer = 0
         Dim nBad As Integer = 0
         For Each sLine As String In LINES
@@ -176,7 +176,7 @@ Partial Public Class JFLtoASCII
             If sClass.Contains("Inventry") Then
                 Dim sSection As String = ExtractJSONfield("section_rf", sLine)
                 If sSection <> "" Then
-                    If Not uniuqesections.Contains(sSection) Then uniuqesections.Add(sSection)
+                    If Not uniqueSections.Contains(sSection) Then uniqueSections.Add(sSection)
                     nGood += 1
                 Else
                     nBad += 1
@@ -186,11 +186,11 @@ Partial Public Class JFLtoASCII
         Console.Write("Total:" & CStr(LINES.Count))
         Console.Write("Good:" & CStr(nGood))
         Console.Write("Bad:" & CStr(nBad))
-        Console.Write("Sections:" & CStr(uniuqesections.Count))
+        Console.Write("Sections:" & CStr(uniqueSections.Count))
         'Main query - work section by section.
         System.IO.Directory.CreateDirectory(sExportFolder)
         Dim n As Integer = 0
-        For Each sSection As String In uniuqesections
+        For Each sSection As String In uniqueSections
             Dim nInventoryCnt As Integer = 0
             'Second level query - need to find the geometry of each inventory line.
             Dim sNetworkLine As String = FindDVINetworkGeom(NETWORKLines, sSection)
@@ -206,9 +206,9 @@ Partial Public Class JFLtoASCII
                 Dim sOutJFL As String = sSection.Replace("/", "!!")
                 sOutJFL = sExportFolder & "\" & sOutJFL & ".JFL"
                 'OutputList
-                Dim completeSectioData As New List(Of String)
+                Dim completeSectionData As New List(Of String)
                 'First line in should be the section ref - carry over existing tags when using JFL merger.
-                completeSectioData.Add(sNetworkLine)
+                completeSectionData.Add(sNetworkLine)
                 For Each sLine As String In LINES
                     Dim sFOID As String = ExtractJSONfield("_FOID", sLine)
                     Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
@@ -243,19 +243,19 @@ Partial Public Class JFLtoASCII
                             ' original coordinates.
                             sLine = ReplaceJSONfield("_GEOM", sWKT, sLine)
                             Console.Write("Feat Chain:" & dChMin & " " & dChMax)
-                            completeSectioData.Add(sLine)
+                            completeSectionData.Add(sLine)
                         End If
                     Else
                         nInventoryCnt += 1
                     End If
                 Next
-                System.IO.File.WriteAllLines(sOutJFL, completeSectioData.ToArray)
-                AnalysisHMD(sSection, completeSectioData, System.IO.Path.ChangeExtension(sOutJFL, ".TXT"))
+                System.IO.File.WriteAllLines(sOutJFL, completeSectionData.ToArray)
+                AnalysisHMD(sSection, completeSectionData, System.IO.Path.ChangeExtension(sOutJFL, ".TXT"))
 
                 '****Convert this to the preprocessed format.
                 Dim sTMP As String = System.IO.Path.ChangeExtension(sOutJFL, ".TMP")
                 ' The TMP file is the one input to both the HMV and the HMD conversions below.
-                ConvertToHMDcompatibleJFL(sSection, completeSectioData, sTMP)
+                ConvertToHMDcompatibleJFL(sSection, completeSectionData, sTMP)
                 Dim sErrorMsg As String = ""
                 ' The outputs go into an HMD subfolder, and only the extension differs between the
                 ' two files.
@@ -449,7 +449,7 @@ Partial Public Class JFLtoASCII
         Next
         Return ""
     End Function
-    Private Function GetRecationCode(ByVal sVal As String) As String
+    Private Function GetReactionCode(ByVal sVal As String) As String
         ' The checks run in order, so "12" returns "C".
         If sVal.Contains("1") Then Return "C"
         If sVal.Contains("2") Then Return "EO"
@@ -482,11 +482,11 @@ Partial Public Class JFLtoASCII
     Private Function CalcGroupNumber(ByVal sLocation As String)
         ' This list is Static, so a location keeps its letter for every later call on this
         ' instance.
-        Static pAusedLocns As New List(Of String)
-        Dim nIndex As Integer = pAusedLocns.IndexOf(sLocation)
+        Static lUsedLocns As New List(Of String)
+        Dim nIndex As Integer = lUsedLocns.IndexOf(sLocation)
         If nIndex = -1 Then
-            pAusedLocns.Add(sLocation)
-            nIndex = pAusedLocns.Count - 1
+            lUsedLocns.Add(sLocation)
+            nIndex = lUsedLocns.Count - 1
         End If
         Dim sVals As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ123456789"
 
@@ -521,17 +521,17 @@ Partial Public Class JFLtoASCII
         Return StandardDate(dt, False)
 
     End Function
-    Private Function GetRemarkCodeType(ByVal sFullsClinicalRemarkType As String) As String
+    Private Function GetRemarkCodeType(ByVal sRemarkType As String) As String
         'RemarkType
-        If sFullsClinicalRemarkType.Contains("|") Then Return JustFieldVal(sFullsClinicalRemarkType)
-        sFullsClinicalRemarkType = sFullsClinicalRemarkType.ToLower()
-        If sFullsClinicalRemarkType.Contains("other") Then Return "!"
-        If sFullsClinicalRemarkType.Contains("cough") Then Return "CO"
-        If sFullsClinicalRemarkType.Contains("snoring") Then Return "SN"
-        If sFullsClinicalRemarkType.Contains("skin tb") Then Return "ST"
-        If sFullsClinicalRemarkType.Contains("emaciation") Then Return "EM"
-        If sFullsClinicalRemarkType.Contains("lymph glands") Then Return "GL"
-        If sFullsClinicalRemarkType.Contains("mastitis") Then Return "MA"
-        Return sFullsClinicalRemarkType
+        If sRemarkType.Contains("|") Then Return JustFieldVal(sRemarkType)
+        sRemarkType = sRemarkType.ToLower()
+        If sRemarkType.Contains("other") Then Return "!"
+        If sRemarkType.Contains("cough") Then Return "CO"
+        If sRemarkType.Contains("snoring") Then Return "SN"
+        If sRemarkType.Contains("skin tb") Then Return "ST"
+        If sRemarkType.Contains("emaciation") Then Return "EM"
+        If sRemarkType.Contains("lymph glands") Then Return "GL"
+        If sRemarkType.Contains("mastitis") Then Return "MA"
+        Return sRemarkType
     End Function
 End Class

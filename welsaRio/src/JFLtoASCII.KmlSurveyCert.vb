@@ -234,7 +234,7 @@ Partial Public Class JFLtoASCII
         Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
     End Function
 
-    Private Sub ConvertJFLtoPsedoLOG(ByVal sJFL As String)
+    Private Sub ConvertJFLtoPseudoLOG(ByVal sJFL As String)
         'To help Telberio analyse the data we will create a psedo LOG file.
         'GPGGA,130559.00,5353.599112,N,00136.617243,W,1,05,1.36,130.9,M,,,,*4D
         Dim sLOG As String = System.IO.Path.GetDirectoryName(sJFL) & "\Pseduo" & System.IO.Path.GetFileNameWithoutExtension(sJFL) & ".LOG"
@@ -499,7 +499,7 @@ Partial Public Class JFLtoASCII
         reader.Close()
         ' The pseudo log reads the JFL after it is closed. The extracted KML is deleted only when
         ' it came from a KMZ.
-        If bTelberioMode Then ConvertJFLtoPsedoLOG(sJFL)
+        If bTelberioMode Then ConvertJFLtoPseudoLOG(sJFL)
         If bFromKMZ Then DeleteFile(sKML)
         Return True
     End Function
@@ -507,7 +507,7 @@ Partial Public Class JFLtoASCII
 
 #Region "JFL To DXF"
     Private _iDXFLayeringMode As Integer
-    Private Function WriteDXFText(ByRef sDXFTextDef As String, ByRef iDBEntitiyNumber As Integer, ByVal X As Double, ByVal y As Double, ByVal dHgt As Double, ByVal sTxt As String, ByVal sLayer As String, ByVal iEntityColor As Integer) As String
+    Private Function WriteDXFText(ByRef sDXFTextDef As String, ByRef iDBEntityNumber As Integer, ByVal X As Double, ByVal y As Double, ByVal dHgt As Double, ByVal sTxt As String, ByVal sLayer As String, ByVal iEntityColor As Integer) As String
         WriteDXFText = sDXFTextDef
         WriteDXFText = WriteDXFText.Replace("{X}", X.ToString("0.000"))
         WriteDXFText = WriteDXFText.Replace("{Y}", y.ToString("0.000"))
@@ -516,11 +516,11 @@ Partial Public Class JFLtoASCII
         WriteDXFText = WriteDXFText.Replace("{LAYER}", sLayer)
         ' Handles are hex, so 255 becomes "FF". The counter is ByRef so each entity gets the next
         ' handle.
-        WriteDXFText = WriteDXFText.Replace("{DB}", iDBEntitiyNumber.ToString("X")) 'Convert to hex, remember we have int value
+        WriteDXFText = WriteDXFText.Replace("{DB}", iDBEntityNumber.ToString("X")) 'Convert to hex, remember we have int value
         WriteDXFText = WriteDXFText.Replace("{COLOR}", iEntityColor)
         ' The rotation is written negated.
         WriteDXFText = WriteDXFText.Replace("{ROT}", -1 * _dDXFRotation)
-        iDBEntitiyNumber += 1
+        iDBEntityNumber += 1
     End Function
 
     ''' <summary>

@@ -50,7 +50,7 @@ Partial Public Class JFLtoASCII
         Return sMIFString
     End Function
 
-    Private Function MIFcolumdDef(myATPentry As ExportHelper.FieldDefEntry) As String
+    Private Function MIFColumnDef(myATPentry As ExportHelper.FieldDefEntry) As String
         'NumberOfReadingsValue  Decimal(4,0)
         Dim sDef As String = myATPentry.sFieldName.Replace(" ", "_") & " "
         Select Case myATPentry.sFieldType
@@ -81,7 +81,7 @@ Partial Public Class JFLtoASCII
         sMIFHeader &= sMIFCoordSys & Environment.NewLine
         sMIFHeader &= "Columns " & myATP.Count & Environment.NewLine
         For Each myATPentry As ExportHelper.FieldDefEntry In myATP
-            sMIFHeader &= "  " & MIFcolumdDef(myATPentry) & Environment.NewLine
+            sMIFHeader &= "  " & MIFColumnDef(myATPentry) & Environment.NewLine
         Next
         sMIFHeader &= "Data" & Environment.NewLine
         Return sMIFHeader
@@ -398,9 +398,9 @@ Partial Public Class JFLtoASCII
 
 
 #Region "pelrito v2 - KML export (2 way) services - GOOGLE"
-    Private Function BuildEXURL(sEEasting As String, sNorthing As String) As String
+    Private Function BuildEXURL(sEasting As String, sNorthing As String) As String
         Dim myENZ As New dPT3d(0, 0, 0)
-        Dim myGEOM As New dPT3d(ToDouble(sEEasting), ToDouble(sNorthing), 0)
+        Dim myGEOM As New dPT3d(ToDouble(sEasting), ToDouble(sNorthing), 0)
 
         If GetConfigSetting("GPSPROJECTION") = "ITM" Then SetConfigSetting("GPSCOORDSYS", "Integrated Ireland ITM")
         myENZ = quickENtoLatLng(myGEOM)
@@ -434,7 +434,7 @@ Partial Public Class JFLtoASCII
         If GetConfigSetting("ADDEXURLFIELD") = "1" Then myFields.Add("ExUrl")
         For Each sFieldName As String In myFields
             Dim sValue As String = ExtractJSONfield(sFieldName, sJSON).Trim
-            Dim bHandledAsSpeciaLCase As Boolean = False
+            Dim bHandledAsSpecialCase As Boolean = False
             'check if it has .jpg
             If sValue.ToUpper.IndexOf(".JPG") > 0 Then
                 sValue = _myExportHelper.ExpandPathToJPG(sValue)
@@ -443,9 +443,9 @@ Partial Public Class JFLtoASCII
                 End If
                 sValue = "<img src = " & Chr(34) & sValue & Chr(34) & " width=" & Chr(34) & "240" & Chr(34) & "></img>"
             ElseIf sFieldName = "ExUrl" Then
-                Dim sEEasting As String = CalulateGeometryField("CentralEasting", ExtractJSONfield("_GEOM", sJSON), sValue)
+                Dim sEasting As String = CalulateGeometryField("CentralEasting", ExtractJSONfield("_GEOM", sJSON), sValue)
                 Dim sNorthing As String = CalulateGeometryField("CentralNorthing", ExtractJSONfield("_GEOM", sJSON), sValue)
-                sValue = BuildEXURL(sEEasting, sNorthing)
+                sValue = BuildEXURL(sEasting, sNorthing)
 
 
             ElseIf sFieldName = "_GEOM" Then
@@ -491,11 +491,11 @@ Partial Public Class JFLtoASCII
                     Next
                     sGeomType = "Polygon"
                 End If
-                bHandledAsSpeciaLCase = True
+                bHandledAsSpecialCase = True
             End If
 
             'add regular "<tr><td>" & sFieldName & "</td><tdbgcolor="ffcccc">" & sValue & "</td></tr>" & Environment.NewLine
-            If Not bHandledAsSpeciaLCase Then
+            If Not bHandledAsSpecialCase Then
                 sKMLDescription &= "<tr><td>" & sFieldName & "</td><td><b>" & sValue & "</td></tr>" & Environment.NewLine
             End If
         Next

@@ -32,7 +32,7 @@ Partial Public Class JFLtoASCII
         End If
 
         If sSetting = "REMOVECSVSPACES" Then
-            If sValue = "True" Then _bRemoveCSVFeildNameSpaces = True
+            If sValue = "True" Then _bRemoveCSVFieldNameSpaces = True
         End If
 
         If sSetting = "DUPLICATEFOID" Then
@@ -47,7 +47,7 @@ Partial Public Class JFLtoASCII
         ' prefix.
         If sSetting = "IIS" Then
             _bDuplicateFOIDonImport = True
-            _bRemoveCSVFeildNameSpaces = True
+            _bRemoveCSVFieldNameSpaces = True
             _sFoidCompanyPrefix = sValue
         End If
 

@@ -42,7 +42,7 @@ Public Class JFLtoSHP
     Private Structure DBFFDA_type
         <VBFixedString(11)> Public field_name As String
         Public field_type As Byte
-        <VBFixedString(4)> Public resereved1 As String
+        <VBFixedString(4)> Public reserved1 As String
         Public field_length As Byte
         Public field_decimal As Byte
         <VBFixedString(2)> Public reserved2 As String
@@ -113,7 +113,7 @@ Public Class JFLtoSHP
         Dim b4 As Byte
     End Structure
 
-    Private Function BulidStr(ByVal Buff() As Byte, ByVal MyType As Object) As Object
+    Private Function ReverseByteOrder(ByVal Buff() As Byte, ByVal MyType As Object) As Object
         Dim Vb6Gch As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(Buff, System.Runtime.InteropServices.GCHandleType.Pinned)
         Runtime.InteropServices.Marshal.StructureToPtr(MyType, Vb6Gch.AddrOfPinnedObject(), False)
         Array.Reverse(Buff)
@@ -134,7 +134,7 @@ Public Class JFLtoSHP
         Dim mD As New myDouble
         mD.d = dVal
         Dim mBuff(0 To 7) As Byte
-        mD = BulidStr(mBuff, mD)
+        mD = ReverseByteOrder(mBuff, mD)
         Return mD.d
     End Function
     Private Function EnsureUnique(ByVal s As String, ByVal sListOfUsedFieldNames As List(Of String)) As String
@@ -510,7 +510,7 @@ Public Class JFLtoSHP
 
         Return dEN
     End Function
-    Private Function BuildEXURL(ByVal sEEasting As String, ByVal sNorthing As String, ByVal sDirection As String) As String
+    Private Function BuildEXURL(ByVal sEasting As String, ByVal sNorthing As String, ByVal sDirection As String) As String
 
         'buils a url from a template url and the easting & northing in nat grid
         Dim sReturnValue As String
@@ -521,7 +521,7 @@ Public Class JFLtoSHP
 
 
         'Convert the values to real EN 
-        dENZ = New pelritoMaths.dPT3d(pelritoUtils.ToDouble(sEEasting), pelritoUtils.ToDouble(sNorthing), 0)
+        dENZ = New pelritoMaths.dPT3d(pelritoUtils.ToDouble(sEasting), pelritoUtils.ToDouble(sNorthing), 0)
         If Math.Abs(dENZ.X) > 1000 Then
             'need to look at the coord sys
             If pelritoUtils.GetConfigSetting("GPSPROJECTION") = "ITM" Then
@@ -620,10 +620,10 @@ Public Class JFLtoSHP
         Dim xInt As New myInt
         xInt.i = iVal
         Dim mybuff(0 To 3) As Byte
-        xInt = BulidStr(mybuff, xInt)
+        xInt = ReverseByteOrder(mybuff, xInt)
         Return xInt.i
     End Function
-    Private Function ReMapnameFieldName(ByVal sField As String) As String
+    Private Function RemapFieldName(ByVal sField As String) As String
 
         For Each sMapping As String In _sAttributeMapping
             If pelritoUtils.getCSVField(0, sMapping, ":").Trim.ToUpper = sField.ToUpper Then
@@ -673,7 +673,7 @@ Public Class JFLtoSHP
             End If
 
             If _sAttributeMapping.Count > 0 Then
-                sEntity = ReMapnameFieldName(sEntity)
+                sEntity = RemapFieldName(sEntity)
             End If
 
             sType = "C"
@@ -1538,11 +1538,11 @@ Public Class JFLtoSHP
                     UpdateFeatureType(t, sFeatureTypeAsAttributeField, sFeature, sStyle)
                 End If
 
-                Dim ioccurance As Integer = 0
+                Dim iOccurrence As Integer = 0
 
-                For Each sIndiviualGeom As String In slSameFoids
+                For Each sIndividualGeom As String In slSameFoids
 
-                    sGeom = sIndiviualGeom
+                    sGeom = sIndividualGeom
 
 
                     If sFoid = "" Then
@@ -1554,8 +1554,8 @@ Public Class JFLtoSHP
                     If _bDuplicateFOIDonImport = True And sFoid.StartsWith("ESRI-") = False Then
                         sFoid = Shortened(sFeature) + "-" + sFoid
                         ' if there are an array of items that were createdfor the same line
-                        If ioccurance > 0 Then
-                            sFoid = sFoid + "-" + ioccurance.ToString()
+                        If iOccurrence > 0 Then
+                            sFoid = sFoid + "-" + iOccurrence.ToString()
                         End If
                     End If
 
@@ -1572,7 +1572,7 @@ Public Class JFLtoSHP
                     myWriter.WriteLine(sJSON)
                     sFoid = ""   ' just once
                     iFileCnt = iFileCnt + 1
-                    ioccurance = ioccurance + 1
+                    iOccurrence = iOccurrence + 1
                 Next
 
                 FireProgress(i, iRecCnt)
