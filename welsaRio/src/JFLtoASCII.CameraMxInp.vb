@@ -459,8 +459,8 @@ Partial Public Class JFLtoASCII
                 ptEN = quickLatLngtoEN(pt)
                 ptENPoints.Add(ptEN)
             Next
-            Dim sEPSG29902Polygon As String = pelritoMaths.PolyLinetoWKT(ptENPoints, sLLGeom.StartsWith("POLYGON"))
-            Return sEPSG29902Polygon
+            Dim sENGeom As String = pelritoMaths.PolyLinetoWKT(ptENPoints, sLLGeom.StartsWith("POLYGON"))
+            Return sENGeom
         End If
         If sLLGeom.StartsWith("POINT") Then Return pelritoMaths.PTtoWKT(quickLatLngtoEN(New pelritoMaths.dPT3d(sLLGeom)))
 
@@ -475,8 +475,8 @@ Partial Public Class JFLtoASCII
             Dim sLLGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", slineLL)
             ' Lines without a _GEOM value, including the header, are copied unchanged.
             If sLLGeom <> "" Then
-                Dim sEPSG29902Geom As String = ConvertLLGeomToGeom(sLLGeom)
-                slineLL = pelritoUtils.UpdateJSONField("_GEOM", sEPSG29902Geom, slineLL)
+                Dim sENGeom As String = ConvertLLGeomToGeom(sLLGeom)
+                slineLL = pelritoUtils.UpdateJSONField("_GEOM", sENGeom, slineLL)
 
             End If
             wFSO.WriteLine(slineLL)
@@ -670,19 +670,19 @@ Partial Public Class JFLtoASCII
         Dim batchResults As List(Of String) = New List(Of String)
         For Each sLine2 As String In sLines
             Dim sFromChn As String = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sLine2)
-            Dim sPointStart As Double = pelritoUtils.ToDouble(sFromChn)
+            Dim dPointStart As Double = pelritoUtils.ToDouble(sFromChn)
             Dim sToChn As String = pelritoUtils.ExtractJSONfield("END_CHAIN", sLine2)
-            Dim sPointEnd As Double = pelritoUtils.ToDouble(sToChn)
+            Dim dPointEnd As Double = pelritoUtils.ToDouble(sToChn)
             ' A zero END_CHAIN makes the record a point at its start chainage.
-            If sPointEnd = 0 Then sPointEnd = sPointStart
+            If dPointEnd = 0 Then dPointEnd = dPointStart
             Dim bMightBeInSegment As Boolean = False
             ' The start is tested against [dFrom, dTo) and the end against (dFrom, dTo]. The third
             ' test catches records that span the whole segment. For segment 20–40, a defect at
             ' 10–25 matches, while 10–20 and 40–50 do not. A point at 40 matches both this segment
             ' and 40–60.
-            If sPointStart >= dFrom And sPointStart < dTo Then bMightBeInSegment = True
-            If sPointEnd > dFrom And sPointEnd <= dTo Then bMightBeInSegment = True
-            If sPointStart < dFrom And sPointEnd >= dTo Then bMightBeInSegment = True
+            If dPointStart >= dFrom And dPointStart < dTo Then bMightBeInSegment = True
+            If dPointEnd > dFrom And dPointEnd <= dTo Then bMightBeInSegment = True
+            If dPointStart < dFrom And dPointEnd >= dTo Then bMightBeInSegment = True
             If bMightBeInSegment = True Then batchResults.Add(sLine2)
 
         Next

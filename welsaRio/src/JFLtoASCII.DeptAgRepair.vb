@@ -274,18 +274,18 @@ Partial Public Class JFLtoASCII
         sCOM = sCOM.Replace("<STATUS>", sStatus)
         sCOM = sCOM.Replace("<FIELD>", sField)
 
-        Dim sEPDQPath As String = "C:\DaldaRix\Digitiser\DigitiserQueue"
+        Dim sQueuePath As String = "C:\DaldaRix\Digitiser\DigitiserQueue"
 
         ' When the queue folder does not exist, the update is dropped without an error.
-        If Directory.Exists(sEPDQPath) = False Then
+        If Directory.Exists(sQueuePath) = False Then
 
             Exit Sub
 
         End If
 
-        Dim sUsrDT As String = sEPDQPath & "\AddJsonAttribute-" & Now.Ticks.ToString & ".djc"
-        sUsrDT = mkUnique(sUsrDT) ' which will guarantee uniqueness.
-        WriteCompleteFile(sUsrDT, sCOM)
+        Dim sCommandFile As String = sQueuePath & "\AddJsonAttribute-" & Now.Ticks.ToString & ".djc"
+        sCommandFile = mkUnique(sCommandFile) ' which will guarantee uniqueness.
+        WriteCompleteFile(sCommandFile, sCOM)
 
     End Sub
 
@@ -824,7 +824,7 @@ Partial Public Class JFLtoASCII
 
                     ' Any first cell containing "/" is treated as a repair row.
                     Dim sSectDirn As String = sFirstCellValue
-                    Dim sSectID As String = getCSVField(iColSCH, sRowValue, vbTab)
+                    Dim sStartChain As String = getCSVField(iColSCH, sRowValue, vbTab)
                     Dim sLane As String = getCSVField(iColSchLane, sRowValue, vbTab).Trim
                     Dim sPosn As String = getCSVField(icolJobNo, sRowValue, vbTab).Trim
                     Dim sDefect As String = getCSVField(iColDefectType, sRowValue, vbTab)
@@ -851,14 +851,14 @@ Partial Public Class JFLtoASCII
                         sSectLaneID = sSectLaneID.Replace(" ", "")
                         ' The FOID is built before the chainage is cut at "-". For example,
                         ' section A/1, chainage 120 and lane CL1 give HE-1D-A-1-120-CL1.
-                        Dim sfoid As String = "HE-1D-" & sSectDirn & "-" & sSectID & "-" & sSectLaneID
+                        Dim sfoid As String = "HE-1D-" & sSectDirn & "-" & sStartChain & "-" & sSectLaneID
                         sfoid = sfoid.Replace(" ", "").Replace("/", "-").Replace("&", "-")
 
                         ' A chainage range keeps only its start, so 120-135 becomes 120. The
                         ' trimmed value stays in place for later lanes on the same row.
-                        If sSectID.Contains("-") Then
+                        If sStartChain.Contains("-") Then
 
-                            sSectID = getCSVField(0, sSectID, "-")
+                            sStartChain = getCSVField(0, sStartChain, "-")
 
                         End If
 
@@ -911,16 +911,16 @@ Partial Public Class JFLtoASCII
                             End If
 
                             sGeom = PolyLinetoWKT(ptsTotal, False)
-                            sSectID = "0.0"
+                            sStartChain = "0.0"
                             sEndChain = CalcTotalLength(ptsTotal, False).ToString("0.0")
 
                         Else
 
                             ' Negative chainage is skipped. A section missing from the network
                             ' gives no geometry, so no record is written.
-                            If ToDouble(sSectID) >= 0 Then
+                            If ToDouble(sStartChain) >= 0 Then
 
-                                Dim dSectID As Double = ToDouble(sSectID)
+                                Dim dStartChain As Double = ToDouble(sStartChain)
                                 sClass = "RepairDesign"
                                 sStyle = "Blue,1"
 
@@ -946,8 +946,8 @@ Partial Public Class JFLtoASCII
 
                                     Dim ptsSegment As List(Of dPT3d) = New List(Of dPT3d)
                                     WKTtoPTS(sSegLine, ptsSegment)
-                                    Dim ptstart As dPT3d = CalcXYDownLine(ptsSegment, dSectID, dEstimatedOffset)
-                                    Dim dbrg As Double = CalcBearingDownLine(ptsSegment, dSectID)
+                                    Dim ptstart As dPT3d = CalcXYDownLine(ptsSegment, dStartChain, dEstimatedOffset)
+                                    Dim dbrg As Double = CalcBearingDownLine(ptsSegment, dStartChain)
 
                                     ' Transverse defects swap length and width, unless a
                                     ' Pavement Type layout has been seen in any file so far.
@@ -959,11 +959,11 @@ Partial Public Class JFLtoASCII
 
                                     End If
 
-                                    sGeom = MkRepairPoly(ptstart, dbrg, dLen, dWid, dSectID, ptsSegment, dEstimatedOffset)
+                                    sGeom = MkRepairPoly(ptstart, dbrg, dLen, dWid, dStartChain, ptsSegment, dEstimatedOffset)
 
                                     ' The end chain is the start plus the length after any
                                     ' swap, so 120 and 6.5 give 126.5.
-                                    sEndChain = (dSectID + dLen).ToString("0.0")
+                                    sEndChain = (dStartChain + dLen).ToString("0.0")
 
                                 End If
 
@@ -982,7 +982,7 @@ Partial Public Class JFLtoASCII
                             JsonEnt = JsonEnt & mkJSONpair("SectionID", sSectDirn) & ","
                             JsonEnt = JsonEnt & mkJSONpair("Direction", sDir) & ","
 
-                            JsonEnt = JsonEnt & mkJSONpair("start_chain", sSectID) & ","
+                            JsonEnt = JsonEnt & mkJSONpair("start_chain", sStartChain) & ","
                             JsonEnt = JsonEnt & mkJSONpair("end_chain", sEndChain) & ","
                             ' The area is length times width, and a swap does not change it.
                             JsonEnt = JsonEnt & mkJSONpair("Area", (dLen * dWid).ToString("0.00")) & ","

@@ -124,11 +124,11 @@ Partial Public Class JFLtoASCII
             swNEW.WriteLine(sJFLLine)
         Next
 
-        Dim sLines As String = GetNextTransition(sJFLLines)
+        Dim sTransition As String = GetNextTransition(sJFLLines)
         ' The stretch before the first transition has status "NA". After that the status is the
         ' _CLASS of the transition just passed.
         Dim sStatus As String = "NA"
-        Dim sDist As String = ExtractJSONfield("_GEOM", sLines)
+        Dim sTransitionGeom As String = ExtractJSONfield("_GEOM", sTransition)
         Dim dPTs As New List(Of dPT3d)
 
         Dim sLine As String
@@ -136,29 +136,29 @@ Partial Public Class JFLtoASCII
             sLine = sr.ReadLine
             If sLine Is Nothing Then Exit While
             If sLine.StartsWith("$GPGGA") Then
-                ' Despite the names, fields 15, 16 and 17 are the projected X, Y and Z that
+                ' Fields 15, 16 and 17 are the projected X, Y and Z that
                 ' ExportLogPoint appends after the 15 GPGGA-style fields, so GetDist compares
                 ' projected units, not degrees.
-                Dim dLat As Double = getCSVFieldN(15, sLine, ",") 'X Coord
-                Dim dLng As Double = getCSVFieldN(16, sLine, ",") 'Y Coord
-                Dim dAlt As Double = getCSVFieldN(17, sLine, ",") 'Z Coord
-                Dim d1 As New dPT3d(sDist)
-                If GetDist(dLat, dLng, d1.X, d1.Y) < 1 Then
-                    dPTs.Add(New dPT3d(dLat, dLng, dAlt))
+                Dim dX As Double = getCSVFieldN(15, sLine, ",") 'X Coord
+                Dim dY As Double = getCSVFieldN(16, sLine, ",") 'Y Coord
+                Dim dZ As Double = getCSVFieldN(17, sLine, ",") 'Z Coord
+                Dim ptTransition As New dPT3d(sTransitionGeom)
+                If GetDist(dX, dY, ptTransition.X, ptTransition.Y) < 1 Then
+                    dPTs.Add(New dPT3d(dX, dY, dZ))
                     Dim sWKT As String = PolyLinetoWKT(dPTs, False)
                     Dim sJSON As String = "{_CLASS:""" & sClass & """,_FOID:""" & lFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},"
                     swNEW.WriteLine(sJSON)
-                    sStatus = ExtractJSONfield("_CLASS", sLines)
-                    sLines = GetNextTransition(sJFLLines)
-                    sDist = ExtractJSONfield("_GEOM", sLines)
+                    sStatus = ExtractJSONfield("_CLASS", sTransition)
+                    sTransition = GetNextTransition(sJFLLines)
+                    sTransitionGeom = ExtractJSONfield("_GEOM", sTransition)
                     lFOID = lFOID + 1
                     dPTs.Clear()
 
                     ' The transition point also starts the next polyline, so consecutive polylines
                     ' join.
-                    dPTs.Add(New dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New dPT3d(dX, dY, dZ))
                 Else
-                    dPTs.Add(New dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New dPT3d(dX, dY, dZ))
                 End If
             End If
         End While

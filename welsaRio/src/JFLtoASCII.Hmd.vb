@@ -146,7 +146,7 @@ Partial Public Class JFLtoASCII
 
 
     Private Function CalcCarriagewayWidth(ByVal dRunChn As Double, ByVal sDefectXSPToProcess As String, ByVal sLines As List(Of String)) As Double
-        Dim defaults As Double = 3.0
+        Dim dWidth As Double = 3.0
         Dim thisClass, thisXSP, thisStartCHain, newWidth As String
         For Each sLine In sLines
 
@@ -162,9 +162,9 @@ Partial Public Class JFLtoASCII
             ' not the one with the greatest start. Example: widths 7.3 at 0 and 6.5 at 100 give
             ' 6.5 at chainage 120 only if they are listed in that order. With no match, 3.0 is
             ' returned.
-            If pelritoUtils.ToDouble(thisStartCHain) <= dRunChn Then defaults = pelritoUtils.ToDouble(newWidth)
+            If pelritoUtils.ToDouble(thisStartCHain) <= dRunChn Then dWidth = pelritoUtils.ToDouble(newWidth)
         Next
-        Return defaults
+        Return dWidth
 
     End Function
     Private Function CountOnSection(ByVal sXSP As String, ByVal sDefects As List(Of String)) As Integer
@@ -265,8 +265,8 @@ Partial Public Class JFLtoASCII
                 For Each sFullKey In lDefectCodes
                     pelritoUtils.AppendToFile(sTempLogFile, "    Procressing Defect:" & sFullKey)
                     Dim dTotalAreaOfDefect As Double = 0.0
-                    Dim dTotalLengthOfDefect As Double = 0
-                    Dim DepthTotal As Double = 0
+                    Dim dTotalDepthOfDefect As Double = 0
+                    Dim dTotalQuantity As Double = 0
                     Dim iNumberOfDefect As Integer = 0
                     Dim iNumberOfTraversePoints As Integer = 0
                     Dim iCalcWidth As Integer
@@ -348,7 +348,7 @@ Partial Public Class JFLtoASCII
                         Dim dEquivQuantity As Double = 0.0
                         ' Only BTC1 and BTC2 can reach this with an ATTRIB2 quantity; a zero or
                         ' unparsed value becomes 1 on the next line, so each record adds at least
-                        ' one to DepthTotal.
+                        ' one to dTotalQuantity.
                         If sDefCode = "BTC1" Or sDefCode = "BTC2" Or sDefCode = "?BSP" Or sDefCode = "?KSP" Or sDefCode = "?CSP" Or sDefCode = "?FSP" Then dEquivQuantity = pelritoUtils.ToDouble(sAtt2)
                         If dEquivQuantity = 0 Then dEquivQuantity = 1
 
@@ -369,10 +369,10 @@ Partial Public Class JFLtoASCII
 
                         Dim iDefectLengthInThisSegment As Integer = (iEndChn - iStartChn)
                         'calculate area etc....
-                        DepthTotal = DepthTotal + dEquivQuantity
+                        dTotalQuantity = dTotalQuantity + dEquivQuantity
                         iNumberOfDefect = iNumberOfDefect + iDefectLengthInThisSegment
                         pelritoUtils.AppendToFile(sTempLogFile, "        Length of Defect in Segment:" & iDefectLengthInThisSegment)
-                        pelritoUtils.AppendToFile(sTempLogFile, "        Total Count of Defects in Segment:" & DepthTotal)
+                        pelritoUtils.AppendToFile(sTempLogFile, "        Total Count of Defects in Segment:" & dTotalQuantity)
                         pelritoUtils.AppendToFile(sTempLogFile, "        Total Length of Defect in Segment:" & iNumberOfDefect)
                         If isAreaDefectCode(sDefCode) Then
                             ' Area is clipped length times WIDTH. Example: 12 m at 0.5 wide gives
@@ -383,8 +383,8 @@ Partial Public Class JFLtoASCII
                             pelritoUtils.AppendToFile(sTempLogFile, "        Area of Defect in Segment:" & dArea)
                             pelritoUtils.AppendToFile(sTempLogFile, "        Total Area of Defect in Segment:" & dTotalAreaOfDefect)
                         ElseIf isLinearDefectCode(sDefCode) Then
-                            dTotalLengthOfDefect += pelritoUtils.ToDouble(sDepth)
-                            pelritoUtils.AppendToFile(sTempLogFile, "        Total Depth Defect in Segment(For Averaging):" & dTotalLengthOfDefect)
+                            dTotalDepthOfDefect += pelritoUtils.ToDouble(sDepth)
+                            pelritoUtils.AppendToFile(sTempLogFile, "        Total Depth Defect in Segment(For Averaging):" & dTotalDepthOfDefect)
                         End If
                     Next
                     ' A dropped group writes nothing and does not advance iResnum, so numbering
@@ -412,11 +412,11 @@ Partial Public Class JFLtoASCII
                         ' metres, not a count of records.
                         sOBValLine = "2,," & iNumberOfDefect.ToString("0") & ",V"
                         If sDefCodeToSearchFor = "BRUT" Then
-                            ' Despite the names, dTotalLengthOfDefect holds summed BRUT depth and
-                            ' DepthTotal holds the record count. Example: depths 10 and 20 on two
-                            ' records give 30 / 2 = 15, written as "6,,15,V". With no depth the
+                            ' The mean depth: the summed BRUT depth over the record count (each
+                            ' BRUT record adds 1 to dTotalQuantity). Example: depths 10 and 20 on
+                            ' two records give 30 / 2 = 15, written as "6,,15,V". With no depth the
                             ' length record above stays.
-                            If dTotalLengthOfDefect > 0 Then sOBValLine = "6,," & (dTotalLengthOfDefect / DepthTotal).ToString("0") & ",V"
+                            If dTotalDepthOfDefect > 0 Then sOBValLine = "6,," & (dTotalDepthOfDefect / dTotalQuantity).ToString("0") & ",V"
                         End If
                         If sDefCodeToSearchFor = "BCRW" Then
                             If iCalcWidth = 0 Then iCalcWidth = 1
@@ -439,11 +439,11 @@ Partial Public Class JFLtoASCII
                             ' on a 3.0 m lane give 9 / 3 = 3, written as "4,,3,V". A single 1 on a
                             ' 3.0 m lane gives 0.33, which rounds to 0, and the next line then
                             ' suppresses the whole observation.
-                            Dim dEquivalentSurfaceRow1 As Double = Math.Round(DepthTotal / dCarriagewayWidth)
+                            Dim dEquivalentSurfaceRow1 As Double = Math.Round(dTotalQuantity / dCarriagewayWidth)
                             sOBValLine = "4,," & dEquivalentSurfaceRow1.ToString("0") & ",V"
                             If dEquivalentSurfaceRow1 = 0 Then sOutputLine = ""
                         Else
-                            sOBValLine = "4,," & DepthTotal.ToString("0") & ",V"
+                            sOBValLine = "4,," & dTotalQuantity.ToString("0") & ",V"
                         End If
                     Else
                         pelritoUtils.ShowError("UNKNOWN Defect Type:" & sDefCodeToSearchFor)

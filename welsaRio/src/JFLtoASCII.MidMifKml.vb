@@ -245,7 +245,7 @@ Partial Public Class JFLtoASCII
                 Next
                 sWKT = PolyLinetoWKT(mypts, False)
             Else
-                Dim sSplinePLine As String = ""
+                Dim sMultiPLine As String = ""
                 Dim mypts As New List(Of dPT3d)
                 Dim iSegs As Integer = getCSVFieldI(2, sLine, " ")
                 For i As Integer = 1 To iSegs
@@ -259,10 +259,10 @@ Partial Public Class JFLtoASCII
                                             0.0))
 
                     Next
-                    sSplinePLine &= PolyLinetoWKT(mypts, False) & "|"
+                    sMultiPLine &= PolyLinetoWKT(mypts, False) & "|"
                     mypts.Clear()
                 Next
-                sWKT = sSplinePLine.Trim(CType("|", Char))
+                sWKT = sMultiPLine.Trim(CType("|", Char))
             End If
         ElseIf sLine.StartsWith("line") Then
             Dim myLineSeg As New List(Of dPT3d)
@@ -356,7 +356,7 @@ Partial Public Class JFLtoASCII
                             Dim icount As Integer = getCharCount(vMIFGeom, "|")
                             For i As Integer = 0 To icount
 
-                                Dim sSplineMIFGeom As String = getCSVField(i, vMIFGeom, "|")
+                                Dim sMIFGeomPart As String = getCSVField(i, vMIFGeom, "|")
                                 Dim sCSV As String = ConvertSingleLineMIDtoJSON(myATP, sLine, sFOID)
                                 'built json _geom field
                                 Dim sStyle As String
@@ -368,7 +368,7 @@ Partial Public Class JFLtoASCII
                                 End If
                                 Dim sJSON As String = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & _
                                                             ExportHelper.mkJSONpair("_FOID", sFOID) & "," & _
-                                                            ExportHelper.mkJSONpair("_GEOM", sSplineMIFGeom) & "," & _
+                                                            ExportHelper.mkJSONpair("_GEOM", sMIFGeomPart) & "," & _
                                                             ExportHelper.mkJSONpair("_STYLE", sStyle) & "," & sCSV & "}" & ","
                                 swJFL.WriteLine(sJSON)
                             Next
@@ -416,7 +416,7 @@ Partial Public Class JFLtoASCII
     Private Function ConvertSingleLineJSONtoKMLplacemark(ByRef myCoordSys As DesktopCoordSysConverter, sJSON As String) As String
         '_STYLE:"green,star,arrow,cross,plus,diamond,house,school","red    +"
         'check joblogadd when converting multiline json
-        Dim sKMLPlaceMarker As String = ""
+        Dim sKMLCoordinates As String = ""
         Dim myFields As List(Of String) = ExtractJSONFieldNames(sJSON)
         Dim sClass As String = ExtractJSONfield("_CLASS", sJSON)
         Dim sFOID As String = ExtractJSONfield("_FOID", sJSON)
@@ -427,7 +427,7 @@ Partial Public Class JFLtoASCII
         Dim sCLOSE As String = ""
 
         'prepare header stuf placemark,description,attribs,style,end attribs,end description
-        Dim sKMLDescription As String = "<Placemark>" & Environment.NewLine &
+        Dim sKMLPlacemark As String = "<Placemark>" & Environment.NewLine &
             "<name>" & sClass & " " & sFOID & "</name>" & Environment.NewLine &
             "<description>" & Environment.NewLine & "<![CDATA[<table border=" & Chr(34) & "0" & Chr(34) & " width=480>" & Environment.NewLine
 
@@ -458,22 +458,22 @@ Partial Public Class JFLtoASCII
                     If myPt.Y < 0 Then
                         Return ""
                     End If
+                    Dim dLat As Double = 0
                     Dim dLng As Double = 0
-                    Dim dlat As Double = 0
                     Dim dAlt As Double
-                    myCoordSys.ENZtoLatLngAlt(myPt.X, myPt.Y, myPt.Z, dLng, dlat, dAlt)
-                    sKMLPlaceMarker = dlat.ToString("0.000000") & "," & dLng.ToString("0.000000") & ",0"
+                    myCoordSys.ENZtoLatLngAlt(myPt.X, myPt.Y, myPt.Z, dLat, dLng, dAlt)
+                    sKMLCoordinates = dLng.ToString("0.000000") & "," & dLat.ToString("0.000000") & ",0"
                     sGeomType = "Point"
                 ElseIf sValue.StartsWith("LINESTRING") Then
                     Dim myPts As New List(Of dPT3d)
                     WKTtoPTS(sValue, myPts)
-                    sKMLPlaceMarker = ""
+                    sKMLCoordinates = ""
                     For Each myPt As dPT3d In myPts
+                        Dim dLat As Double = 0
                         Dim dLng As Double = 0
-                        Dim dlat As Double = 0
                         Dim dAlt As Double
-                        myCoordSys.ENZtoLatLngAlt(myPt.X, myPt.Y, myPt.Z, dLng, dlat, dAlt)
-                        sKMLPlaceMarker &= dlat.ToString("0.000000") & "," & dLng.ToString("0.000000") & ",0 " & Environment.NewLine
+                        myCoordSys.ENZtoLatLngAlt(myPt.X, myPt.Y, myPt.Z, dLat, dLng, dAlt)
+                        sKMLCoordinates &= dLng.ToString("0.000000") & "," & dLat.ToString("0.000000") & ",0 " & Environment.NewLine
                     Next
                     sGeomType = "LineString"
                 ElseIf sValue.StartsWith("POLYGON") Then
@@ -481,13 +481,13 @@ Partial Public Class JFLtoASCII
                     WKTtoPTS(sValue, myPts)
                     sOUTER = "<outerBoundaryIs>" & Environment.NewLine & "<LinearRing>" & Environment.NewLine
                     sCLOSE = "</LinearRing>" & Environment.NewLine & "</outerBoundaryIs>" & Environment.NewLine
-                    sKMLPlaceMarker = ""
+                    sKMLCoordinates = ""
                     For Each myPt As dPT3d In myPts
+                        Dim dLat As Double = 0
                         Dim dLng As Double = 0
-                        Dim dlat As Double = 0
                         Dim dAlt As Double
-                        myCoordSys.ENZtoLatLngAlt(myPt.X, myPt.Y, myPt.Z, dLng, dlat, dAlt)
-                        sKMLPlaceMarker &= dlat.ToString("0.000000") & "," & dLng.ToString("0.000000") & ",0 " & Environment.NewLine
+                        myCoordSys.ENZtoLatLngAlt(myPt.X, myPt.Y, myPt.Z, dLat, dLng, dAlt)
+                        sKMLCoordinates &= dLng.ToString("0.000000") & "," & dLat.ToString("0.000000") & ",0 " & Environment.NewLine
                     Next
                     sGeomType = "Polygon"
                 End If
@@ -496,7 +496,7 @@ Partial Public Class JFLtoASCII
 
             'add regular "<tr><td>" & sFieldName & "</td><tdbgcolor="ffcccc">" & sValue & "</td></tr>" & Environment.NewLine
             If Not bHandledAsSpecialCase Then
-                sKMLDescription &= "<tr><td>" & sFieldName & "</td><td><b>" & sValue & "</td></tr>" & Environment.NewLine
+                sKMLPlacemark &= "<tr><td>" & sFieldName & "</td><td><b>" & sValue & "</td></tr>" & Environment.NewLine
             End If
         Next
 
@@ -506,11 +506,11 @@ Partial Public Class JFLtoASCII
         Dim sStyle As String = sColour & "Pin"
         If sClass.ToLower.StartsWith("mx") Then sStyle = "globe"
 
-        sKMLDescription &= "</table>" & Environment.NewLine & "]]>" & Environment.NewLine & "</description>"
-        sKMLDescription &= "<styleUrl>#" & sStyle & "</styleUrl>" & Environment.NewLine &
-                    "<" & sGeomType & ">" & Environment.NewLine & sOUTER & "<coordinates>" & sKMLPlaceMarker & "</coordinates>" & Environment.NewLine & sCLOSE & "</" & sGeomType & ">" & Environment.NewLine &
+        sKMLPlacemark &= "</table>" & Environment.NewLine & "]]>" & Environment.NewLine & "</description>"
+        sKMLPlacemark &= "<styleUrl>#" & sStyle & "</styleUrl>" & Environment.NewLine &
+                    "<" & sGeomType & ">" & Environment.NewLine & sOUTER & "<coordinates>" & sKMLCoordinates & "</coordinates>" & Environment.NewLine & sCLOSE & "</" & sGeomType & ">" & Environment.NewLine &
                     "</Placemark>" & Environment.NewLine
-        Return sKMLDescription
+        Return sKMLPlacemark
     End Function
 
     Private Function UnpackKMZ(sKMZ As String) As String

@@ -786,9 +786,9 @@ Partial Public Class JFLtoASCII
     Private Function getMIDMIFStyle(ByVal sClass As String, ByVal sGEOM As String) As Object
         Dim sStyle As String = ""
 
-        Dim sTemplateMID As String = pelritoUtils.GetMyDaldarixFormsFolder() & "\Templates\MidMif\" & sClass & ".MIF"
-        If File.Exists(sTemplateMID) Then
-            Dim sMIFLines As String = File.ReadAllText(sTemplateMID)
+        Dim sTemplateMIF As String = pelritoUtils.GetMyDaldarixFormsFolder() & "\Templates\MidMif\" & sClass & ".MIF"
+        If File.Exists(sTemplateMIF) Then
+            Dim sMIFLines As String = File.ReadAllText(sTemplateMIF)
             ' The style is the text from the first "Symbol" after "Data", or the first "Pen" when
             ' there is none, up to the end of that line. A "Data" at the very start of the file is
             ' not found.

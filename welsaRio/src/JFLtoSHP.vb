@@ -910,7 +910,6 @@ Public Class JFLtoSHP
         Dim pos As Long
         Dim len As Integer
         Dim recnum As Integer
-        Dim sWKT As String
         Dim myElev As Double
 
         Dim erase_me As Boolean = False
@@ -944,11 +943,11 @@ Public Class JFLtoSHP
 
             Case 3, 5, 13, 15, 23, 25 ' poly, polyline
                 ' works on polyline the same as 
-                Dim Close As Boolean
+                Dim bClosed As Boolean
                 If SHP.shapetype = 5 Or SHP.shapetype = 15 Or SHP.shapetype = 25 Then
-                    Close = True
+                    bClosed = True
                 Else
-                    Close = False
+                    bClosed = False
                 End If
 
 
@@ -972,11 +971,11 @@ Public Class JFLtoSHP
                     Dim pt As New pelritoMaths.dPT3d(0, 0, 0)
 
 
-                    Dim lineType As String = ""
-                    If (Close) Then
-                        lineType = "POLYGON("
+                    Dim sWKT As String = ""
+                    If (bClosed) Then
+                        sWKT = "POLYGON("
                     Else
-                        lineType = "LINESTRING("
+                        sWKT = "LINESTRING("
 
                     End If
                     Dim ptList As New List(Of pelritoMaths.dPT3d)
@@ -1004,14 +1003,14 @@ Public Class JFLtoSHP
                     End If
 
                     For Each pt3d In ptList
-                        lineType += pt3d.X.ToString("0.0000000") + " " + pt3d.Y.ToString("0.0000000") + " " + pt3d.Z.ToString("0.000") + ","
+                        sWKT += pt3d.X.ToString("0.0000000") + " " + pt3d.Y.ToString("0.0000000") + " " + pt3d.Z.ToString("0.000") + ","
                     Next
 
-                    lineType = lineType.TrimEnd(",")
-                    If Close Then
-                        lineType += ")"
+                    sWKT = sWKT.TrimEnd(",")
+                    If bClosed Then
+                        sWKT += ")"
                     Else
-                        lineType += ")"
+                        sWKT += ")"
                     End If
 
                     If SHPL.NumPoints > 0 Then
@@ -1021,7 +1020,7 @@ Public Class JFLtoSHP
                     If erase_me Then
                         lsDuplicates.Add("POINT(" & pt.X & " " & pt.Y & ")")
                     Else
-                        lsDuplicates.Add(lineType)
+                        lsDuplicates.Add(sWKT)
                     End If
 
 
@@ -1040,7 +1039,7 @@ Public Class JFLtoSHP
                     'at the moment just bodge together the shape
                     For i = 0 To SHPL.NumParts - 1
                         Dim iStart, iEnd As Integer
-                        If (Close) Then
+                        If (bClosed) Then
                             sOutput = "POLYGON("
                         Else
                             sOutput = "LINESTRING("
@@ -1062,7 +1061,7 @@ Public Class JFLtoSHP
                         Next
 
                         sOutput = sOutput.TrimEnd(",")
-                        If (Close) Then
+                        If (bClosed) Then
                             sOutput += ")"
                         Else
                             sOutput += ")"
@@ -1132,14 +1131,14 @@ Public Class JFLtoSHP
         If (IO.Directory.Exists(sLayerTemplateFolder) = False) Then
             Exit Sub
         End If
-        Dim sFolders As String()
+        Dim sMXDFiles As String()
         Dim sTargetFolderName As String
         sTargetFolderName = System.IO.Path.GetFileName(sExportFolder)
 
-        sFolders = Directory.GetFiles(sLayerTemplateFolder, "*.mxd")
-        If (sFolders.Length = 0) Then Exit Sub
+        sMXDFiles = Directory.GetFiles(sLayerTemplateFolder, "*.mxd")
+        If (sMXDFiles.Length = 0) Then Exit Sub
 
-        Dim sLayerFullFile As String = sFolders(0)
+        Dim sLayerFullFile As String = sMXDFiles(0)
         Dim sTargetLayerFile As String = sExportFolder + "\" + sTargetFolderName + ".mxd"
         pelritoUtils.CopyFile(sLayerFullFile, sTargetLayerFile)
     End Sub
@@ -1147,7 +1146,7 @@ Public Class JFLtoSHP
         'Open a DBF shap pair and write the details to them
         ' importantly sFolder is the folder to put the export in!
         Dim myDBFATP As New List(Of ExportHelper.FieldDefEntry)
-        Dim sSHPLine As String
+        Dim sDBFLine As String
         Dim iRecLen, iPos As Integer
 
         Dim iDBFhandle As Integer = -1
@@ -1218,10 +1217,10 @@ Public Class JFLtoSHP
 
                     Dim iRecNo As Integer
                     ' write some actual data into the file
-                    sSHPLine = " " + BuildDBFLine(sline, myDBFATP)
+                    sDBFLine = " " + BuildDBFLine(sline, myDBFATP)
 
                     If iDBFhandle <> -1 Then
-                        FilePut(iDBFhandle, sSHPLine, , False) ' no pading or delimating
+                        FilePut(iDBFhandle, sDBFLine, , False) ' no pading or delimating
                     End If
 
 
