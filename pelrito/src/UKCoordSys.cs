@@ -47,13 +47,13 @@ namespace pelrito
             Double dB_SemiMinor = Math.Sqrt( Math.Pow(NGSM,2) - Math.Pow(NGSM,2) * NGECC);
             Double dn = (NGSM - dB_SemiMinor) / (NGSM + dB_SemiMinor); 
 
-            Double drho = (NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow( (Math.Sin(dLatR)), 2 ) ) , -0.5 )); 
+            Double dNu = (NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow( (Math.Sin(dLatR)), 2 ) ) , -0.5 )); 
                             // Radius of curvature in the prime vertical plane * Fo
 
-            Double dNu = NGSM * NGSF * (1 - NGECC) * Math.Pow((1-NGECC * Math.Pow(Math.Sin(dLatR), 2 )) , -1.5 ) ;    
+            Double drho = NGSM * NGSF * (1 - NGECC) * Math.Pow((1-NGECC * Math.Pow(Math.Sin(dLatR), 2 )) , -1.5 ) ;    
                             // Radius of curvature in the meridian plane * Fo
             
-            Double du1 = (drho/dNu) - 1;
+            Double dEta2 = (dNu/drho) - 1;
 
             Double  dM1 = (1 + dn + 1.25 * (Math.Pow(dn,2)) + 1.25 * (Math.Pow(dn, 3))) * (dLatR - NGLAT); // Value for for m1
             Double dM2 = (3 * dn + 3 * dn * dn + 2.625 * (Math.Pow(dn, 3 ))) * Math.Sin(dLatR - NGLAT) * Math.Cos(dLatR + NGLAT); //Value for m2
@@ -66,14 +66,14 @@ namespace pelrito
 
      
 		    dN1 = dM + NGN; //; First term of N equation
-		    dN2 = ((0.5) * drho * (Math.Sin(dLatR) * Math.Cos(dLatR))); // Further terms 
-		    dN3 = ((0.041666666666666664) * drho * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR), 3)) * (5 - (Math.Pow(Math.Tan(dLatR), 2)) + 9 * du1)); 
-            dN4 = (drho/720) * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR),5)) * (61 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4))); 
+		    dN2 = ((0.5) * dNu * (Math.Sin(dLatR) * Math.Cos(dLatR))); // Further terms 
+		    dN3 = ((0.041666666666666664) * dNu * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR), 3)) * (5 - (Math.Pow(Math.Tan(dLatR), 2)) + 9 * dEta2)); 
+            dN4 = (dNu/720) * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR),5)) * (61 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4))); 
 
 		    //Calculate E terms
-            Double dE1 = drho * Math.Cos(dLatR); //; First term of E equation
-		    Double dE2 = (drho / 6) * (Math.Pow(Math.Cos(dLatR), 3)) * (((drho) / (dNu)) - (Math.Pow(Math.Tan(dLatR), 2))); // Further terms
-	        Double dE3 =(  (drho / 120) * (Math.Pow(Math.Cos(dLatR), 5)) *(5 - 18 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4)) + 14 * du1 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) * du1));
+            Double dE1 = dNu * Math.Cos(dLatR); //; First term of E equation
+		    Double dE2 = (dNu / 6) * (Math.Pow(Math.Cos(dLatR), 3)) * (((dNu) / (drho)) - (Math.Pow(Math.Tan(dLatR), 2))); // Further terms
+	        Double dE3 =(  (dNu / 120) * (Math.Pow(Math.Cos(dLatR), 5)) *(5 - 18 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4)) + 14 * dEta2 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) * dEta2));
 
             Double dLngDiff = dLngR - NGLNG;
 
@@ -103,20 +103,20 @@ namespace pelrito
             }
 
             Double dGridSize = 1000;
-            Int64 iSkipBytes = 71;
+            Int64 iRecordsPerRow = 71;
             Int64 iBytesPerPoint = 4;
 
             FileStream fsOSTN = System.IO.File.Open(_sCorrectionFile, FileMode.Open, FileAccess.Read);
             BinaryReader brOSTN = new BinaryReader(fsOSTN);
 
             dGridSize = 5000;
-            iSkipBytes = 141;
+            iRecordsPerRow = 141;
             iBytesPerPoint = 6;
 
             if (_bOSTN15)
             {
                 dGridSize = 1000;
-                iSkipBytes = 701;
+                iRecordsPerRow = 701;
                 iBytesPerPoint = 6;
             }
 
@@ -149,14 +149,14 @@ namespace pelrito
                         break;
                 }
 
-                iRec = iE + iRecD + (iN + iRecA) * iSkipBytes;
+                iRec = iE + iRecD + (iN + iRecA) * iRecordsPerRow;
 
 
                 dShift[i].rec = iRec;
 
                 if (dShift[i].rec > 0 && dShift[i].rec * iBytesPerPoint < fsOSTN.Length)
                 {
-                    brOSTN.BaseStream.Position = ((long)(dShift[i].rec * iBytesPerPoint));
+                    brOSTN.BaseStream.Position = dShift[i].rec * iBytesPerPoint;
                     sx = brOSTN.ReadInt16();
                     sy = brOSTN.ReadInt16();
                     sz = brOSTN.ReadInt16();
@@ -246,8 +246,8 @@ namespace pelrito
             Double dn;
             Double dE_Zero;
             Double dN_Zero;
-            Double drho;
             Double dNu;
+            Double drho;
             Double dEta2;
 
             Double dP;
@@ -269,21 +269,21 @@ namespace pelrito
 
             Double dGridSize = 1000;
 
-            Int64 iSkipBytes = 71;
+            Int64 iRecordsPerRow = 71;
             Int64 iBytesPerPoint = 4;
 
             FileStream fsOSTN = System.IO.File.Open(_sCorrectionFile, FileMode.Open, FileAccess.Read);
             BinaryReader brOSTN = new BinaryReader(fsOSTN);
 
-            //OSTN02 Skip bytes and bytes per points
+            //OSTN02 records per row and bytes per point
             dGridSize = 5000;
-            iSkipBytes = 141;
+            iRecordsPerRow = 141;
             iBytesPerPoint = 6;
 
             if (_bOSTN15)
             {
                 dGridSize = 1000;
-                iSkipBytes = 701;
+                iRecordsPerRow = 701;
                 iBytesPerPoint = 6;
             }
 
@@ -316,13 +316,13 @@ namespace pelrito
                         break;
                 }
 
-                iRec = iE + iRecD + (iN + iRecA) * iSkipBytes;
+                iRec = iE + iRecD + (iN + iRecA) * iRecordsPerRow;
 
                 dShift[i].rec = iRec;
 
                 if (dShift[i].rec > 0 && dShift[i].rec * iBytesPerPoint < fsOSTN.Length)
                 {
-                    brOSTN.BaseStream.Position = ((long)(dShift[i].rec * iBytesPerPoint));
+                    brOSTN.BaseStream.Position = dShift[i].rec * iBytesPerPoint;
                     sx = brOSTN.ReadInt16();
                     sy = brOSTN.ReadInt16();
                     sz = brOSTN.ReadInt16();
@@ -387,23 +387,23 @@ namespace pelrito
                 dM = dEsq * NGSF * (dM1 - dM2 + dM3 - dM4); // Meridional Arc M
 	        }
 
-            drho = NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -0.5);
-            dNu = NGSM * NGSF * (1 - NGECC) * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -1.5);
-            dEta2 = (drho / dNu) - 1;
+            dNu = NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -0.5);
+            drho = NGSM * NGSF * (1 - NGECC) * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -1.5);
+            dEta2 = (dNu / drho) - 1;
 
-	        dP = Math.Tan( dLat ) / ( 2 * dNu * drho);
+	        dP = Math.Tan( dLat ) / ( 2 * drho * dNu);
 
-	        dQ = Math.Tan( dLat ) / ( 24 * ( dNu * Math.Pow(drho, 3) ) ) * ( 5 + 3 * Math.Pow( Math.Tan(dLat), 2 ) + dEta2 - 9 * Math.Pow( Math.Tan( dLat ), 2 ) * dEta2 ) ;
+	        dQ = Math.Tan( dLat ) / ( 24 * ( drho * Math.Pow(dNu, 3) ) ) * ( 5 + 3 * Math.Pow( Math.Tan(dLat), 2 ) + dEta2 - 9 * Math.Pow( Math.Tan( dLat ), 2 ) * dEta2 ) ;
 
-	        dXy = Math.Tan( dLat ) / ( 720 * ( dNu * Math.Pow(drho, 5)) ) * (61 + 90 * Math.Pow( ( Math.Tan(dLat) ), 2) + 45 * Math.Pow( ( Math.Tan(dLat) ), 4) );
+	        dXy = Math.Tan( dLat ) / ( 720 * ( drho * Math.Pow(dNu, 5)) ) * (61 + 90 * Math.Pow( ( Math.Tan(dLat) ), 2) + 45 * Math.Pow( ( Math.Tan(dLat) ), 4) );
 
-	        dXv = 1 / Math.Cos( dLat ) / drho ;
+	        dXv = 1 / Math.Cos( dLat ) / dNu ;
 
-	        dXw = 1 / Math.Cos( dLat ) / ( 6 * Math.Pow(drho, 3) ) * ( drho / dNu + 2 * Math.Pow( ( Math.Tan(dLat) ), 2) );
+	        dXw = 1 / Math.Cos( dLat ) / ( 6 * Math.Pow(dNu, 3) ) * ( dNu / drho + 2 * Math.Pow( ( Math.Tan(dLat) ), 2) );
 
-	        dXx = 1 / Math.Cos( dLat ) / (120 * Math.Pow(drho, 5)) * ( 5 + 28 * Math.Pow( (Math.Tan(dLat)) ,2) + 24 * Math.Pow( (Math.Tan(dLat)), 4) );
+	        dXx = 1 / Math.Cos( dLat ) / (120 * Math.Pow(dNu, 5)) * ( 5 + 28 * Math.Pow( (Math.Tan(dLat)) ,2) + 24 * Math.Pow( (Math.Tan(dLat)), 4) );
 
-	        dEe = 1 / Math.Cos( dLat ) / ( 5040 * Math.Pow(drho, 7)) * ( 61 + 662 * Math.Pow( (Math.Tan(dLat)) , 2) + 1320 * Math.Pow( (Math.Tan(dLat)) , 4 ) + 720 * Math.Pow( (Math.Tan(dLat)) , 6));
+	        dEe = 1 / Math.Cos( dLat ) / ( 5040 * Math.Pow(dNu, 7)) * ( 61 + 662 * Math.Pow( (Math.Tan(dLat)) , 2) + 1320 * Math.Pow( (Math.Tan(dLat)) , 4 ) + 720 * Math.Pow( (Math.Tan(dLat)) , 6));
 
 
             //Lat Final
@@ -449,13 +449,13 @@ namespace pelrito
             Double dB_SemiMinor = Math.Sqrt(Math.Pow(NGSM, 2) - Math.Pow(NGSM, 2) * NGECC);
             Double dn = (NGSM - dB_SemiMinor) / (NGSM + dB_SemiMinor);
 
-            Double drho = (NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow((Math.Sin(dLatR)), 2)), -0.5));
+            Double dNu = (NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow((Math.Sin(dLatR)), 2)), -0.5));
             // Radius of curvature in the prime vertical plane * Fo
 
-            Double dNu = NGSM * NGSF * (1 - NGECC) * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLatR), 2)), -1.5);
+            Double drho = NGSM * NGSF * (1 - NGECC) * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLatR), 2)), -1.5);
             // Radius of curvature in the meridian plane * Fo
 
-            Double du1 = (drho / dNu) - 1;
+            Double dEta2 = (dNu / drho) - 1;
 
             Double dM1_f = (1 + dn + 1.25 * (Math.Pow(dn, 2)) + 1.25 * (Math.Pow(dn, 3))) * (dLatR - NGLAT); // Value for for m1
             Double dM2_f = (3 * dn + 3 * dn * dn + 2.625 * (Math.Pow(dn, 3))) * Math.Sin(dLatR - NGLAT) * Math.Cos(dLatR + NGLAT); //Value for m2
@@ -468,14 +468,14 @@ namespace pelrito
 
 
             dM1 = dM_f + NGN; //; First term of N equation
-            dM2 = ((0.5) * drho * (Math.Sin(dLatR) * Math.Cos(dLatR))); // Further terms 
-            dM3 = ((0.041666666666666664) * drho * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR), 3)) * (5 - (Math.Pow(Math.Tan(dLatR), 2)) + 9 * du1));
-            dM4 = (drho / 720) * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR), 5)) * (61 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4)));
+            dM2 = ((0.5) * dNu * (Math.Sin(dLatR) * Math.Cos(dLatR))); // Further terms 
+            dM3 = ((0.041666666666666664) * dNu * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR), 3)) * (5 - (Math.Pow(Math.Tan(dLatR), 2)) + 9 * dEta2));
+            dM4 = (dNu / 720) * (Math.Sin(dLatR)) * (Math.Pow(Math.Cos(dLatR), 5)) * (61 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4)));
 
             //Calculate E terms
-            Double dE1 = drho * Math.Cos(dLatR); //; First term of E equation
-            Double dE2 = (drho / 6) * (Math.Pow(Math.Cos(dLatR), 3)) * (((drho) / (dNu)) - (Math.Pow(Math.Tan(dLatR), 2))); // Further terms
-            Double dE3 = ((drho / 120) * (Math.Pow(Math.Cos(dLatR), 5)) * (5 - 18 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4)) + 14 * du1 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) * du1));
+            Double dE1 = dNu * Math.Cos(dLatR); //; First term of E equation
+            Double dE2 = (dNu / 6) * (Math.Pow(Math.Cos(dLatR), 3)) * (((dNu) / (drho)) - (Math.Pow(Math.Tan(dLatR), 2))); // Further terms
+            Double dE3 = ((dNu / 120) * (Math.Pow(Math.Cos(dLatR), 5)) * (5 - 18 * (Math.Pow(Math.Tan(dLatR), 2)) + (Math.Pow(Math.Tan(dLatR), 4)) + 14 * dEta2 - 58 * (Math.Pow(Math.Tan(dLatR), 2)) * dEta2));
 
             Double dLngDiff = dLngR - NGLNG;
 
@@ -497,14 +497,14 @@ namespace pelrito
             //Calculate PHI iteratively, starting at NGLAT
             Double du;
             Double dv;
-            Double du1;
+            Double dEta2;
             Double dPHI_P;
             Double dEsq2;
             Double dYM;
             Double dX;
             Double dM;
-            Double drho;
             Double dNu;
+            Double drho;
             Double dET;
 
             Double dET_D;
@@ -546,22 +546,22 @@ namespace pelrito
                 dM = calcM(dEsq2, dLat); // Meridional Arc M
 	        }
 
-            drho = NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -0.5);
-            dNu = NGSM * NGSF * (1 - NGECC) * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -1.5);
-            du1 = (drho / dNu) - 1;
+            dNu = NGSM * NGSF * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -0.5);
+            drho = NGSM * NGSF * (1 - NGECC) * Math.Pow((1 - NGECC * Math.Pow(Math.Sin(dLat), 2)), -1.5);
+            dEta2 = (dNu / drho) - 1;
 	
-	        du = Math.Tan(dLat) / (2 * dNu * drho);
-            dv = Math.Tan(dLat) / ( 24 * dNu * Math.Pow(drho, 3)) * (5 + 3 * Math.Pow((Math.Tan(dLat)), 2) + du1 - 9 * Math.Pow(((Math.Tan(dLat))), 2) * du1) ;
+	        du = Math.Tan(dLat) / (2 * drho * dNu);
+            dv = Math.Tan(dLat) / ( 24 * drho * Math.Pow(dNu, 3)) * (5 + 3 * Math.Pow((Math.Tan(dLat)), 2) + dEta2 - 9 * Math.Pow(((Math.Tan(dLat))), 2) * dEta2) ;
 
-	        dPHI_P =Math.Tan(dLat) / (720 * dNu * Math.Pow(drho, 5)) * (61 + 90 * Math.Pow( ( Math.Tan(dLat) ), 2) + 45 * Math.Pow( ( Math.Tan(dLat) ), 4) );
+	        dPHI_P =Math.Tan(dLat) / (720 * drho * Math.Pow(dNu, 5)) * (61 + 90 * Math.Pow( ( Math.Tan(dLat) ), 2) + 45 * Math.Pow( ( Math.Tan(dLat) ), 4) );
 
-	        dET_D = 1 / Math.Cos(dLat) / drho;
+	        dET_D = 1 / Math.Cos(dLat) / dNu;
 
-	        dET_NU = 1 / Math.Cos(dLat) / ( 6 * Math.Pow(drho, 3) ) * ( drho / dNu + 2 * Math.Pow( ( Math.Tan(dLat) ), 2));
+	        dET_NU = 1 / Math.Cos(dLat) / ( 6 * Math.Pow(dNu, 3) ) * ( dNu / drho + 2 * Math.Pow( ( Math.Tan(dLat) ), 2));
 
-	        dET_C = 1 / Math.Cos(dLat) / (120 * Math.Pow(drho, 5)) * (5 + 28 * Math.Pow( ( Math.Tan(dLat) ), 2) + 24 * Math.Pow( (Math.Tan(dLat)), 4) );
+	        dET_C = 1 / Math.Cos(dLat) / (120 * Math.Pow(dNu, 5)) * (5 + 28 * Math.Pow( ( Math.Tan(dLat) ), 2) + 24 * Math.Pow( (Math.Tan(dLat)), 4) );
 
-	        dET_N = 1 / Math.Cos(dLat) / ( 5040 * Math.Pow(drho, 7)) * ( 61 + 662 * Math.Pow( (Math.Tan(dLat)), 2) + 1320 * Math.Pow( (Math.Tan(dLat)) , 4 ) + 720 * Math.Pow( (Math.Tan(dLat)) , 6));
+	        dET_N = 1 / Math.Cos(dLat) / ( 5040 * Math.Pow(dNu, 7)) * ( 61 + 662 * Math.Pow( (Math.Tan(dLat)), 2) + 1320 * Math.Pow( (Math.Tan(dLat)) , 4 ) + 720 * Math.Pow( (Math.Tan(dLat)) , 6));
 
 	        dLat = dLat - du * Math.Pow((dX - NGE), 2) + dv * Math.Pow((dX - NGE), 4) - dPHI_P * Math.Pow((dX - NGE) , 6) ;
 
@@ -686,8 +686,8 @@ namespace pelrito
         private bool LatLngToUTM(double dLat, double dLng, 
                                  out double dE, out double dN)
         {
-            Double dLatR = (Double)(dLat * Math.PI / 180.0);
-            Double dLngR = (Double)(dLng * Math.PI / 180.0);
+            Double dLatR = dLat * Math.PI / 180.0;
+            Double dLngR = dLng * Math.PI / 180.0;
 
             //Central meridian of the zone for the longitude
             Double dLngOrigin;
@@ -784,8 +784,8 @@ namespace pelrito
             var delt = Math.Atan(senoheps / ((Math.Cos(nab))));
             var tao = Math.Atan((Math.Cos(delt)) * (Math.Tan(nab)));
             
-            longitude = ((delt * (180.0 / 3.141592653589793)) + s);
-            latitude = ((lat + (1 + e2cuadrada * Math.Pow((Math.Cos(lat)), 2.0) - 3.0/2.0 * e2cuadrada * Math.Sin(lat) * Math.Cos(lat) * (tao - lat)) * (tao - lat)) * (180.0 / 3.141592653589793));
+            longitude = ((delt * (180.0 / Math.PI)) + s);
+            latitude = ((lat + (1 + e2cuadrada * Math.Pow((Math.Cos(lat)), 2.0) - 3.0/2.0 * e2cuadrada * Math.Sin(lat) * Math.Cos(lat) * (tao - lat)) * (tao - lat)) * (180.0 / Math.PI));
             return true;
         }
 
