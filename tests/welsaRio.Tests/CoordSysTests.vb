@@ -1,7 +1,7 @@
 Imports pelritoDesktopCoordSys
 Imports pelritoMaths
 
-' Job 34: pelrito.UKCoordSys through pelritoDesktopCoordSys (DesktopCoordSysConverter, the quick
+' pelrito.UKCoordSys through pelritoDesktopCoordSys (DesktopCoordSysConverter, the quick
 ' conversions of modCoordSys). Grid figures are checked against the projections' definitions.
 Public Class CoordSysTests
 
@@ -30,7 +30,7 @@ Public Class CoordSysTests
         Return {dE, dN, dZ}
     End Function
 
-    ' Job 34: the .DAT file's name chooses the system. The first point's grid figures come from the
+    ' The .DAT file's name chooses the system. The first point's grid figures come from the
     ' definitions: ITM and Irish Grid have their false origin at 53.5 N 8 W (ITM E 600000 N 750000;
     ' Irish Grid E 200000 N 250000 plus the code's fixed shift +49.209 -23.481); UTM on zone 30's
     ' central meridian (3 W, a zone other than the code's default 34N) at 45 N is E 500000,
@@ -41,7 +41,7 @@ Public Class CoordSysTests
     <InlineData("Integrated Irish Grid", 53.5, -8.0, 200049.209, 249976.519)>
     <InlineData("Integrated UTM 30N", 45.0, -3.0, 500000.0, 4982950.4)>
     <InlineData("Integrated Degrees", 51.5, -0.12, -12000.0, 5150000.0)>
-    Public Sub Job34_TheDatNameChoosesTheSystemToGridAndBack(ByVal sName As String, ByVal dLat As Double, ByVal dLng As Double, ByVal dE As Double, ByVal dN As Double)
+    Public Sub TheDatNameChoosesTheSystemToGridAndBack(ByVal sName As String, ByVal dLat As Double, ByVal dLng As Double, ByVal dE As Double, ByVal dN As Double)
         Dim oConv As New DesktopCoordSysConverter(Path.Combine(NewFolder(), sName & ".DAT"))
         Dim dENZ As Double() = ToGridAndBack(oConv, dLat, dLng)
         Assert.Equal(dE, dENZ(0), 0.01)
