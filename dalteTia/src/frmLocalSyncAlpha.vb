@@ -4,8 +4,8 @@ Imports System.IO
 Public Class frmLocalSyncAlpha
 
 #Region "Initialise app"
-    Private Sub TurnMonitoring(ByVal bOn)
-        If (CBool(bOn) = True) Then
+    Private Sub TurnMonitoring(ByVal bOn As Boolean)
+        If bOn Then
             Me.PictureBox1.Visible = True
             Me.PictureBox2.Visible = False
         Else
@@ -16,7 +16,7 @@ Public Class frmLocalSyncAlpha
             Me.PictureBox2.Location = Me.PictureBox1.Location
         End If
         ' The clipboard is polled only while monitoring is on.
-        Me.Timer1.Enabled = CBool(bOn)
+        Me.Timer1.Enabled = bOn
     End Sub
 #End Region
 

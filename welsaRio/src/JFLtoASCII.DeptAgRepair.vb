@@ -660,9 +660,7 @@ Partial Public Class JFLtoASCII
     ''' </summary>
     Private Function ReadableDate(ByVal d As DateTime) As String
 
-        Dim res As String = d.ToString("ddMMMyyyy")
-
-        Return res
+        Return d.ToString("ddMMMyyyy")
 
     End Function
 

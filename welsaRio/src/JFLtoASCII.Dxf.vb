@@ -63,7 +63,6 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = lFOID.ToString
         Dim bFoundInpForDXF As Boolean = False
         Dim dRad As Double = 0
-        Dim uid As String
         Dim bUseCircleStrokes As Boolean = True
         While True
             ' The loop reads the "0" code line but not the line after it, so the caller's next
@@ -148,7 +147,6 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = lFOID.ToString
         Dim bFoundInpForDXF As Boolean = False
         Dim dRad As Double = 0
-        Dim uid As String
         Dim dStartBrg As Double = 0
         Dim dEndBrg As Double = 360
         While True

@@ -114,8 +114,7 @@ Partial Public Class JFLtoASCII
     End Function
 
     Private Function mkFOIDPrefix(ByVal sCompany As String, ByVal sClass As String) As String
-        Dim result As String = sCompany & "-" & sClass
-        Return result
+        Return sCompany & "-" & sClass
     End Function
 
     ''' <summary>

@@ -11,7 +11,6 @@ Partial Public Class JFLtoASCII
     Public Function ConvertLOGtoJFL(ByVal sLOG As String, ByVal sJFL As String, ByRef sErrorMsg As String) As Boolean
         Dim iNumLines As Integer = 0
         Dim sClass As String = ""
-        Dim sStyle As String
         Dim sCoordSysFile As String = GetConfigSetting("GPSCOORDSYS")
         sCoordSysFile = GetMyDaldarixFolder() & "\Resources\" & sCoordSysFile & ".DAT"
         Dim myCoordSys As New pelritoDesktopCoordSys.DesktopCoordSysConverter(sCoordSysFile)
@@ -24,7 +23,6 @@ Partial Public Class JFLtoASCII
 
         'First get the parentJOBFOID
         Dim lJobFOID As Long = GenerateStartingFOID()
-        Dim sFOID As String
         Dim sGEOM As String
         Dim dLat As Double, dLng As Double
         Dim dX As Double, dY As Double, dAlt As Double
@@ -39,7 +37,6 @@ Partial Public Class JFLtoASCII
             sw.WriteLine(ExportHelper.mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), _sDefaultClass, ""))
 
             Dim sLine As String
-            Dim sJSON As String
             Dim sJobGEOM As String = ""
             Dim sLineGEOM As String = "LINESTRING("
             While True
@@ -114,7 +111,6 @@ Partial Public Class JFLtoASCII
 
         'First get the parentJOBFOID
         Dim lFOID As Long = GenerateStartingFOID()
-        Dim sFOID As String
 
         Dim sr As New StreamReader(sLog)
         Dim swNEW As New StreamWriter(sNEWJFL)
@@ -188,10 +184,6 @@ Partial Public Class JFLtoASCII
 
         'First get the parentJOBFOID
         Dim lFOID As Long = GenerateStartingFOID()
-        Dim sFOID As String
-        Dim sGEOM As String
-        Dim dX As Double, dY As Double, dAlt As Double
-        Dim sTimeStamp As String
         Dim sr As StreamReader = Nothing
         Dim sw As StreamWriter = Nothing
 
@@ -202,7 +194,6 @@ Partial Public Class JFLtoASCII
             sw.WriteLine(ExportHelper.mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), "FastMap Office", ""))
 
             Dim sLine As String
-            Dim sJSON As String
             Dim bGetData As Boolean = False
             Dim sMyFOID As String = ""
             Dim sMyJSON As String = ""
@@ -391,7 +382,6 @@ Partial Public Class JFLtoASCII
 
         Dim j As Integer
         Dim dTotalLength As Double = 0
-        Dim dSegmentLength As Double 'The final length of each segment
         Dim iNumSegments As Integer
         Dim dThisLength As Double
         Dim dTotalThisSegmentLength As Double = 0
@@ -638,7 +628,6 @@ Partial Public Class JFLtoASCII
         ' dDateStart is the GPS epoch. GPS seconds ignore leap seconds, so the fixed 17 s
         ' subtraction shifts them onto UTC with a constant leap-second count.
         Dim bCSVLineHasQuots As Boolean = False
-        Dim dTimestamp As Double
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass

@@ -377,7 +377,7 @@ Partial Public Class JFLtoASCII
                         If isAreaDefectCode(sDefCode) Then
                             ' Area is clipped length times WIDTH. Example: 12 m at 0.5 wide gives
                             ' 6.0.
-                            Dim dArea As Double = pelritoUtils.ToDouble(CStr(iDefectLengthInThisSegment)) * pelritoUtils.ToDouble(sWIDTH)
+                            Dim dArea As Double = iDefectLengthInThisSegment * pelritoUtils.ToDouble(sWIDTH)
                             dTotalAreaOfDefect = dTotalAreaOfDefect + dArea
                             pelritoUtils.AppendToFile(sTempLogFile, "        Width of Defect in Segment:" & sWIDTH)
                             pelritoUtils.AppendToFile(sTempLogFile, "        Area of Defect in Segment:" & dArea)

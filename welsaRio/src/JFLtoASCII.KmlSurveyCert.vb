@@ -414,7 +414,7 @@ Partial Public Class JFLtoASCII
                     ' several coordinates in one placemark, the last one wins.
                     If sElement = "name" Then
                         If sCLASS = "" Then sCLASS = reader.Value
-                        If bInPlacemark Then sName = reader.Value.ToString
+                        If bInPlacemark Then sName = reader.Value
                     ElseIf sElement = "coordinates" Then
                         sGEOM = KMLGeomtoWKT(myCoordSys, reader.Value)
                     ElseIf sElement = "styleUrl" Then

@@ -62,7 +62,7 @@ Partial Public Class JFLtoASCII
                 If myATPentry.iFieldDecs = 0 Then
                     sDef = sDef & "Integer"
                 Else
-                    sDef = sDef & "Decimal(" & Format(myATPentry.iFieldLength, "") & "," & myATPentry.iFieldDecs & ")"
+                    sDef = sDef & "Decimal(" & myATPentry.iFieldLength & "," & myATPentry.iFieldDecs & ")"
                 End If
             Case Else
                 sDef = sDef & "Char(" & myATPentry.iFieldLength & ")"
@@ -229,7 +229,7 @@ Partial Public Class JFLtoASCII
                 sWKT &= PolyLinetoWKT(mypts, True) & "|"
                 mypts.Clear()
             Next
-            sWKT = sWKT.Trim(CType("|", Char))
+            sWKT = sWKT.Trim("|"c)
         ElseIf sLine.StartsWith("pline") Then
             Dim sLineSplit As Integer = 1
             If Not sLine.Contains("multiple") Then
@@ -262,7 +262,7 @@ Partial Public Class JFLtoASCII
                     sMultiPLine &= PolyLinetoWKT(mypts, False) & "|"
                     mypts.Clear()
                 Next
-                sWKT = sMultiPLine.Trim(CType("|", Char))
+                sWKT = sMultiPLine.Trim("|"c)
             End If
         ElseIf sLine.StartsWith("line") Then
             Dim myLineSeg As New List(Of dPT3d)

@@ -167,7 +167,6 @@ Public Class JFLtoSHP
         Dim DBFheader As New DBFHEADER_type
         Dim FDA As New DBFFDA_type
         Dim iTotLength As Integer = 0
-        Dim myDBFhandle As Integer
         Dim myEndByte As Byte = 26
         Dim myStartByte As Byte = 13
 
@@ -281,7 +280,6 @@ Public Class JFLtoSHP
 
         Dim iOriginalPos As Integer
         Dim WordNewpos As Integer
-        Dim iRecNo As Integer
         Dim Parts(0 To 1) As Integer
         Dim pt2 As pt2desri
 
@@ -513,9 +511,7 @@ Public Class JFLtoSHP
     Private Function BuildEXURL(ByVal sEasting As String, ByVal sNorthing As String, ByVal sDirection As String) As String
 
         'buils a url from a template url and the easting & northing in nat grid
-        Dim sReturnValue As String
         Dim sTemplate As String
-        Dim dLat, dLng As Double
         Dim dENZ As pelritoMaths.dPT3d
         Dim dLLZ As New pelritoMaths.dPT3d(0, 0, 0)
 
@@ -546,8 +542,7 @@ Public Class JFLtoSHP
             sTemplate += "&direction=rear"
         End If
 
-        sReturnValue = sTemplate
-        Return sReturnValue
+        Return sTemplate
     End Function
 
 
@@ -1215,7 +1210,6 @@ Public Class JFLtoSHP
                         bCreatedFiles = True
                     End If
 
-                    Dim iRecNo As Integer
                     ' write some actual data into the file
                     sDBFLine = " " + BuildDBFLine(sline, myDBFATP)
 
@@ -1375,9 +1369,6 @@ Public Class JFLtoSHP
     End Function
 
     Private Sub FindFullDalvelorFeatureName(ByVal sFeature As String)
-        Dim sFiles As String()
-        Dim sFileName As String
-        Dim sProposedFormFileName As String
 
     End Sub
 
