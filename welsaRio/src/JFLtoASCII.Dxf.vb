@@ -46,8 +46,8 @@ Partial Public Class JFLtoASCII
             sClass = sNewCLass
         End If
         Dim sGeom As String = PTtoWKT(New dPT3d(dX, dY, dZ))
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
     ''' <summary>
@@ -93,9 +93,9 @@ Partial Public Class JFLtoASCII
             Return ""
         End If
         Dim sGeom As String = "POINT(" & dX.ToString("0.000") & " " & dY.ToString("0.000") & " " & dZ.ToString("0.000") & ")"
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
         ' Circles never keep the "Blue,3" style.
-        If iStyle = "Blue,3" Then iStyle = "Yellow,4"
+        If sStyle = "Blue,3" Then sStyle = "Yellow,4"
         Dim sAppendJSON As String = ""
         ' With a single CAD layer, the real layer name moves into a CADLayer field and the class
         ' becomes generic. With prefix removal on, "2D_" is stripped and "Z-" layers become
@@ -115,7 +115,7 @@ Partial Public Class JFLtoASCII
             End If
         End If
 
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
 
     End Function
@@ -198,8 +198,8 @@ Partial Public Class JFLtoASCII
             sClass = sNewCLass
         End If
         Dim sGeom As String = PolyLinetoWKT(ptList, False)
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
     ''' <summary>
@@ -250,15 +250,15 @@ Partial Public Class JFLtoASCII
             End If
         End If
         Dim sGeom As String = PolyLinetoWKT(ptList, bFoundCLOSEDpoly)
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
-            iStyle = "Blue,1"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        If sStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
+            sStyle = "Blue,1"
         End If
         If sClass.ToLower.Contains("hedge") Then
             sClass = sClass & "_line"
-            iStyle = iStyle.Replace("Blue", "Brown") 'color hedges to match LM
+            sStyle = sStyle.Replace("Blue", "Brown") 'color hedges to match LM
         End If
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
     ''' <summary>
@@ -349,15 +349,15 @@ Partial Public Class JFLtoASCII
 
         Dim sGeom As String = PolyLinetoWKT(ptList, bFoundCLOSEDpoly)
 
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
-            iStyle = "Blue,1"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        If sStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
+            sStyle = "Blue,1"
         End If
         If sClass.ToLower.Contains("hedge") Then
             sClass = sClass & "_line"
-            iStyle = iStyle.Replace("Blue", "Brown") 'color hedges to match LM
+            sStyle = sStyle.Replace("Blue", "Brown") 'color hedges to match LM
         End If
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
 
@@ -416,15 +416,15 @@ Partial Public Class JFLtoASCII
         End If
         Dim sGeom As String = PolyLinetoWKT(ptList, bFoundCLOSEDpoly)
 
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
-            iStyle = "Blue,1"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        If sStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
+            sStyle = "Blue,1"
         End If
         If sClass.ToLower.Contains("hedge") Then
             sClass = sClass & "_line"
-            iStyle = iStyle.Replace("Blue", "Brown") 'color hedges to match LM
+            sStyle = sStyle.Replace("Blue", "Brown") 'color hedges to match LM
         End If
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
 
@@ -489,16 +489,16 @@ Partial Public Class JFLtoASCII
             sClass = sNewCLass
         End If
         Dim sGeom As String = PolyLinetoWKT(ptList, bFoundInpForDXF)
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
-            iStyle = "Blue,1"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        If sStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
+            sStyle = "Blue,1"
         End If
         ' Hedge layers get a "_line" class suffix and brown in place of blue.
         If sClass.ToLower.Contains("hedge") Then
             sClass = sClass & "_line"
-            iStyle = iStyle.Replace("Blue", "Brown") 'color hedges to match LM
+            sStyle = sStyle.Replace("Blue", "Brown") 'color hedges to match LM
         End If
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "" & sAppendJSON & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
 
@@ -556,12 +556,12 @@ Partial Public Class JFLtoASCII
             sClass = "CADLayer_Text"
         End If
         Dim sGeom As String = pelritoMaths.PTtoWKT(New dPT3d(dX, dY, dz))
-        Dim iStyle As String = FindAppropiateStyle(sClass, "NA")
-        If iStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
-            iStyle = "Gray,3"
+        Dim sStyle As String = FindAppropiateStyle(sClass, "NA")
+        If sStyle = "Blue,3" Then 'don;t make attributed ma lines lunge
+            sStyle = "Gray,3"
         End If
         dRot = 0 ' kill all rotated text for the time being...
-        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", iStyle) & "," & mkJSONpair("TEXTSTR", str) & "," & mkJSONpair("TEXTHGT", dHgt.ToString("0.0")) & "," & mkJSONpair("TEXTROT", dRot.ToString("0.0")) & "" & sAppendJSON & "},"
+        sRetJFL = "{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", "CAD-" & sFOID) & "," & mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "," & mkJSONpair("TEXTSTR", str) & "," & mkJSONpair("TEXTHGT", dHgt.ToString("0.0")) & "," & mkJSONpair("TEXTROT", dRot.ToString("0.0")) & "" & sAppendJSON & "},"
         Return sRetJFL
     End Function
     ''' <summary>

@@ -150,16 +150,16 @@ Partial Public Class JFLtoASCII
         Dim sValues As String() = sCSV.Split(CChar(sDelimiter))
 
 
-        Dim iEasting As String = ""
-        Dim iNorthing As String = ""
-        Dim iElev As String = ""
-        Dim iX1 As String = ""
-        Dim iY1 As String
-        Dim iX2 As String = ""
-        Dim iY2 As String = ""
-        Dim iLatitude As String = ""
-        Dim iLongitude As String = ""
-        Dim iAltitude As String
+        Dim sEasting As String = ""
+        Dim sNorthing As String = ""
+        Dim sElev As String = ""
+        Dim sX1 As String = ""
+        Dim sY1 As String
+        Dim sX2 As String = ""
+        Dim sY2 As String = ""
+        Dim sLatitude As String = ""
+        Dim sLongitude As String = ""
+        Dim sAltitude As String
         Dim sStyle As String = ""
 
         For i = 0 To sHeader.Count - 1
@@ -230,39 +230,39 @@ Partial Public Class JFLtoASCII
                 sStyle = sFldValue.Replace(";", ",")
 
             ElseIf sFldNameUPPER = "EASTING" Or sFldNameUPPER = "X" Or sFldNameUPPER = "XPOS" Or sFldNameUPPER = "ITM E" Then
-                iEasting = sFldValue
+                sEasting = sFldValue
             ElseIf sFldNameUPPER = "NORTHING" Or sFldNameUPPER = "Y" Or sFldNameUPPER = "YPOS" Or sFldNameUPPER = "ITM N" Then
-                iNorthing = sFldValue
+                sNorthing = sFldValue
             ElseIf sFldNameUPPER = "LAT" Then
-                iLatitude = sFldValue
+                sLatitude = sFldValue
             ElseIf sFldNameUPPER = "LONG" Then
-                iLongitude = sFldValue
+                sLongitude = sFldValue
             ElseIf sFldNameUPPER = "LATITUDE" Then
-                iLatitude = sFldValue
+                sLatitude = sFldValue
             ElseIf sFldNameUPPER = "LONGITUDE" Then
-                iLongitude = sFldValue
+                sLongitude = sFldValue
             ElseIf sFldNameUPPER = "ALTITUDE" Then
-                iAltitude = sFldValue
+                sAltitude = sFldValue
 
 
             ElseIf sFldNameUPPER = "LEVEL" Or sFldNameUPPER = "Z" Then
-                iElev = sFldValue
+                sElev = sFldValue
             ElseIf sFldNameUPPER = "X1" Or sFldNameUPPER = "EASTING START" Or sFldNameUPPER = "EASTING_START" Then
-                iX1 = sFldValue
+                sX1 = sFldValue
             ElseIf sFldNameUPPER = "Y1" Or sFldNameUPPER = "NORTHING START" Or sFldNameUPPER = "NORTHING_START" Then
-                iY1 = sFldValue
+                sY1 = sFldValue
             ElseIf sFldNameUPPER = "X2" Or sFldNameUPPER = "EASTING END" Or sFldNameUPPER = "EASTING_END" Then
-                iX2 = sFldValue
+                sX2 = sFldValue
             ElseIf sFldNameUPPER = "Y2" Or sFldNameUPPER = "NORTHING END" Or sFldNameUPPER = "NORTHING_END" Then
                 ' The line is built only when Y2 arrives after X1 and X2, so column order
                 ' matters. Clearing easting and northing stops the point rule below from
                 ' replacing the line.
-                iY2 = sFldValue
-                If iX1 <> "" And iX2 <> "" Then
-                    sGEOM = "LINESTRING(" & iX1 & " " & iY1 & "," & iX2 & " " & iY2 & ")"
+                sY2 = sFldValue
+                If sX1 <> "" And sX2 <> "" Then
+                    sGEOM = "LINESTRING(" & sX1 & " " & sY1 & "," & sX2 & " " & sY2 & ")"
                 End If
-                iEasting = ""
-                iNorthing = ""
+                sEasting = ""
+                sNorthing = ""
             ElseIf sFldName = "wkt_geom" Then
                 ' For example, "point (1 2)" becomes "POINT(1 2)".
                 sGEOM = sFldValue.ToUpper
@@ -275,21 +275,21 @@ Partial Public Class JFLtoASCII
         Next
         ' Latitude/longitude wins over any Easting/Northing columns and over a _GEOM value. A
         ' missing altitude defaults to 50. Results are written to three decimals.
-        If iLatitude <> "" And iLongitude <> "" Then
-            If iAltitude = "" Then iAltitude = "50"
-            Dim ptEN As dPT3d = quickLatLngtoEN(New dPT3d(ToDouble(iLongitude), ToDouble(iLatitude), CDbl(iAltitude)))
-            iEasting = ptEN.X.ToString("0.000")
-            iNorthing = ptEN.Y.ToString("0.000")
-            iElev = ptEN.Z.ToString("0.000")
+        If sLatitude <> "" And sLongitude <> "" Then
+            If sAltitude = "" Then sAltitude = "50"
+            Dim ptEN As dPT3d = quickLatLngtoEN(New dPT3d(ToDouble(sLongitude), ToDouble(sLatitude), CDbl(sAltitude)))
+            sEasting = ptEN.X.ToString("0.000")
+            sNorthing = ptEN.Y.ToString("0.000")
+            sElev = ptEN.Z.ToString("0.000")
         End If
 
 
-        If iEasting <> "" And iNorthing <> "" Then
-            sGEOM = "POINT(" & iEasting & " " & iNorthing & ")"
-            If iElev <> "" Then
+        If sEasting <> "" And sNorthing <> "" Then
+            sGEOM = "POINT(" & sEasting & " " & sNorthing & ")"
+            If sElev <> "" Then
                 ' Inserts the elevation before the closing bracket. For example, POINT(100
                 ' 200) with level 5 becomes POINT(100 200 5).
-                sGEOM = sGEOM.Trim(")"c) & " " & iElev & ")"
+                sGEOM = sGEOM.Trim(")"c) & " " & sElev & ")"
             End If
 
         End If
