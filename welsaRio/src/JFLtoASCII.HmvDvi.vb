@@ -1,13 +1,13 @@
 Imports pelritoMaths
 Partial Public Class JFLtoASCII
     Public Function ConvertJFLtoHMV(ByVal sJFL As String, ByVal sHVD As String, ByRef sErrorMsg As String) As Boolean
-        Dim DVIDefect As New List(Of String)
-        DVIDefect.AddRange(System.IO.File.ReadAllLines(sJFL))
-        Dim Inventory As New List(Of String)
+        Dim lAllLines As New List(Of String)
+        lAllLines.AddRange(System.IO.File.ReadAllLines(sJFL))
+        Dim lSections As New List(Of String)
         Dim sDbg As String = System.IO.Path.ChangeExtension(sHVD, ".txt")
         AppendToFile(sDbg, "*****Starting Inventory****")
         Dim sSectionNameLine As String = ""
-        For Each sLine As String In DVIDefect
+        For Each sLine As String In lAllLines
             ' Only the last "{Name:" line in the file is kept, and it goes into every section
             ' header.
             If sLine.StartsWith("{Name:") Then
@@ -18,13 +18,13 @@ Partial Public Class JFLtoASCII
             ' Only inventory lines (a SECTIONREF and no CODE) define sections. Defect lines are
             ' skipped here.
             If sSectionRef = "" Or sCode <> "" Then Continue For
-            If Not Inventory.Contains(sSectionRef) Then
-                Inventory.Add(sSectionRef)
+            If Not lSections.Contains(sSectionRef) Then
+                lSections.Add(sSectionRef)
                 AppendToFile(sDbg, "Adding Section:" & sSectionRef)
             End If
         Next
         ' When there are no sections, the function returns True without creating the HMV file.
-        If Inventory.Count = 0 Then Return True
+        If lSections.Count = 0 Then Return True
         Dim sw As New System.IO.StreamWriter(System.IO.Path.ChangeExtension(sHVD, ".HMV"))
         ' The count starts at 2 and rises once for each WriteLine after the header. DEND carries
         ' this count, and HMEND carries it plus 7. For example, a count of 10 writes DEND\10; and
@@ -34,13 +34,13 @@ Partial Public Class JFLtoASCII
         ' This counter is not reset for each section. It numbers ITEM lines across the whole file.
         Dim nSectLocs As Integer = 0
 
-        For Each sSl As String In Inventory
-            AppendToFile(sDbg, "Processing Section:" & sSl)
+        For Each sSection As String In lSections
+            AppendToFile(sDbg, "Processing Section:" & sSection)
             Dim dSectLen As Double = 0.0
             ' ExtractAndSort fills dSectLen by reference, so the section header can only be
             ' written after this call.
-            Dim sCompleteSections As List(Of String) = ExtractAndSort(DVIDefect, sSl, dSectLen)
-            sw.WriteLine(HMVSectionHeader(sSl, dSectLen, sSectionNameLine))
+            Dim sCompleteSections As List(Of String) = ExtractAndSort(lAllLines, sSection, dSectLen)
+            sw.WriteLine(HMVSectionHeader(sSection, dSectLen, sSectionNameLine))
             nLineCnt += 1
             ' XSPs are kept in first-seen order, and items are written grouped by XSP in that
             ' order. An empty XSP forms its own group.
@@ -57,7 +57,7 @@ Partial Public Class JFLtoASCII
                     Dim sXSP As String = ExtractJSONfield("XSP", sCompLine)
                     If sXSPstr <> sXSP Then Continue For
                     Dim sFOID As String = ExtractJSONfield("_FOID", sCompLine)
-                    Dim sInvCodCl As String = ExtractJSONfield("_CLASS", sCompLine)
+                    Dim sClass As String = ExtractJSONfield("_CLASS", sCompLine)
                     Dim sStartChain As String = ExtractJSONfield("STAR_CHAIN", sCompLine)
                     Dim sEndChain As String = ExtractJSONfield("END_CHAIN", sCompLine)
                     Dim sCode As String = ExtractJSONfield("CODE", sCompLine)
@@ -70,7 +70,7 @@ Partial Public Class JFLtoASCII
                     Dim sItemCod As String = ""
                     ' The class test ignores case. Lines whose class does not contain CARRIAGEWAY
                     ' get no item code and are skipped.
-                    If sInvCodCl.ToUpper.Contains("CARRIAGEWAY") Then sItemCod = sInvCode
+                    If sClass.ToUpper.Contains("CARRIAGEWAY") Then sItemCod = sInvCode
                     If sItemCod = "" Then Continue For
                     ' CInt rounds half to even, so 12.5 becomes 12 and 13.5 becomes 14. A value
                     ' outside the Integer range throws.
