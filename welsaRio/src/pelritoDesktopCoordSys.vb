@@ -21,6 +21,13 @@ Namespace Global.pelritoDesktopCoordSys
     End Class
 
     Public Module modCoordSys
+        ' The converter for the GPSCOORDSYS setting's .DAT file; Nothing when the setting is empty.
+        Private Function NewGPSCoordSysConverter() As DesktopCoordSysConverter
+            Dim sGPSPROJ As String = pelritoUtils.GetConfigSetting("GPSCOORDSYS")
+            If sGPSPROJ = "" Then Return Nothing
+            Return New DesktopCoordSysConverter(pelritoUtils.GetMyDaldarixFolder() + "\Resources\" + sGPSPROJ + ".DAT")
+        End Function
+
         Public Function quickENtoLatLng(ByVal dENZ As pelritoMaths.dPT3d) As pelritoMaths.dPT3d
             'used to do conversion bit at a time
             Static myENLLCoordSysConverter As DesktopCoordSysConverter = Nothing
@@ -30,13 +37,7 @@ Namespace Global.pelritoDesktopCoordSys
             Dim dReturn As New pelritoMaths.dPT3d(0, 0, 0)
 
             If myENLLCoordSysConverter Is Nothing Then
-                Dim sGPSPROJ As String
-                sGPSPROJ = pelritoUtils.GetConfigSetting("GPSCOORDSYS")
-                If sGPSPROJ = "" Then
-                    Return dReturn
-                End If
-                sGPSPROJ = pelritoUtils.GetMyDaldarixFolder() + "\Resources\" + sGPSPROJ + ".DAT"
-                myENLLCoordSysConverter = New DesktopCoordSysConverter(sGPSPROJ)
+                myENLLCoordSysConverter = NewGPSCoordSysConverter()
                 If (myENLLCoordSysConverter Is Nothing) Then
                     Return dReturn
                 End If
@@ -58,17 +59,11 @@ Namespace Global.pelritoDesktopCoordSys
             Dim dReturn As New pelritoMaths.dPT3d(0, 0, 0)
 
             If myLLENCoordSysConverter Is Nothing Then
-                Dim sGPSPROJ As String
-                sGPSPROJ = pelritoUtils.GetConfigSetting("GPSCOORDSYS")
-                If sGPSPROJ.Contains("WGS84") Then
+                If pelritoUtils.GetConfigSetting("GPSCOORDSYS").Contains("WGS84") Then
                     'dont change lat/lng
                     Return dLLZ
                 End If
-                If sGPSPROJ = "" Then
-                    Return dReturn
-                End If
-                sGPSPROJ = pelritoUtils.GetMyDaldarixFolder() + "\Resources\" + sGPSPROJ + ".DAT"
-                myLLENCoordSysConverter = New DesktopCoordSysConverter(sGPSPROJ)
+                myLLENCoordSysConverter = NewGPSCoordSysConverter()
                 If (myLLENCoordSysConverter Is Nothing) Then
                     Return dReturn
                 End If
